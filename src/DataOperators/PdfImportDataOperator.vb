@@ -4,10 +4,10 @@ Option Infer Off
 
 Imports System.Configuration
 Imports System.Text
-Imports Ajc.Standard
-Imports Ajc.Standard.Data
-Imports Ajc.Standard.Logging
-Imports Ajc.Standard.BaseClass.DataOperation
+Imports Tortalix.Standard
+Imports Tortalix.Standard.Data
+Imports Tortalix.Standard.Logging
+Imports Tortalix.Standard.BaseClass.DataOperation
 Imports Robin.PDFImporter.Entities
 
 Namespace DataOperators
@@ -182,7 +182,7 @@ Namespace DataOperators
 
             ' The table name is put into the text with String.Format because an identifier cannot
             ' be passed as a parameter. Names come only from delTableList.
-            sql.Append(String.Format("Delete * From {0}", targetTableName(tableIndex)))
+            sql.Append(String.Format("Delete From {0}", targetTableName(tableIndex)))
 
             Dim CommandText As String
             CommandText = sql.ToString

@@ -3,9 +3,9 @@ Option Strict On
 
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports Ajc.Standard.BaseClass.DataOperation
-Imports Ajc.Standard.Data
-Imports Ajc.Standard.Logging
+Imports Tortalix.Standard.BaseClass.DataOperation
+Imports Tortalix.Standard.Data
+Imports Tortalix.Standard.Logging
 Imports Robin.PDFImporter.Entities
 
 Namespace DataOperators
@@ -173,11 +173,11 @@ Namespace DataOperators
 			Dim builder As New StringBuilder
 
 			builder.Append("Update wk_kj_tanka_ichiran Set ")
-			' The code is the first 15 characters of "UF" + kouji_nbr + "|" + tanka_code, with
+			' The code is the first 15 characters of CONCAT("UF", kouji_nbr, "|", tanka_code), with
 			' tanka_code converted to narrow characters (StrConv 8). With an 8-character kouji_nbr
 			' such as 10100001, the prefix takes 11 characters, so only the first 4 characters of
 			' tanka_code are kept.
-			builder.Append(String.Format("	common_code = Left('{0}' + kouji_nbr + '{1}' + StrConv(tanka_code,8), {2}) ", "UF", "|", 15.ToString))
+			builder.Append(String.Format("	common_code = Left(CONCAT('{0}', kouji_nbr, '{1}', StrConv(tanka_code,8)), {2}) ", "UF", "|", 15.ToString))
 			' Only rows whose common_code is exactly the empty string are filled. Codes already
 			' present, and NULLs, are left as they are.
 			builder.Append("WHERE common_code='' ")
@@ -326,7 +326,7 @@ Namespace DataOperators
 				' Vague mode: the area name only has to start with the header name. One header can
 				' therefore match several areas and return several rows with the same kouji_nbr.
 				' An empty tiku_name matches every area of the prefecture.
-				builder.Append("		  Trim(Replace(a.area_name, '・','')) Like Trim(Replace(h.tiku_name, '・','')) + '%' ")
+				builder.Append("		  Trim(Replace(a.area_name, '・','')) Like CONCAT(Trim(Replace(h.tiku_name, '・','')), '%') ")
 			End If
 			' Both bounds are inclusive. An area applies on its start and end dates, and a header
 			' dated outside every period gets no row.

@@ -304,6 +304,22 @@ Namespace Entities
 			End Get
 		End Property
 
+		''' <summary>
+		''' 前払金支出割合（Maebarai に設定する値、％）
+		''' </summary>
+		Public Enum KoujiHMaebarai
+			''' <summary>前払なし</summary>
+			No = 0
+			''' <summary>10％</summary>
+			S10 = 10
+			''' <summary>20％</summary>
+			S20 = 20
+			''' <summary>30％</summary>
+			S30 = 30
+			''' <summary>40％</summary>
+			S40 = 40
+		End Enum
+
 		Private _hosyou As Integer = 0
 		''' <summary>
 		''' 保証金　：

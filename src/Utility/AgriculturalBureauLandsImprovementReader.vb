@@ -1,6 +1,6 @@
-Imports Ajc.Standard
-Imports Ajc.Standard.CommonFunctions
-Imports Ajc.Standard.Logging
+Imports Tortalix.Standard
+Imports Tortalix.Standard.CommonFunctions
+Imports Tortalix.Standard.Logging
 
 Namespace Utility
     Public Class AgriculturalBureauLandsImprovementReader

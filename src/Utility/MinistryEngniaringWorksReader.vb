@@ -1,7 +1,7 @@
-Imports Ajc.Standard
-Imports Ajc.Standard.Data
-Imports Ajc.Standard.Logging
-Imports Ajc.Standard.Utilities
+Imports Tortalix.Standard
+Imports Tortalix.Standard.Data
+Imports Tortalix.Standard.Logging
+Imports Tortalix.Standard.Utilities
 Imports Robin.Common.Entities
 Imports Robin.PDFImporter.Entities
 Namespace Utility

@@ -66,6 +66,20 @@ Namespace Utility
             Public ConstStartRow As Integer
             Public ConstructionType As Integer
 
+            ''' <summary>
+            ''' 明細の書式区分（ConstructionType に設定する値）
+            ''' </summary>
+            Public Enum WorkTypeKbn
+                ''' <summary>2行目から検索した見出し「名称・規格など」</summary>
+                Nomal = 1
+                ''' <summary>2行目から検索した見出し「代表機労材規格」</summary>
+                NomalGensyu = 2
+                ''' <summary>2行目以外から検索した見出し「名称・規格など」</summary>
+                Shutyu = 3
+                ''' <summary>2行目以外から検索した見出し「代表機労材規格」</summary>
+                ShutyuGensyu = 4
+            End Enum
+
             Public Sub New(sheetIndex As Integer)
                 Me.SheetIndex = sheetIndex
                 Standard = 0

@@ -1,8 +1,8 @@
-Imports Ajc.Standard
-Imports Ajc.Standard.BaseClass
-Imports Ajc.Standard.Config
-Imports Ajc.Standard.Data
-Imports Ajc.Standard.Logging
+Imports Tortalix.Standard
+Imports Tortalix.Standard.BaseClass
+Imports Tortalix.Standard.Config
+Imports Tortalix.Standard.Data
+Imports Tortalix.Standard.Logging
 Imports NPOI.SS.UserModel
 Imports PDFAnalyze
 Imports Robin.Common

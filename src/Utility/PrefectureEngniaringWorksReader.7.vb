@@ -1,11 +1,11 @@
 Imports Robin.PDFImporter.PDFTabula
 Imports Robin.PDFImporter.Entities
-Imports Ajc.Standard
-Imports Ajc.Standard.Logging
-Imports Ajc.Standard.Data
-Imports Ajc.Standard.CommonFunctions
+Imports Tortalix.Standard
+Imports Tortalix.Standard.Logging
+Imports Tortalix.Standard.Data
+Imports Tortalix.Standard.CommonFunctions
 Imports PDFAnalyze
-Imports Ajc.Standard.Utilities
+Imports Tortalix.Standard.Utilities
 Imports System.Windows
 
 Namespace Utility

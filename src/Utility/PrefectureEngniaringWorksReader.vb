@@ -1,6 +1,6 @@
 Imports System.Linq
-Imports Ajc.Standard
-Imports Ajc.Standard.Logging
+Imports Tortalix.Standard
+Imports Tortalix.Standard.Logging
 Imports Robin.PDFImporter.Entities
 
 Namespace Utility
