@@ -176,45 +176,7 @@ CREATE TABLE wk_kj_uchiwake_d (
 
 -- Construction breakdown, common cost (工事内訳明細・共通費); same columns as wk_kj_uchiwake_d.
 DROP TABLE IF EXISTS wk_kj_uchiwake_k;
-CREATE TABLE wk_kj_uchiwake_k (
-    contract_id      INT            NULL,
-    work_kbn         INT            NULL,
-    type_nbr         INT            NULL,
-    kouji_nbr        VARCHAR(20)    NULL,
-    nbr              DOUBLE         NULL,
-    block_nbr1       DOUBLE         NULL,
-    block_nbr2       DOUBLE         NULL,
-    block_nbr3       DOUBLE         NULL,
-    block_nbr4       DOUBLE         NULL,
-    block_nbr5       DOUBLE         NULL,
-    meisai_nbr       DOUBLE         NULL,
-    kousyu_nbr       DOUBLE         NULL,
-    syubetsu_nbr     VARCHAR(20)    NULL,
-    meisyo           VARCHAR(255)   NULL,
-    kikaku           VARCHAR(255)   NULL,
-    tekiyo1          VARCHAR(255)   NULL,
-    tekiyo2          VARCHAR(255)   NULL,
-    suryo1           DECIMAL(19,4)  NULL,
-    suryo2           DECIMAL(19,4)  NULL,
-    tani_code        VARCHAR(20)    NULL,
-    tani_name        VARCHAR(50)    NULL,
-    keijyo_ritsu     DECIMAL(19,4)  NULL,
-    roumu            DECIMAL(19,4)  NULL,
-    keihi_kbn        VARCHAR(20)    NULL,
-    kadou_kbn1       DECIMAL(19,4)  NULL,
-    kadou_kbn2       DOUBLE         NULL,
-    kadou_kbn3       DOUBLE         NULL,
-    kadou_kbn4       DOUBLE         NULL,
-    tiku_code        VARCHAR(10)    NULL,
-    tan_tek_ymd      VARCHAR(30)    NULL,
-    bikou1           VARCHAR(255)   NULL,
-    bikou2           VARCHAR(255)   NULL,
-    bikou3           VARCHAR(255)   NULL,
-    bikou4           VARCHAR(255)   NULL,
-    insert_id        VARCHAR(50)    NULL,
-    update_id        VARCHAR(50)    NULL,
-    shinki_kosyu_flg VARCHAR(10)    NULL
-) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;
+CREATE TABLE wk_kj_uchiwake_k LIKE wk_kj_uchiwake_d;
 
 -- Work breakdown (施工内訳).
 DROP TABLE IF EXISTS wk_kj_sekouchiwake;

@@ -110,27 +110,26 @@ Public Module TestSupport
     Public Sub Execute(sql As String, ParamArray values() As Object)
         Using con As New MySqlConnection(ConnectionString)
             con.Open()
-            Using cmd As New MySqlCommand(sql, con)
-                For i As Integer = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, values(i))
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
+            Command(con, sql, values).ExecuteNonQuery()
         End Using
     End Sub
 
     Public Function Query(sql As String, ParamArray values() As Object) As DataTable
         Using con As New MySqlConnection(ConnectionString)
             con.Open()
-            Using cmd As New MySqlCommand(sql, con)
-                For i As Integer = 0 To values.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, values(i))
-                Next
-                Dim table As New DataTable
-                table.Load(cmd.ExecuteReader())
-                Return table
-            End Using
+            Dim table As New DataTable
+            table.Load(Command(con, sql, values).ExecuteReader())
+            Return table
         End Using
+    End Function
+
+    ''' <summary>A command whose parameters @p0, @p1, ... take the values in order.</summary>
+    Private Function Command(con As MySqlConnection, sql As String, values() As Object) As MySqlCommand
+        Dim cmd As New MySqlCommand(sql, con)
+        For i As Integer = 0 To values.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, values(i))
+        Next
+        Return cmd
     End Function
 
     ''' <summary>Empties every work and master table.</summary>

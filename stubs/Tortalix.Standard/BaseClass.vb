@@ -176,23 +176,20 @@ Namespace Tortalix.Standard.BaseClass.DataOperation
 
         ''' <summary>Commits the open transaction; does nothing when none is open.</summary>
         Public Sub Commit()
-            If _holder Is Nothing OrElse _holder.Transaction Is Nothing Then Return
-            Dim transaction As MySqlTransaction = _holder.Transaction
-            _holder.Transaction = Nothing
-            Try
-                transaction.Commit()
-            Finally
-                transaction.Dispose()
-            End Try
+            EndTransaction(True)
         End Sub
 
         ''' <summary>Rolls back the open transaction; does nothing when none is open.</summary>
         Public Sub Rollback()
+            EndTransaction(False)
+        End Sub
+
+        Private Sub EndTransaction(commit As Boolean)
             If _holder Is Nothing OrElse _holder.Transaction Is Nothing Then Return
             Dim transaction As MySqlTransaction = _holder.Transaction
             _holder.Transaction = Nothing
             Try
-                transaction.Rollback()
+                If commit Then transaction.Commit() Else transaction.Rollback()
             Finally
                 transaction.Dispose()
             End Try
