@@ -36,6 +36,111 @@ Public Class AgriculturalBureauLandsImprovementTests
         Assert.Equal("10110000", Query("SELECT DISTINCT keihi_kbn FROM wk_kj_uchiwake_k").Rows(0)(0))
     End Sub
 
+    ''' <summary>
+    ''' The cover sheet (GetConstrunctionNameAndPlace): every 積算参考資 line adds the row above it to
+    ''' the name; 【工種区分：X】 and 【工種別：X】 look X up in ma_division, a name starting 開削工事 as 開削;
+    ''' 九州農政局 stops the scan and puts the breakdown on sheet 2; without it the breakdown is read
+    ''' from sheet 1.
+    ''' </summary>
+    <Fact>
+    Public Sub CoverSheetGivesTheNameTheKindAndTheBreakdownSheet()
+        Dim cases = {
+            New With {.Cover = New Sheet("表紙").Row(3, 1, "第1工区").Row(4, 1, "積算参考資料").Row(5, 1, "南谷地区").Row(6, 1, "積算参考資料").
+                                 Row(7, 1, "【工種区分：用水路工】").Row(8, 1, "九州農政局").Row(9, 1, "【工種別：開削工事】"),
+                      .Name = "第1工区南谷地区", .Kind = "31"},
+            New With {.Cover = New Sheet("表紙").Row(3, 1, "北谷地区").Row(4, 1, "積算参考資料").Row(5, 1, "【工種別：開削工事（その2）】").Row(6, 1, "九州農政局"),
+                      .Name = "北谷地区", .Kind = "41"},
+            New With {.Cover = DirectCast(Nothing, Sheet), .Name = "", .Kind = ""}}
+        For Each c In cases
+            ClearTables()
+            AddAgriculturalBureauMasters()
+            AddDecisionRow(1, 8, 1, "九州農政局", 4)
+            AddDecisionRow(1, 2, 1, "本工事費内訳表", 4)
+            Execute("INSERT INTO ma_division (identity_id, work_division, type_number, division_number, division_name, apply_date_start, apply_date_end) VALUES (2, 3, 3, '41', '開削', '2000-01-01', '9999-03-31')")
+            Dim folder As String = NewFolder()
+            Dim file As String = If(c.Cover Is Nothing,
+                MakeWorkbook(Path.Combine(folder, "a.xls"), AgriculturalBureauBreakdown()),
+                MakeWorkbook(Path.Combine(folder, "a.xls"), c.Cover, AgriculturalBureauBreakdown()))
+
+            Dim result = RunProgram("user01", "3", "03", file)
+
+            Assert.True(1 = result.ExitCode, result.Log)
+            Dim h = Query("SELECT kouji_name, kousyu FROM wk_kj_kouji_h").Rows(0)
+            Assert.Equal(c.Name, h("kouji_name").ToString)
+            Assert.Equal(c.Kind, h("kousyu").ToString)
+            Assert.Equal(4, Lines("wk_kj_uchiwake_d").Length)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The heading row (GetSheetColumnIndex) is searched in rows 2 to 4, columns 1 to 26, up to 備考;
+    ''' 工種･種目 may have a half-width dot and a heading right of 備考 is not taken. A first
+    ''' breakdown sheet without 備考 imports nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub HeadingRowGivesTheColumns()
+        ClearTables()
+        AddAgriculturalBureauMasters()
+        Dim sheet = New Sheet("本工事費内訳").Row(3, 1, "工種･種目", "数量", "積算参考資料", "単位", "規格", "備考", "規格").
+            Row(4, 1, "直接工事費").
+            Row(5, 1, "・・・・掘削", "12", Nothing, "m3", "土砂", "", "右の規格")
+        Dim result = RunProgram("user01", "3", "03", MakeWorkbook(Path.Combine(NewFolder, "a.xls"), AgriculturalBureauCover(), sheet))
+        Assert.True(1 = result.ExitCode, result.Log)
+        Assert.Equal({"1|直接工事費|||式|1|1,0,0,0,0", "2|・・・・掘削|土砂||m3|12|1,0,0,1,0"}, Lines("wk_kj_uchiwake_d"))
+
+        ClearTables()
+        AddAgriculturalBureauMasters()
+        sheet = New Sheet("本工事費内訳").Row(3, 3, "積算参考資料").Row(4, 1, "工種・種目", "規格", "単位", "数量").
+            Row(5, 1, "直接工事費").Row(6, 1, "・・・・掘削", "土砂", "m3", "12")
+        result = RunProgram("user01", "3", "03", MakeWorkbook(Path.Combine(NewFolder, "a.xls"), AgriculturalBureauCover(), sheet))
+        Assert.Contains("工事内訳書データではありません！", result.Log)
+        Assert.Equal(0, Query("SELECT * FROM wk_kj_uchiwake_d").Rows.Count)
+    End Sub
+
+    ''' <summary>
+    ''' The rows (GetDetailDirect, GetDetailDirectData, GetDetailTemporaryData): the level is the
+    ''' count of ・ or － marks after the first, levels 0-2 are one 式, deeper ones read unit and
+    ''' quantity; rows without a mark (other than the listed headings) or without a name are skipped;
+    ''' a note starting 数量 adds a row with the sheet's quantity; a row whose quantity is empty is
+    ''' lost; a later sheet without 積算参考資料 at (3,3) keeps the columns and starts on row 3, its last
+    ''' row included; 間接工事費 starts the common temporary list numbered from 1, where (1)運搬費 is
+    ''' skipped; a 工事設計書 sheet ends the reading.
+    ''' </summary>
+    <Fact>
+    Public Sub DetailRowsFollowTheMarksHeadingsNotesAndSheets()
+        ClearTables()
+        AddAgriculturalBureauMasters()
+        Dim first = New Sheet("内訳1").Row(2, 1, "本工事費内訳表").Row(3, 3, "積算参考資料").
+            Row(4, 1, "工種・種目", "規格", "単位", "数量", "金額", "備考").
+            Row(5, 1, "直接工事費").
+            Row(6, 1, "小計", "", "", "", "1000").
+            Row(7, 1, "", "名称なし", "m", "1").
+            Row(8, 1, "－－用水路工").
+            Row(9, 1, "・・・用水路", "", "m", "45", "", "数量計算書 No.1").
+            Row(10, 1, "・・・・掘削", "土砂", "m3", "").
+            Row(11, 1, "・・・・埋戻し", "良質土", "m3", "1,200")
+        Dim second = New Sheet("内訳2").Row(1, 1, "本工事費内訳表").
+            Row(3, 1, "・・・・床掘", "", "m3", "30").
+            Row(4, 1, "間接工事費").
+            Row(5, 1, "(1)運搬費").
+            Row(6, 1, "・・・・運搬", "ダンプ", "台", "5").
+            Row(7, 1, "・・・・安全費", "交通誘導", "人日", "20")
+        Dim design = New Sheet("設計書").Row(3, 2, "工事設計書").Row(5, 1, "・・・・設計書の行", "", "m", "1")
+
+        Dim result = RunProgram("user01", "3", "03", MakeWorkbook(Path.Combine(NewFolder, "a.xls"), AgriculturalBureauCover(), first, second, design))
+
+        Assert.True(1 = result.ExitCode, result.Log)
+        Assert.Equal({"1|直接工事費|||式|1|1,0,0,0,0",
+                      "2|－－用水路工|||式|1|1,1,0,0,0",
+                      "3|・・・用水路||数量計算書 No.1|式|1|1,1,1,0,0",
+                      "4|・・・用水路||数量計算書 No.1|m|45|1,1,2,0,0",
+                      "6|・・・・埋戻し|良質土||m3|1200|1,1,2,1,0",
+                      "7|・・・・床掘|||m3|30|1,1,2,2,0"}, Lines("wk_kj_uchiwake_d"))
+        Assert.Equal("6", Query("SELECT kousyu_nbr FROM wk_kj_uchiwake_d WHERE nbr = 4").Rows(0)(0).ToString)
+        Assert.Equal({"1|・・・・運搬|ダンプ||台|5|0,0,0,1,0",
+                      "2|・・・・安全費|交通誘導||人日|20|0,0,0,2,0"}, Lines("wk_kj_uchiwake_k"))
+    End Sub
+
     ''' <summary>One text a row of a detail table: number, name, spec, note, unit, quantity, block numbers.</summary>
     Friend Function Lines(table As String) As String()
         Dim result As New List(Of String)

@@ -303,7 +303,7 @@ Namespace Utility
                     ' reads 積算参考資料. Otherwise the previous sheet's positions are reused (all 0 on
                     ' the first sheet), and data starts on row 3.
                     If detailRowIdx = IdxLV(IdxMin) Then
-                        IdxLV(IdxMax) = Me._npo.LastRowNum
+                        IdxLV(IdxMax) = Me._npo.LastRowNum + 1    ' Mended: LastRowNum is 0-based, so the last row was never read.
                         If Me._npo.GetCellString(3, 3, True, True).Equals("積算参考資料") Then
                             '工事内訳書の場合
                             columnIndex = New DetailColumnIndex(detailSheetIdx)
