@@ -93,7 +93,7 @@ Public Class MinistryEngniaringWorksTests
 
         Dim d = Query("SELECT nbr, meisyo, kikaku, tani_name, suryo1, block_nbr1, block_nbr2, kousyu_nbr, keihi_kbn, bikou2 FROM wk_kj_uchiwake_d ORDER BY nbr")
         Assert.Equal({"1|道路改良||式|1|1|0|1|10000000|", "2|道路土工||式|1|1|1|2|10000000|", "3|掘削工|土砂|ｍ３|1200|1|1|6|10000000|施工00001号"},
-                     d.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) Plain(v)))).ToArray)
+                     Rows(d))
         Dim k = Query("SELECT nbr, meisyo, kikaku, tani_name, suryo1, keihi_kbn FROM wk_kj_uchiwake_k ORDER BY nbr")
         Assert.Equal({"1|運搬費||式|1|10110000", "2|重機運搬|バックホウ|回|2|10110000"}, Rows(k))
 
