@@ -29,8 +29,8 @@ Public Class PrefectureLandImprovementTests
     ''' 本工事費内訳 (工事費明細書): headings on row 4, each item on two lines (name; spec, quantity,
     ''' unit, price, amount, note). The direct section ends at 運搬費, where common temporary begins.
     ''' </summary>
-    Private Shared Function Detail() As Sheet
-        Return New Sheet("本工事費内訳").Row(2, 1, "工事費明細書") _
+    Private Shared Function Detail(Optional titleRow As Integer = 2) As Sheet
+        Return New Sheet("本工事費内訳").Row(titleRow, 1, "工事費明細書") _
             .Row(4, 1, "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
             .Row(5, 1, "直接工事費") _
             .Row(6, 1, "・整地工") _
@@ -112,6 +112,110 @@ Public Class PrefectureLandImprovementTests
                      Rows("SELECT tanka_code, meisyo, kikaku1, tani_name, CAST(tanka AS DOUBLE) FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
         ' This reader fills no unit-price condition (単価特定) list.
         Assert.Empty(Rows("SELECT * FROM wk_kj_tanka_tokutei"))
+    End Sub
+
+    ''' <summary>
+    ''' The construction layouts by title: 施工単価表 (a Ｓ単 header read from its own row down, details
+    ''' with a ratio line) and the block table 特別単価表 (a Ｔ単 header over three rows, a (〃) line passed
+    ''' over, a ratio stored as ％); then the 見積単価等 list with an empty price and a blank name row.
+    ''' </summary>
+    <Fact>
+    Public Sub ConstructionLayoutsAndPriceListCells()
+        AddMasters()
+        Dim package = New Sheet("施工単価表").Row(2, 1, "施工単価表") _
+            .Row(6, 1, "コード", "名称", "数量", "単位", "単価", "金額", "備考") _
+            .Row(7, 2, "＊＊＊Ｓ単－１号＊＊＊") _
+            .Row(9, 2, "Ｓ単－１号", Nothing, "m2", Nothing, "50", "備考A") _
+            .Row(10, 2, "舗装工").Row(11, 2, "t=5cm").Row(12, 2, "車道部").Row(13, 2, "名称") _
+            .Row(14, 2, "アスファルト合材").Row(15, 2, "密粒度13", "12.5", "t") _
+            .Row(16, 2, "諸雑費").Row(17, 2, Nothing, "0.05")
+        Dim special = New Sheet("特別単価表").Row(2, 1, "特別単価表") _
+            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
+            .Row(7, 2, "＊＊＊Ｔ単－２号＊＊＊") _
+            .Row(8, 2, "Ｔ単－２号", Nothing, Nothing, Nothing, Nothing, "備考T") _
+            .Row(9, 2, "区画線工", Nothing, "箇所", Nothing, "3") _
+            .Row(10, 2, "白線 15cm") _
+            .Row(11, 2, "溶融式区画線").Row(12, 2, "15cm", "40", "m") _
+            .Row(13, 2, "同上").Row(14, 3, "(〃)") _
+            .Row(15, 2, "区画線諸雑費").Row(16, 2, Nothing, "0.03")
+        Dim prices = New Sheet("見積単価等").Row(2, 1, "見積単価等") _
+            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
+            .Row(7, 2, "鉄筋").Row(8, 2, "SD345", Nothing, "t") _
+            .Row(10, 2, "型枠").Row(11, 2, "合板", Nothing, "m2", "3200")
+        Dim result = Import(Cover(), New Sheet("積算書鏡２"), SecondCover(), Detail(), package, special, prices)
+        Assert.True(result.ExitCode = 1, result.Log)
+
+        Assert.Equal({"Ｓ単１号|舗装工|t=5cm|車道部|m2|50|備考A", "Ｔ単２号|区画線工|白線 15cm||箇所|3|備考T"},
+                     Rows("SELECT uchiwake_nbr, meisyo, kikaku, tekiyo, tani_name, suryo, biko FROM wk_kj_sekouchiwake"))
+        Assert.Equal({"Ｓ単１号|1|アスファルト合材|密粒度13|t|12.5|", "Ｓ単１号|2|諸雑費||％|5|",
+                      "Ｔ単２号|1|溶融式区画線|15cm|m|40|Ｓ単(1)号", "Ｔ単２号|2|区画線諸雑費||％|3|Ｓ単(2)号"},
+                     Rows("SELECT uchiwake_nbr, meisai_gyo_nbr, meisyo, kikaku, tani_name, CAST(suryo AS DOUBLE), bikou2 FROM wk_kj_sekouchiwake_d"))
+        Assert.Equal({"F0001|鉄筋|SD345|t|0", "F0002|型枠|合板|m2|3200"},
+                     Rows("SELECT tanka_code, meisyo, kikaku1, tani_name, CAST(tanka AS DOUBLE) FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
+    End Sub
+
+    ''' <summary>
+    ''' The cover layouts: a 項目名 heading in column 4 puts keys in column 2 and values in column 4, on the
+    ''' first cover and two sheets on, with the era-first-year date and the partial-text rates; with no
+    ''' heading at all the name comes from row 4, column 3 of sheet 1 and the month from the clock.
+    ''' </summary>
+    <Fact>
+    Public Sub CoverLayouts()
+        AddMasters()
+        Execute("INSERT INTO ma_unit_cost_effective_date (anno_domini_date, ad_publications_date, years) VALUES ('2019-10-01', '2019-09-15', 2019)")
+        Dim first = New Sheet("項目名").Row(1, 1, "県耕地課").Row(3, 4, "項目名") _
+            .Row(6, 2, "工事名", Nothing, "用水路改修工事") _
+            .Row(7, 2, "施工場所", Nothing, "西町地内") _
+            .Row(8, 2, "地域区分", Nothing, "【05】西地区") _
+            .Row(9, 2, "単価期適用年月", Nothing, "令和元年10月")
+        Dim second = New Sheet("項目名２").Row(3, 4, "項目名") _
+            .Row(6, 2, "契約保証費", Nothing, "計上する") _
+            .Row(7, 2, "前払金支出割合", Nothing, "前払金 35%以下") _
+            .Row(8, 2, "施工地域区分", Nothing, "市街地1") _
+            .Row(9, 2, "週休２日補正", Nothing, "4週6休(試行)") _
+            .Row(10, 2, "現場環境改善費の計上", Nothing, "しない")
+        Dim result = Import(first, New Sheet("空"), second, Detail(3))
+        Assert.True(result.ExitCode = 1, result.Log)
+        Assert.Equal({"用水路改修工事|西町地内|【05】西地区|2019/10/01 0:00:00|2019|1|30|006|0|4|4"},
+                     Rows("SELECT kouji_name, kouji_basyo, tiku_name, tan_tek_ymd, productivity_years, hosyou, maebarai, tiku_hosei, image_up, shukyu_flag, shukyu_flag2 FROM wk_kj_kouji_h"))
+
+        AddMasters()
+        result = Import(New Sheet("表紙なし").Row(1, 1, "県耕地課").Row(4, 3, "表紙なし工事"), Detail())
+        Assert.True(result.ExitCode = 1, result.Log)
+        Assert.Equal({"表紙なし工事|" & Date.Now.ToString("yyyy/MM/01")}, Rows("SELECT kouji_name, tan_tek_ymd FROM wk_kj_kouji_h"))
+        Assert.Equal(4, Rows("SELECT * FROM wk_kj_uchiwake_d").Length)
+    End Sub
+
+    ''' <summary>
+    ''' The 工事費明細書 rules: headings found anew on each sheet (row 3 with the name over two columns, then
+    ''' row 5); a leading token or six digits taken off the name, the latter as a level 5 line; a quantity
+    ''' with "/" or a row without quantity and unit dropped; a Ｓ単 note taking the code from column 2, S02123
+    ''' giving the disposal-fee division; the common temporary section from 準備費 on.
+    ''' </summary>
+    <Fact>
+    Public Sub DetailSheetRules()
+        AddMasters()
+        Dim wide = New Sheet("明細１").Row(2, 1, "工事費明細書") _
+            .Row(3, 1, "名称（規格）", Nothing, "数量", "単位", "単価", "金額", "備考") _
+            .Row(4, 1, "直接工事費") _
+            .Row(5, 1, "A1 舗装工", "（車道）").Row(6, 3, "1", "式") _
+            .Row(7, 1, "010203路盤工").Row(8, 1, "粒調砕石 t=15", Nothing, "150", "m2", Nothing, Nothing, "下層") _
+            .Row(9, 1, "・・区画線").Row(10, 1, "白線", Nothing, "1/2", "m") _
+            .Row(11, 1, "山田 太郎").Row(12, 1, "")
+        Dim narrow = New Sheet("明細２").Row(2, 1, "工事費明細書") _
+            .Row(5, 1, "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
+            .Row(6, 1, "・・縁石工", "S02123　処分").Row(7, 1, "歩車道境界", "25", "m", Nothing, Nothing, "Ｓ単－３号") _
+            .Row(8, 1, "準備費") _
+            .Row(9, 1, "010101現場環境改善").Row(10, 1, Nothing, "1", "式")
+        Dim result = Import(Cover(), New Sheet("積算書鏡２"), SecondCover(), wide, narrow)
+        Assert.True(result.ExitCode = 1, result.Log)
+        Assert.Equal({"直接工事費||式|1|10000000|0|1|",
+                      "舗装工（車道）||式|1|10000000|0|1|",
+                      "路盤工|粒調砕石 t=15|m2|150|10000000|1|6|下層",
+                      "・・縁石工|歩車道境界|m|25|20000000|0|3|S02123"},
+                     Rows("SELECT meisyo, kikaku, tani_name, CAST(suryo1 AS DOUBLE), keihi_kbn, CAST(keijyo_ritsu AS DOUBLE), kousyu_nbr, IF(bikou1 = '', bikou2, bikou1) FROM wk_kj_uchiwake_d ORDER BY nbr"))
+        Assert.Equal({"1|準備費|式|1|10110000|0", "2|現場環境改善|式|1|10000000|1"},
+                     Rows("SELECT nbr, meisyo, tani_name, CAST(suryo1 AS DOUBLE), keihi_kbn, CAST(keijyo_ritsu AS DOUBLE) FROM wk_kj_uchiwake_k ORDER BY nbr"))
     End Sub
 
 End Class

@@ -607,9 +607,9 @@ Public Class PrefectureLandImprovementReader
                 Exit Sub
             End If
 
-            ' The heading cell must hold at least four characters. A shorter value makes Substring
-            ' raise and the Catch ends the method; the same applies to the second heading below.
-            If (Value.Substring(0, 4).Equals("積算書鏡") OrElse Value.Substring(0, 3).Equals("項目名")) Then
+            ' Mended: the range-tolerant Substring, as in GetConstrunctionNameAndPlace, so that a heading
+            ' of three characters (項目名) or an empty cell no longer raises; the same for the second heading.
+            If (CommonFunctions.Substring(Value, 0, 4).Equals("積算書鏡") OrElse CommonFunctions.Substring(Value, 0, 3).Equals("項目名")) Then
 
                 For rIdx As Integer = 6 To 30 Step +1
                     Dim key As String = Me._npo.GetCellString(rIdx, startCol, False, True)
@@ -680,7 +680,7 @@ Public Class PrefectureLandImprovementReader
             End If
 
             Value = Me._npo.GetCellString(strarRow, startCol + 2, False, True)
-            If (Value.Substring(0, 4).Equals("工事別鏡") OrElse Value.Substring(0, 3).Equals("項目名")) Then
+            If (CommonFunctions.Substring(Value, 0, 4).Equals("工事別鏡") OrElse CommonFunctions.Substring(Value, 0, 3).Equals("項目名")) Then
                 For rIdx As Integer = 6 To 30 Step +1
                     Dim key As String = Me._npo.GetCellString(rIdx, startCol, False, True)
                     Select Case key
