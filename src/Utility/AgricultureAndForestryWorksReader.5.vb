@@ -366,6 +366,10 @@ Namespace Utility
 
                 End Select
 
+                ' The indent counts below reuse wStr for one character at a time, so the name is
+                ' kept here for the record.
+                Dim meisyoStr As String = wStr
+
                 '工事内訳費で個別行または本工事費が存在の場合
                 '建設費直接計上品所属が読込まれる為
                 If (wStr.Equals("本工事費") AndAlso _AiraFlg = 0) OrElse _
@@ -713,7 +717,7 @@ Namespace Utility
                     Hs.BlockNumber5 = Unp(4)
                     Hs.KousyuNumber = GetKindOfConstructionNumber(Unp, Kn)
                     ' The name is cut to 100 characters.
-                    Hs.Meisyo = Tortalix.Standard.CommonFunctions.Substring(wStr, 0, 100)
+                    Hs.Meisyo = Tortalix.Standard.CommonFunctions.Substring(meisyoStr, 0, 100)
 
                     ' Without a Kk value, Ts is the spec. With one, Kk is the spec and Ts moves to
                     ' Tekiyo1.

@@ -1,0 +1,91 @@
+Imports System.Reflection
+Imports Robin.PDFImporter.Utility
+
+''' <summary>
+''' Agriculture, forestry and city works (agency codes 1, 6 and 7): PdfImportBatch detects the
+''' workbook and AgricultureAndForestryWorksReader reads it into the wk_kj_* work tables.
+''' </summary>
+Public Class AgricultureAndForestryWorksTests
+
+    ''' <summary>
+    ''' The workbook the reader expects: a cover sheet with name and place (閲覧設計書), the design
+    ''' sheet whose labels in columns 9 and 10 give the basic information (工事設計書), the
+    ''' 本工事費内訳書 sheet, a 明細書 sheet linked from it by 明1, a 施工単価表 and a
+    ''' ローカルマスタ一覧表. dateText decides the code (付公共 gives 6) and kousyu the water check
+    ''' (構造物工 gives 7).
+    ''' </summary>
+    Private Shared Function Workbook(dateText As String, kousyu As String) As String
+        Dim cover = New Sheet("表紙").Row(2, 4, "閲覧設計書").Row(3, 1, "工事名", "林道開設工事").Row(4, 1, "工事箇所", "霧島市牧園町")
+        Dim design = New Sheet("設計書").Row(2, 2, "工事設計書").
+            Row(4, 9, "工種区分", kousyu).Row(5, 9, "基礎単価適用年月日", dateText).Row(6, 9, "単価地区", "東地区").
+            Row(7, 9, "施工地域による補正", "市街地(1)").Row(8, 9, "現場環境改善費", "計上しない").Row(9, 9, "契約保証に掛る補正", "契約保証する場合").Row(10, 1, "- 0 -")
+        Dim summary = New Sheet("内訳").Row(2, 1, "本工事費内訳書").
+            Row(3, 1, "費目・工種・種別・細目", "数量", "単位", "単価", "明細単価番号", "摘要").
+            Row(4, 1, "本工事費").Row(5, 2, "1", "式").
+            Row(6, 1, "  道路改良").Row(7, 2, "1", "式").
+            Row(8, 1, "    掘削工").Row(9, 2, "1", "式", Nothing, "明1").
+            Row(10, 1, "    法面工").Row(11, 1, "土羽", "50", "m2", Nothing, "S0001").
+            Row(12, 1, "直接工事費計").Row(13, 1, "共通仮設費（積上げ）").
+            Row(14, 1, "運搬費").Row(15, 2, "1", "式").
+            Row(16, 1, "  ダンプ運搬").Row(17, 1, "10t車", "20", "台", Nothing, "S0002").
+            Row(18, 1, "共通仮設費計").Row(19, 1, "純工事費").Row(20, 1, "工事価格").Row(21, 1, "-").Row(22, 1, "- 1 -")
+        Dim detail = New Sheet("明細").Row(2, 1, "第1明細書").
+            Row(4, 2, "名称・規格", "数量", "単位", "単価", "金額", "明細単価番号", "摘要").
+            Row(5, 2, "バックホウ掘削").Row(5, 7, "S0101").Row(6, 2, "山積0.8m3", "120", "m3", "850").
+            Row(7, 2, "ダンプトラック運搬").Row(7, 7, "S0102").Row(8, 2, "10t積", "120", "m3", "640").
+            Row(9, 2, "計").Row(10, 1, "-").Row(11, 1, "- 2 -")
+        Dim breakdown = New Sheet("単価表").Row(2, 2, "【第1号施工単価表】").Row(3, 2, "掘削工 100 m3 当り").Row(4, 2, "土砂 普通").
+            Row(5, 2, "名称・規格", "数量", "単位", "単価", "金額", "明細単価番号", "摘要").
+            Row(6, 2, "バックホウ運転").Row(7, 2, "山積0.8m3", "2.5", "日", "45000", Nothing, "単1").
+            Row(8, 2, "普通作業員").Row(9, 2, "世話役含む", "1", "人", "21000").
+            Row(10, 2, "計").Row(11, 1, "-").Row(12, 1, "- 3 -")
+        Dim unitList = New Sheet("単価一覧").Row(2, 1, "ローカルマスタ一覧表").
+            Row(3, 1, "名称・規格", "数量", "単位", "単価", "金額", "明細単価番号", "摘要").
+            Row(4, 1, "生コンクリート").Row(5, 1, "18-8-40").Row(5, 6, "L0001", "高炉").Row(6, 1, "BB", Nothing, "m3", "15000").
+            Row(7, 1, "異形棒鋼").Row(8, 1, "D13").Row(8, 6, "L0002").Row(9, 1, "SD345", Nothing, "t", "98000").Row(10, 1, "- 4 -")
+        Return MakeWorkbook(Path.Combine(NewFolder(), "norin.xls"), cover, design, summary, detail, breakdown, unitList)
+    End Function
+
+    ''' <summary>The master rows the job needs: detection gives 1, then the cover sheets refine it.</summary>
+    Private Shared Sub AddMasters(kind As Integer, kousyu As String)
+        ClearTables()
+        AddDecisionRow(1, 2, 4, "閲覧設計書", 1)
+        Execute("INSERT INTO ma_division VALUES (2, @p0, @p0, '110', @p1, '2000-01-01', '9999-03-31')", kind, kousyu)
+        Execute("INSERT INTO ma_unit_cost_effective_date (anno_domini_date, ad_publications_date, years) VALUES ('2022-10-01', '2022-10-01', 2022), ('2023-04-01', '2023-04-15', 2023), ('2023-10-01', '2023-10-01', 2023)")
+        Execute("INSERT INTO ma_area VALUES ('46', '00007', '東地区', '2000-01-01', '9999-03-31')")
+    End Sub
+
+    ''' <summary>Rows of a table as text, one line a row, columns joined with "|".</summary>
+    Private Shared Function Rows(sql As String) As String()
+        Return Query(sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Decimal, CDec(v).ToString("0.##"), v.ToString)))).ToArray
+    End Function
+
+    <Fact>
+    Public Sub ImportsTheWorkbookForEachCodeThroughTheExe()
+        For Each c In {Tuple.Create("1", "2", "12", "令和5年4月1日付一般", "道路改良"),
+                       Tuple.Create("6", "1", "11", "令和5年4月1日付公共", "道路改良"),
+                       Tuple.Create("7", "4", "11", "令和5年4月1日付公共", "構造物工")}
+            AddMasters(CInt(c.Item2), c.Item5)
+            Dim result = RunProgram("user01", c.Item2, c.Item3, Workbook(c.Item4, c.Item5))
+            Assert.True(result.ExitCode = 1, "code " & c.Item1 & ": " & result.Log)
+            Assert.Contains("処理結果：正常終了", result.Log)
+            ' Cover sheets: name and place from detection; date, area, rates and work type from the design sheet.
+            Assert.Equal({c.Item2 & "|00001|林道開設工事|霧島市牧園町|" & If(c.Item1 = "1", "12", "11") & "|110|東地区|00007|2023/04/01 0:00:00|2023/04/15 0:00:00|2022|003|0|40|1"},
+                         Rows("SELECT work_kbn, kouji_nbr, kouji_name, kouji_basyo, hatyu, kousyu, tiku_name, tiku_code, tan_tek_ymd, tan_tek_ymd2, productivity_years, tiku_hosei, image_up, maebarai, hosyou FROM wk_kj_kouji_h"))
+            ' 本工事費内訳書, with the 明細書 rows read through the 明1 link and numbered on.
+            Assert.Equal({"1|1|0|0|0|本工事費||1|式|", "2|1|1|0|0|道路改良||1|式|", "3|1|1|1|0|掘削工||1|式|明1",
+                          "4|1|1|1|1|バックホウ掘削|山積0.8m3|120|m3|S0101", "5|1|1|1|2|ダンプトラック運搬|10t積|120|m3|S0102",
+                          "6|1|1|1|3|法面工|土羽|50|m2|S0001"},
+                         Rows("SELECT nbr, block_nbr1, block_nbr2, block_nbr3, meisai_nbr, meisyo, kikaku, suryo1, tani_name, bikou1 FROM wk_kj_uchiwake_d ORDER BY nbr"))
+            Assert.Equal({"1|1|0|運搬費||1|式|", "2|1|1|ダンプ運搬|10t車|20|台|S0002"},
+                         Rows("SELECT nbr, block_nbr1, meisai_nbr, meisyo, kikaku, suryo1, tani_name, bikou2 FROM wk_kj_uchiwake_k ORDER BY nbr"))
+            Assert.Equal({"第1号施工単価表|掘削工|土砂 普通|100|m3"},
+                         Rows("SELECT uchiwake_nbr, meisyo, kikaku, suryo, TRIM(tani_name) FROM wk_kj_sekouchiwake"))
+            Assert.Equal({"第1号施工単価表|1|バックホウ運転|山積0.8m3|2.5|日|45000|第1単価表", "第1号施工単価表|2|普通作業員|世話役含む|1|人|21000|"},
+                         Rows("SELECT uchiwake_nbr, meisai_gyo_nbr, meisyo, kikaku, suryo, tani_name, tanka, bikou2 FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
+            Assert.Equal({"L0001|UF00001|L0001|生コンクリート|18-8-40|高炉|m3|15000", "L0002|UF00001|L0002|異形棒鋼|D13||t|98000"},
+                         Rows("SELECT tanka_code, common_code, meisyo, kikaku1, kikaku2, tani_name, tanka FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
+        Next
+    End Sub
+
+End Class
