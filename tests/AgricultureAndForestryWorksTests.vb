@@ -88,4 +88,113 @@ Public Class AgricultureAndForestryWorksTests
         Next
     End Sub
 
+    ' ---- The reader's own rules, read in this process (the reader is Public, its members Friend) ----
+
+    ''' <summary>Runs AgricultureAndForestryWorksReader.Read on a workbook, as PdfImportBatch does.</summary>
+    Private Shared Function ReadBook(name As String, ParamArray sheets() As Sheet) As Object
+        Dim file As String = MakeWorkbook(Path.Combine(NewFolder(), "book.xls"), sheets)
+        Dim reader As Object = Activator.CreateInstance(GetType(AgricultureAndForestryWorksReader), BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Object() {"2", file, 1, name, If(name = "", "", "場所")}, Nothing)
+        reader.GetType.GetMethod("Read", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(reader, Nothing)
+        Return reader
+    End Function
+
+    ''' <summary>Friend members of an object, joined as text with "|".</summary>
+    Private Shared Function Fields(item As Object, ParamArray names() As String) As String
+        Return String.Join("|", names.Select(Function(n) Convert.ToString(item.GetType.GetProperty(n, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(item))))
+    End Function
+
+    ''' <summary>One of the reader's lists, each item as Fields.</summary>
+    Private Shared Function List(reader As Object, name As String, ParamArray names() As String) As String()
+        Dim items = CType(reader.GetType.GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(reader), IEnumerable)
+        Return items.Cast(Of Object).Select(Function(o) Fields(o, names)).ToArray
+    End Function
+
+    ''' <summary>A 本工事費内訳書 sheet with two direct items and the end row.</summary>
+    Private Shared Function Summary(Optional title As String = "本工事費内訳書") As Sheet
+        Return New Sheet("内訳").Row(2, 1, title).Row(3, 1, "費目・工種・種別・細目", "数量", "単位", "単価", "明細単価番号", "摘要").
+            Row(4, 1, "本工事費").Row(5, 2, "1", "式").Row(6, 1, "  現場環境改善費").Row(7, 1, "看板", "2", "基", Nothing, "S0009").
+            Row(8, 1, "工事価格").Row(9, 1, "-").Row(10, 1, "- 1 -")
+    End Function
+
+    <Fact>
+    Public Sub EachCoverLayoutFillsTheHeaderFromItsOwnLabels()
+        AddMasters(2, "道路改良")
+        Execute("INSERT INTO ma_unit_cost_effective_date (anno_domini_date, ad_publications_date, years) VALUES ('2019-05-01', '2019-05-01', 2019)")
+        Dim cover = New Sheet("表紙").Row(2, 4, "表紙")
+        Dim cases = {
+            Tuple.Create("設計書データ一覧表: digits narrowed and padded, spaces and width dropped, first digit of the advance rate, 4週8休",
+                New Sheet("一覧").Row(2, 2, "設計書データ一覧表").Row(3, 1, "工種区分", "道路 改良").Row(4, 1, "基礎単価適用年度", "令和５年４月１日").
+                    Row(5, 1, "単価地区", "西地区").Row(6, 1, "施工地域及び工事場所", "山間僻地及び離島").Row(7, 1, "前払い金支出割合", "１５％以下").
+                    Row(8, 1, "週休2日補正", "4週8休補正").Row(9, 1, "-"),
+                "2023/04/01 0:00:00|2022|西地区||110|010|20|0|3|1"),
+            Tuple.Create("工事設計書 + 設計書総括情報: 付 and what follows dropped, 元年, code and name split, 金銭的保証",
+                New Sheet("設計書").Row(2, 2, "工事設計書").Row(3, 2, "設計書総括情報").Row(8, 1, "単価適用年月日", "令和元年5月1日付").
+                    Row(9, 1, "単価適用地区", "東地区").Row(10, 1, "前払率（％）", "2").Row(11, 1, "工種", "道路", "改良").
+                    Row(12, 1, "施工地域補正区分", "市街地(2)").Row(13, 1, "現場環境改善費", "対象以外").Row(14, 1, "契約保証", "金銭的保証を要す").Row(15, 1, "-"),
+                "2019/05/01 0:00:00|2018|東地区||110|006|30|1|0|1"),
+            Tuple.Create("工事年度: values as far right of each label as the year's value is, 備考 anchors three rows",
+                New Sheet("年度").Row(2, 2, "工事年度", Nothing, "令和5年度").Row(3, 1, "工種", Nothing, "道路改良").Row(4, 1, "単価適用年月日", Nothing, "令和5年10月2日").
+                    Row(5, 1, "単価地区", Nothing, "南地区").Row(6, 1, Nothing, Nothing, "施工地域：市街地(1)").Row(7, 1, "備考").
+                    Row(8, 1, Nothing, Nothing, "契約保証に係る補正を行わない").Row(9, 1, "-"),
+                "2023/10/01 0:00:00|2023|南地区||110|003|40|9|0|")}
+        For Each c In cases
+            Dim reader = ReadBook("工事", cover, c.Item2, Summary())
+            Dim h As Object = CType(reader.GetType.GetProperty("ConstructionHeaderData", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(reader), IList)(0)
+            Dim got As String = Fields(h, "TanTekYmd", "ProductivityYears", "TikuName", "TikuCode", "Kousyu", "TikuHosei", "Maebarai", "Hosyou", "ShukyuFlag", "ImageUp")
+            Assert.True(c.Item3 = got, c.Item1 & ": " & got)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub DirectRowsFollowTheHeaderColumnsOfEitherLayout()
+        AddMasters(2, "道路改良")
+        Dim cover = New Sheet("表紙").Row(2, 4, "表紙")
+        Dim design = New Sheet("設計書").Row(2, 2, "工事設計書").Row(5, 9, "基礎単価適用年月日", "令和5年4月1日").Row(6, 9, "契約保証に掛る補正", "しない").Row(7, 1, "-")
+        ' The other header names, with the name split over two columns left of 数: a lone ※ row
+        ' is passed over with the row after it, a quantity loses leading non-digits, and a unit
+        ' on the name row makes a one-row item.
+        Dim other = New Sheet("内訳").Row(2, 1, "本工事費内訳書").Row(3, 1, "費目 ・ 工種 ・ 施工名称など", Nothing, "数", "量単位", "単価", "額明細単価番号", "号摘").
+            Row(4, 1, "本工事費").Row(5, 3, "1", "式").Row(6, 1, "※").Row(7, 1, "読まれない行").
+            Row(8, 1, "  掘削", "工").Row(9, 1, "土砂", Nothing, "*3.5", "m3", Nothing, "S0001").
+            Row(10, 1, "  床掘り", Nothing, "12", "m3", Nothing, "S0002").Row(11, 1, "工事価格").Row(12, 1, "-").Row(13, 1, "- 1 -")
+        Dim reader = ReadBook("工事", cover, design, other)
+        Assert.Equal({"1|本工事費||1|式", "2|掘削工|土砂|3.5|m3", "3|床掘り||12|m3"},
+                     List(reader, "ConstrunctionDetailDirectData", "Number", "Meisyo", "Kikaku", "Suryo1", "TaniName"))
+        ' 積算条件表 switches to the layout whose names end in a five-character code (a trailing
+        ' comma dropped; other letters stay in the name) and whose 備考 column holds the remark.
+        Dim conditions = New Sheet("条件").Row(2, 2, "積算条件表").Row(4, 1, "単価適用年月日", Nothing, "：令和5年4月1日").Row(5, 1, "単価", Nothing, "北地区").Row(6, 1, "-")
+        Dim aira = New Sheet("内訳").Row(2, 1, "本工事費内訳書").Row(3, 1, "費目・工種・施工名称など", "数量", "単位", "単価", "備考").
+            Row(4, 1, "道路改良工事").Row(5, 2, "1", "式").Row(6, 1, "掘削工S0012，").Row(7, 1, "土砂", "40", "m3").
+            Row(8, 1, "工事価格").Row(9, 1, "-").Row(10, 1, "- 1 -")
+        reader = ReadBook("工事", cover, conditions, aira)
+        Assert.Equal({"1|0|道路改良工事|1|式|", "2|1|掘削工|40|m3|S0012"},
+                     List(reader, "ConstrunctionDetailDirectData", "Number", "MeisaiNumber", "Meisyo", "Suryo1", "TaniName", "Bikou1"))
+        Assert.Equal("2023/04/01 0:00:00|北地区", List(reader, "ConstructionHeaderData", "TanTekYmd", "TikuName")(0))
+    End Sub
+
+    <Fact>
+    Public Sub SheetsAreFoundByTheirTitles()
+        AddMasters(2, "道路改良")
+        ' Without a name from detection it is read from the sheet two before the summary (本工事内訳書
+        ' is the other summary title; the scan ends at the name, so the place comes first); a ローカルマスタ一覧表 title may sit in column 3 and the list
+        ' goes on while the next sheet has it at the same place. A price that is no number leaves
+        ' the record at 0.
+        Dim title = New Sheet("表紙").Row(3, 1, "施工位置", "霧島市").Row(4, 1, "工事名", "林道", "工事").Row(5, 1, "-")
+        Dim list1 = New Sheet("一覧1").Row(2, 3, "ローカルマスタ一覧表").Row(3, 1, "名称・規格", "単位", "単価", "明細単価番号", "摘要").
+            Row(4, 1, "砕石").Row(5, 1, "RC-40", Nothing, Nothing, "L0001").Row(6, 1, Nothing, "m3", "3500").Row(7, 1, "-")
+        Dim list2 = New Sheet("一覧2").Row(2, 3, "ローカルマスタ一覧表").Row(3, 1, "名称・規格", "単位", "単価", "明細単価番号", "摘要").
+            Row(4, 1, "鉄板").Row(5, 1, "22mm", Nothing, Nothing, "L0002").Row(6, 1, Nothing, "枚", "見積").Row(7, 1, "-")
+        Dim list3 = New Sheet("一覧3").Row(2, 1, "ローカルマスタ一覧表").Row(3, 1, "名称・規格", "単位", "単価", "明細単価番号", "摘要").
+            Row(4, 1, "読まれない").Row(5, 1, "X", Nothing, Nothing, "L0003").Row(6, 1, Nothing, "t", "1").Row(7, 1, "-")
+        Dim reader = ReadBook("", title, Summary("本工事内訳書"), list1, list2, list3)
+        Assert.Equal({"00001|林道工事|霧島市"}, List(reader, "ConstructionHeaderData", "KoujiNumber", "KoujiName", "KoujiBasyo"))
+        Assert.Equal(2, List(reader, "ConstrunctionDetailDirectData", "Meisyo").Length)
+        Assert.Equal({"L0001|砕石|RC-40|m3|3500", "L0002|鉄板|22mm|枚|0"}, List(reader, "UnitPriceListData", "TankaCode", "Meisyo", "Kikaku1", "TaniName", "Tanka"))
+        Assert.Empty(List(reader, "ConstructinBreakdownHeadData", "Meisyo"))
+        ' Without a summary sheet only the numbered header is left.
+        reader = ReadBook("", title, list1)
+        Assert.Equal({"00001|"}, List(reader, "ConstructionHeaderData", "KoujiNumber", "KoujiName"))
+        Assert.Empty(List(reader, "ConstrunctionDetailDirectData", "Meisyo"))
+    End Sub
+
 End Class
