@@ -202,7 +202,7 @@ CREATE TABLE wk_kj_sekouchiwake (
     shijyotanka_kouseihi   DOUBLE         NULL,
     hyojyun_tanka          DECIMAL(19,4)  NULL,
     biko                   VARCHAR(255)   NULL,
-    marume_code            INT            NULL,
+    marume_code            VARCHAR(10)    NULL,
     insert_id              VARCHAR(50)    NULL,
     update_id              VARCHAR(50)    NULL
 ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4 COLLATE=utf8mb4_general_ci;

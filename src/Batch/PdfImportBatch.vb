@@ -1617,14 +1617,15 @@ Namespace Batch
                 'Patternをもとに実行処理の判定
 
                 Select Case Partten
-                    ' Pattern 1 appends the same four cells to both the name and the place.
+                    ' Pattern 1 appends the four cells of the anchor row to the name and those of
+                    ' the row below to the place (mended: the place was read from the name row).
                     Case 1
 
                         '終点まで
 
                         For intTempCol As Integer = _KoujiCol + 1 To _KoujiCol + 4
                             _KoujiName &= npo.GetCellString(_KoujiRow, intTempCol, False, True)
-                            _KoujiPlace &= npo.GetCellString(_KoujiRow, intTempCol, False, True)
+                            _KoujiPlace &= npo.GetCellString(_KoujiRow + 1, intTempCol, False, True)
                         Next
 
                     Case 2
