@@ -259,7 +259,7 @@ Namespace Batch
                 logMessage = "[ＰＤＦ・Ｅｘｃｅｌ取込情報]" & vbCrLf
                 logMessage &= "取込ファイルアドレス:{0}" & vbCrLf
                 logMessage &= "基本設計情報：{1}件, 本工事費内訳表(直接工事)：{2}件, 本工事費内訳表(共通仮設)：{3}件, 本工事費内訳表(直接工事単価)：{4}件, 本工事費内訳表(共通仮設単価)：{5}件 " & vbCrLf
-                logMessage &= "処理結果：{6}終了"
+                logMessage &= "処理結果：{8}終了"    ' Mended: {6} showed the unit-price condition count, not the result text.
 
                 'PDFデータのインポート
                 Using DataOperator As New Robin.PDFImporter.DataOperators.PdfImportDataOperator("local")

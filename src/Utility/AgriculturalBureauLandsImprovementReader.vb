@@ -411,7 +411,8 @@ Namespace Utility
         End Function
 
         ''' <summary>
-        ''' Returns True only on 共通仮設費（率計上）. Rows with an empty name are skipped. number is
+        ''' Returns True on 共通仮設費（率計上） and on the headings that start the temporary
+        ''' section. Rows with an empty name are skipped. number is
         ''' incremented once per stored row, or twice when the note adds the extra row.
         ''' </summary>
         Private Function GetDetailDirectData(ByRef number As Integer, ByRef sheet As Integer, ByRef row As Integer, ByVal columnIndex As DetailColumnIndex) As Boolean
@@ -475,12 +476,12 @@ Namespace Utility
                             len = 0
                             If Substring(construction, 0, 5).Equals("直接工事費") Then
                             Else
-                                ' Setting the field here, instead of returning True, makes
-                                ' GetDetailDirect pass this same row to GetDetailTemporaryData in
-                                ' the same pass. detailNumber is not reset on this path, so
-                                ' temporary numbering continues from the direct count. The heading
-                                ' row itself is stored in neither list.
-                                _temporaryFlg = True
+                                ' Returning True makes GetDetailDirect switch to temporary mode,
+                                ' restart detailNumber and pass this same row to
+                                ' GetDetailTemporaryData, which skips it. The heading row itself is
+                                ' stored in neither list. (Mended: this set _temporaryFlg and left
+                                ' result False, so the numbering was not restarted.)
+                                result = True
                                 Exit Try
                             End If
                         Else
@@ -851,6 +852,7 @@ Namespace Utility
             Dim limitDepth As Integer = 2
             Dim entity As New Entities.PdfImportEntity
             entity.EstimateDivision = Me._estimateDivision
+            entity.TypeNumber = Me._estimateDivision    ' Mended: was never set, so type_number = '' matched no row.
             ' Names starting with 開削工事 are looked up as 開削.
             If Substring(value, 0, 4).Equals("開削工事") Then
                 value = "開削"
