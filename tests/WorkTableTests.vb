@@ -138,4 +138,95 @@ Public Class WorkTableTests
         Assert.Equal("", Value("SELECT common_code FROM wk_kj_tanka_ichiran"))
     End Sub
 
+    ''' <summary>The seven work tables, each with a row of an earlier import (kouji_nbr 99999).</summary>
+    Private Shared ReadOnly WorkTables As String() = Tables.Take(7).ToArray
+
+    Private Shared Sub AddEarlierImport()
+        For Each t As String In WorkTables
+            Execute("INSERT INTO " & t & " (kouji_nbr) VALUES ('99999')")
+        Next
+    End Sub
+
+    Private Shared Function Count(table As String) As Integer
+        Return CInt(Value("SELECT COUNT(*) FROM " & table))
+    End Function
+
+    <Fact>
+    Public Sub AnImportEmptiesTheWorkTablesAndCommitsItsRows()
+        ClearTables()
+        AddAgriculturalBureauMasters()
+        AddEarlierImport()
+
+        Dim result = RunProgram("user01", "3", "03", MakeAgriculturalBureauWorkbook(NewFolder()))
+
+        Assert.True(1 = result.ExitCode, result.Log & result.Output)
+        Assert.Contains("[ＰＤＦ・Ｅｘｃｅｌ取込情報]", result.Log)
+        Assert.Contains("基本設計情報：1件, 本工事費内訳表(直接工事)：4件, 本工事費内訳表(共通仮設)：2件", result.Log)
+        Assert.Contains("処理結果：正常終了", result.Log)
+        For Each t As String In WorkTables
+            Assert.Equal(0, CInt(Value("SELECT COUNT(*) FROM " & t & " WHERE kouji_nbr = '99999'")))
+        Next
+        Assert.Equal({1, 4, 2}, {Count("wk_kj_kouji_h"), Count("wk_kj_uchiwake_d"), Count("wk_kj_uchiwake_k")})
+        Assert.Equal("user01", Value("SELECT insert_id FROM wk_kj_kouji_h"))
+    End Sub
+
+    <Fact>
+    Public Sub WithAHeaderAndNoOtherRowOrWhenAnInsertFailsTheInsertsAreRolledBackAndTheSummaryEndsInError()
+        Dim breakdown = New Sheet("本工事費内訳").
+            Row(2, 1, "本工事費内訳表").
+            Row(3, 3, "積算参考資料").
+            Row(4, 1, "工種・種目", "規格", "単位", "数量", "金額", "備考")
+        ' A workbook with a header and no other row; then the full workbook whose wk_kj_uchiwake_k
+        ' insert fails after the header and wk_kj_uchiwake_d rows were written.
+        Dim cases = {(MakeWorkbook(Path.Combine(NewFolder(), "header-only.xls"), AgriculturalBureauCover(), breakdown), "1件, 本工事費内訳表(直接工事)：0件, 本工事費内訳表(共通仮設)：0件", False),
+                     (MakeAgriculturalBureauWorkbook(NewFolder()), "1件, 本工事費内訳表(直接工事)：4件, 本工事費内訳表(共通仮設)：0件", True)}
+        For Each c In cases
+            ClearTables()
+            AddAgriculturalBureauMasters()
+            AddEarlierImport()
+            If c.Item3 Then Execute("CREATE TRIGGER wk_fail BEFORE INSERT ON wk_kj_uchiwake_k FOR EACH ROW SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'test failure'")
+            Dim result As RunResult
+            Try
+                result = RunProgram("user01", "3", "03", c.Item1)
+            Finally
+                If c.Item3 Then Execute("DROP TRIGGER wk_fail")
+            End Try
+
+            Assert.Contains("基本設計情報：" & c.Item2, result.Log)
+            Assert.Contains("処理結果：異常終了", result.Log)
+            Assert.DoesNotContain("処理結果：正常終了", result.Log)
+            For Each t As String In WorkTables
+                Assert.Equal(0, Count(t))
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AfterTheImportTheUpdatesRunOnItsRowsAndAFailingStepEndsTheRunWithMinusOne()
+        ClearTables()
+        AddAgriculturalBureauMasters()
+        AddUnitCode("000000000", "00", "ZZA01004", "U001", "m3")
+        Dim file As String = MakeAgriculturalBureauWorkbook(NewFolder())
+
+        Dim result = RunProgram("user01", "3", "03", file)
+
+        Assert.True(1 = result.ExitCode, result.Log & result.Output)
+        Assert.Equal({"U001", "U001"}, Query("SELECT tani_code FROM wk_kj_uchiwake_d WHERE tani_name = 'm3'").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
+        Assert.Equal("", Value("SELECT tani_code FROM wk_kj_uchiwake_k WHERE tani_name = 'm2'"))
+
+        ' The unit code of wk_kj_uchiwake_k fails: every update is rolled back, the imported rows stay.
+        Execute("INSERT INTO ma_code_data (user_code, user_code_eda, code_id, code_key, name1) VALUES ('000000000', '00', 'ZZA01004', 'U002', 'm2')")
+        Execute("CREATE TRIGGER wk_fail BEFORE UPDATE ON wk_kj_uchiwake_k FOR EACH ROW SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'test failure'")
+        Try
+            result = RunProgram("user01", "3", "03", file)
+        Finally
+            Execute("DROP TRIGGER wk_fail")
+        End Try
+
+        Assert.Equal(255, result.ExitCode)
+        Assert.Contains("test failure", result.Log)
+        Assert.Equal(4, Count("wk_kj_uchiwake_d"))
+        Assert.Equal(0, CInt(Value("SELECT COUNT(*) FROM wk_kj_uchiwake_d WHERE tani_code <> ''")))
+    End Sub
+
 End Class
