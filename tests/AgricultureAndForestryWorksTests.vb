@@ -12,9 +12,10 @@ Public Class AgricultureAndForestryWorksTests
     ''' sheet whose labels in columns 9 and 10 give the basic information (工事設計書), the
     ''' 本工事費内訳書 sheet, a 明細書 sheet linked from it by 明1, a 施工単価表 and a
     ''' ローカルマスタ一覧表. dateText decides the code (付公共 gives 6) and kousyu the water check
-    ''' (構造物工 gives 7).
+    ''' (構造物工 gives 7). Condition rows, if given, stand under a [条件] row after the 計 of the
+    ''' 施工単価表, each row's texts from column 2 on.
     ''' </summary>
-    Private Shared Function Workbook(dateText As String, kousyu As String) As String
+    Private Shared Function Workbook(dateText As String, kousyu As String, ParamArray conditions()() As String) As String
         Dim cover = New Sheet("表紙").Row(2, 4, "閲覧設計書").Row(3, 1, "工事名", "林道開設工事").Row(4, 1, "工事箇所", "霧島市牧園町")
         Dim design = New Sheet("設計書").Row(2, 2, "工事設計書").
             Row(4, 9, "工種区分", kousyu).Row(5, 9, "基礎単価適用年月日", dateText).Row(6, 9, "単価地区", "東地区").
@@ -38,7 +39,13 @@ Public Class AgricultureAndForestryWorksTests
             Row(5, 2, "名称・規格", "数量", "単位", "単価", "金額", "明細単価番号", "摘要").
             Row(6, 2, "バックホウ運転").Row(7, 2, "山積0.8m3", "2.5", "日", "45000", Nothing, "単1").
             Row(8, 2, "普通作業員").Row(9, 2, "世話役含む", "1", "人", "21000").
-            Row(10, 2, "計").Row(11, 1, "-").Row(12, 1, "- 3 -")
+            Row(10, 2, "計")
+        If conditions.Length > 0 Then breakdown.Row(11, 2, "[条件]")
+        For i As Integer = 0 To conditions.Length - 1
+            breakdown.Row(12 + i, 2, conditions(i))
+        Next
+        Dim pageRow As Integer = If(conditions.Length > 0, 12 + conditions.Length, 11)
+        breakdown.Row(pageRow, 1, "-").Row(pageRow + 1, 1, "- 3 -")
         Dim unitList = New Sheet("単価一覧").Row(2, 1, "ローカルマスタ一覧表").
             Row(3, 1, "名称・規格", "数量", "単位", "単価", "金額", "明細単価番号", "摘要").
             Row(4, 1, "生コンクリート").Row(5, 1, "18-8-40").Row(5, 6, "L0001", "高炉").Row(6, 1, "BB", Nothing, "m3", "15000").
@@ -86,6 +93,21 @@ Public Class AgricultureAndForestryWorksTests
             Assert.Equal({"L0001|UF00001|L0001|生コンクリート|18-8-40|高炉|m3|15000", "L0002|UF00001|L0002|異形棒鋼|D13||t|98000"},
                          Rows("SELECT tanka_code, common_code, meisyo, kikaku1, kikaku2, tani_name, tanka FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub ConditionRowsUnderTheUnitPriceTableFillTheUnitPriceIdentification()
+        ' The rows under [条件] give one condition per "[name]= value text" pair: a pair from
+        ' column 2 (its text may go on in column 3) and one from column 4 on, each under the
+        ' table's number. The rows are read up to the sheet's last row.
+        AddMasters(2, "道路改良")
+        Dim result = RunProgram("user01", "2", "12", Workbook("令和5年4月1日付一般", "道路改良",
+            {"[土質]= 1 砂質土", Nothing, "[施工規模]= 2 中規模"},
+            {"[作業時間帯]", "= 3 夜間 作業"}))
+        Assert.True(result.ExitCode = 1, result.Log)
+        Assert.Equal({"第1号施工単価表|土質|1|砂質土", "第1号施工単価表|施工規模|2|中規模", "第1号施工単価表|作業時間帯|3|夜間作業"},
+                     Rows("SELECT uchiwake_nbr, type_id, setting_value, setting_name FROM wk_kj_tanka_tokutei"))
+        Assert.Equal(2, Rows("SELECT * FROM wk_kj_sekouchiwake_d").Length)
     End Sub
 
     ' ---- The reader's own rules, read in this process (the reader is Public, its members Friend) ----

@@ -445,6 +445,7 @@ Namespace Utility
                 Dim alltitleSearchFlg As Boolean = True
                 Dim endSearchFlg As Boolean = False
                 Dim itemEndFlg As Boolean = False
+                Dim lastFlg As Boolean = False
                 Dim columnindex As ConstructinColumnIndex
 
                 _npo.SetWorksheet(wkSheetStart)
@@ -557,9 +558,12 @@ Namespace Utility
 
 
                         If endSearchFlg Then
-                            ' After an item ends, a [条件] row means the rest of the sheet is
-                            ' skipped.
+                            ' After an item ends, a [条件] row starts the item's unit-price
+                            ' conditions, read from the row below it; the rest of the sheet is
+                            ' then skipped.
                             If _npo.GetCellString(wkrow, 2, False, True).Equals("[条件]") Then
+                                wkrow += 1
+                                GetUnitPriceIdentification(wkrow, rowRng(1), lastFlg)
                                 wkSheetStart += 1
                                 If wkSheetStart > _npo.NumberOfSheets Then
                                     Exit Do
