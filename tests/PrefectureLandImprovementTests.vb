@@ -218,4 +218,36 @@ Public Class PrefectureLandImprovementTests
                      Rows("SELECT nbr, meisyo, tani_name, CAST(suryo1 AS DOUBLE), keihi_kbn, CAST(keijyo_ritsu AS DOUBLE) FROM wk_kj_uchiwake_k ORDER BY nbr"))
     End Sub
 
+    ''' <summary>
+    ''' Odd cells that CDbl can't read: a 特別単価表 detail quantity with a unit and a ratio without
+    ''' one, and a 見積単価等 price. Each is logged and its two rows are passed over; the run ends
+    ''' and the good rows around them are imported with consecutive line numbers and codes.
+    ''' </summary>
+    <Fact>
+    Public Sub NonNumericQuantityAndPriceAreSkipped()
+        AddMasters()
+        Dim special = New Sheet("特別単価表").Row(2, 1, "特別単価表") _
+            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
+            .Row(7, 2, "＊＊＊Ｔ単－２号＊＊＊") _
+            .Row(8, 2, "Ｔ単－２号", Nothing, Nothing, Nothing, Nothing, "備考T") _
+            .Row(9, 2, "区画線工", Nothing, "箇所", Nothing, "3") _
+            .Row(10, 2, "白線 15cm") _
+            .Row(11, 2, "溶融式区画線").Row(12, 2, "15cm", "別途", "m") _
+            .Row(13, 2, "区画線諸雑費").Row(14, 2, Nothing, "別途") _
+            .Row(15, 2, "路面清掃").Row(16, 2, "機械", "2", "回")
+        Dim prices = New Sheet("見積単価等").Row(2, 1, "見積単価等") _
+            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
+            .Row(7, 2, "鉄筋").Row(8, 2, "SD345", Nothing, "t", "別途") _
+            .Row(9, 2, "型枠").Row(10, 2, "合板", Nothing, "m2", "3200")
+        Dim result = Import(Cover(), New Sheet("積算書鏡２"), SecondCover(), Detail(), special, prices)
+        Assert.True(result.ExitCode = 1, result.Log)
+        Assert.Contains("処理結果：正常終了", result.Log)
+        Assert.Equal(3, result.Log.Split({"Conversion from string ""別途"""}, StringSplitOptions.None).Length - 1)
+
+        Assert.Equal({"Ｔ単２号|1|路面清掃|機械|回|2"},
+                     Rows("SELECT uchiwake_nbr, meisai_gyo_nbr, meisyo, kikaku, tani_name, CAST(suryo AS DOUBLE) FROM wk_kj_sekouchiwake_d"))
+        Assert.Equal({"F0001|型枠|合板|m2|3200"},
+                     Rows("SELECT tanka_code, meisyo, kikaku1, tani_name, CAST(tanka AS DOUBLE) FROM wk_kj_tanka_ichiran"))
+    End Sub
+
 End Class

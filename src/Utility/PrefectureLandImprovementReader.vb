@@ -1647,8 +1647,8 @@ Public Class PrefectureLandImprovementReader
                                 ' blockNo is the line number within the current block. Each detail
                                 ' takes two rows.
                                 blockNo = blockNo + 1
-                                num = num + 2
                             End If
+                            num = num + 2
                         End If
 
                     ElseIf (Not Me._npo.GetCellString(num + 1, columnindex.Unit, False, True).Equals(String.Empty) And
@@ -1660,8 +1660,8 @@ Public Class PrefectureLandImprovementReader
                             '内訳書は内訳書(次の行が(〃)で終了の行数)取得
                             If GetConstructionDetail(blockNo, num, columnindex, uchiwaketiti) Then
                                 blockNo = blockNo + 1
-                                num = num + 2
                             End If
+                            num = num + 2
                         End If
                     Else
                         num = num + 1
@@ -2152,7 +2152,6 @@ Public Class PrefectureLandImprovementReader
             Entity.UchiwakeNumber = UchiwakeNumber
             '工事内訳行数取得
             Entity.MeisaGyoNumber = number
-            _constDetail.Add(Entity)
 
 
             ' The summary text sits one column left of the name. It is used only as Bikou1 for
@@ -2180,6 +2179,7 @@ Public Class PrefectureLandImprovementReader
                 Value = Me._npo.GetCellString(row + 1, columnindex.Quantity, True, False)
                 Entity.Suryo = CDbl(Value)
             End If
+            _constDetail.Add(Entity)
 
             ' 数量の取得
             '#6520 2019/12/9 ％が付いている場合は除去する処理を外す
@@ -2465,8 +2465,6 @@ Public Class PrefectureLandImprovementReader
             Entity.WorkKubun = Hent.WorkKubun
             Entity.TypeNumber = Hent.TypeNumber
             Entity.KoujiNumber = Hent.KoujiNumber
-            '工事内訳行数取得
-            _unitList.Add(Entity)
 
 
             ''単価コード
@@ -2498,6 +2496,8 @@ Public Class PrefectureLandImprovementReader
                 Entity.Tanka = CDbl(Value)
             End If
             '#6044  2019/11/12 修正依頼の不具合対応 End
+            '工事内訳行数取得
+            _unitList.Add(Entity)
 
             row = row + 2
 
@@ -2505,6 +2505,7 @@ Public Class PrefectureLandImprovementReader
 
         Catch ex As Exception
             Logger.WriteError(ex)
+            row = row + 2
         End Try
 
         Return setComplete
