@@ -303,7 +303,7 @@ Namespace Utility
                     ' reads 積算参考資料. Otherwise the previous sheet's positions are reused (all 0 on
                     ' the first sheet), and data starts on row 3.
                     If detailRowIdx = IdxLV(IdxMin) Then
-                        IdxLV(IdxMax) = Me._npo.LastRowNum + 1    ' Mended: LastRowNum is 0-based, so the last row was never read.
+                        IdxLV(IdxMax) = Me._npo.LastRowNum + 1    ' LastRowNum is 0-based; this is the sheet's last row.
                         If Me._npo.GetCellString(3, 3, True, True).Equals("積算参考資料") Then
                             '工事内訳書の場合
                             columnIndex = New DetailColumnIndex(detailSheetIdx)
@@ -479,8 +479,7 @@ Namespace Utility
                                 ' Returning True makes GetDetailDirect switch to temporary mode,
                                 ' restart detailNumber and pass this same row to
                                 ' GetDetailTemporaryData, which skips it. The heading row itself is
-                                ' stored in neither list. (Mended: this set _temporaryFlg and left
-                                ' result False, so the numbering was not restarted.)
+                                ' stored in neither list.
                                 result = True
                                 Exit Try
                             End If
@@ -852,7 +851,7 @@ Namespace Utility
             Dim limitDepth As Integer = 2
             Dim entity As New Entities.PdfImportEntity
             entity.EstimateDivision = Me._estimateDivision
-            entity.TypeNumber = Me._estimateDivision    ' Mended: was never set, so type_number = '' matched no row.
+            entity.TypeNumber = Me._estimateDivision
             ' Names starting with 開削工事 are looked up as 開削.
             If Substring(value, 0, 4).Equals("開削工事") Then
                 value = "開削"

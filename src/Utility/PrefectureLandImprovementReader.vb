@@ -607,8 +607,8 @@ Public Class PrefectureLandImprovementReader
                 Exit Sub
             End If
 
-            ' Mended: the range-tolerant Substring, as in GetConstrunctionNameAndPlace, so that a heading
-            ' of three characters (項目名) or an empty cell no longer raises; the same for the second heading.
+            ' The range-tolerant Substring, as in GetConstrunctionNameAndPlace, so that a heading of
+            ' three characters (項目名) or an empty cell does not raise; the same for the second heading.
             If (CommonFunctions.Substring(Value, 0, 4).Equals("積算書鏡") OrElse CommonFunctions.Substring(Value, 0, 3).Equals("項目名")) Then
 
                 For rIdx As Integer = 6 To 30 Step +1
