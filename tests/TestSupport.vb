@@ -100,7 +100,7 @@ Public Module TestSupport
     ''' <summary>Presses Return on every message box the stand-in shows (titled RobinPDFImporter).</summary>
     Public Sub CloseMessageBoxes()
         Try
-            Using x As Process = Process.Start(New ProcessStartInfo("xdotool", "search --onlyvisible --name ""^RobinPDFImporter$"" windowactivate --sync key Return") With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+            Using x As Process = Process.Start(New ProcessStartInfo("xdotool", "search --onlyvisible --name ""^RobinPDFImporter$"" windowfocus --sync key Return") With {.UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
                 x.WaitForExit(3000)
             End Using
         Catch
