@@ -1618,7 +1618,7 @@ Namespace Batch
 
                 Select Case Partten
                     ' Pattern 1 appends the four cells of the anchor row to the name and those of
-                    ' the row below to the place (mended: the place was read from the name row).
+                    ' the row below to the place.
                     Case 1
 
                         '終点まで
