@@ -129,17 +129,11 @@ Public Class PrefectureLandImprovementTests
             .Row(10, 2, "舗装工").Row(11, 2, "t=5cm").Row(12, 2, "車道部").Row(13, 2, "名称") _
             .Row(14, 2, "アスファルト合材").Row(15, 2, "密粒度13", "12.5", "t") _
             .Row(16, 2, "諸雑費").Row(17, 2, Nothing, "0.05")
-        Dim special = New Sheet("特別単価表").Row(2, 1, "特別単価表") _
-            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
-            .Row(7, 2, "＊＊＊Ｔ単－２号＊＊＊") _
-            .Row(8, 2, "Ｔ単－２号", Nothing, Nothing, Nothing, Nothing, "備考T") _
-            .Row(9, 2, "区画線工", Nothing, "箇所", Nothing, "3") _
-            .Row(10, 2, "白線 15cm") _
+        Dim special = SpecialSheetHead() _
             .Row(11, 2, "溶融式区画線").Row(12, 2, "15cm", "40", "m") _
             .Row(13, 2, "同上").Row(14, 3, "(〃)") _
             .Row(15, 2, "区画線諸雑費").Row(16, 2, Nothing, "0.03")
-        Dim prices = New Sheet("見積単価等").Row(2, 1, "見積単価等") _
-            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
+        Dim prices = PriceSheetHead() _
             .Row(7, 2, "鉄筋").Row(8, 2, "SD345", Nothing, "t") _
             .Row(10, 2, "型枠").Row(11, 2, "合板", Nothing, "m2", "3200")
         Dim result = Import(Cover(), New Sheet("積算書鏡２"), SecondCover(), Detail(), package, special, prices)
@@ -218,6 +212,22 @@ Public Class PrefectureLandImprovementTests
                      Rows("SELECT nbr, meisyo, tani_name, CAST(suryo1 AS DOUBLE), keihi_kbn, CAST(keijyo_ritsu AS DOUBLE) FROM wk_kj_uchiwake_k ORDER BY nbr"))
     End Sub
 
+    ''' <summary>The block table 特別単価表 up to the Ｔ単 header's name and spec rows.</summary>
+    Private Function SpecialSheetHead() As Sheet
+        Return New Sheet("特別単価表").Row(2, 1, "特別単価表") _
+            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
+            .Row(7, 2, "＊＊＊Ｔ単－２号＊＊＊") _
+            .Row(8, 2, "Ｔ単－２号", Nothing, Nothing, Nothing, Nothing, "備考T") _
+            .Row(9, 2, "区画線工", Nothing, "箇所", Nothing, "3") _
+            .Row(10, 2, "白線 15cm")
+    End Function
+
+    ''' <summary>The 見積単価等 list's title and heading rows.</summary>
+    Private Function PriceSheetHead() As Sheet
+        Return New Sheet("見積単価等").Row(2, 1, "見積単価等") _
+            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考")
+    End Function
+
     ''' <summary>
     ''' Odd cells that CDbl can't read: a 特別単価表 detail quantity with a unit and a ratio without
     ''' one, and a 見積単価等 price. Each is logged and its two rows are passed over; the run ends
@@ -226,17 +236,11 @@ Public Class PrefectureLandImprovementTests
     <Fact>
     Public Sub NonNumericQuantityAndPriceAreSkipped()
         AddMasters()
-        Dim special = New Sheet("特別単価表").Row(2, 1, "特別単価表") _
-            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
-            .Row(7, 2, "＊＊＊Ｔ単－２号＊＊＊") _
-            .Row(8, 2, "Ｔ単－２号", Nothing, Nothing, Nothing, Nothing, "備考T") _
-            .Row(9, 2, "区画線工", Nothing, "箇所", Nothing, "3") _
-            .Row(10, 2, "白線 15cm") _
+        Dim special = SpecialSheetHead() _
             .Row(11, 2, "溶融式区画線").Row(12, 2, "15cm", "別途", "m") _
             .Row(13, 2, "区画線諸雑費").Row(14, 2, Nothing, "別途") _
             .Row(15, 2, "路面清掃").Row(16, 2, "機械", "2", "回")
-        Dim prices = New Sheet("見積単価等").Row(2, 1, "見積単価等") _
-            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
+        Dim prices = PriceSheetHead() _
             .Row(7, 2, "鉄筋").Row(8, 2, "SD345", Nothing, "t", "別途") _
             .Row(9, 2, "型枠").Row(10, 2, "合板", Nothing, "m2", "3200")
         Dim result = Import(Cover(), New Sheet("積算書鏡２"), SecondCover(), Detail(), special, prices)
