@@ -62,11 +62,6 @@ Public Class AgricultureAndForestryWorksTests
         Execute("INSERT INTO ma_area VALUES ('46', '00007', '東地区', '2000-01-01', '9999-03-31')")
     End Sub
 
-    ''' <summary>Rows of a table as text, one line a row, columns joined with "|".</summary>
-    Private Shared Function Rows(sql As String) As String()
-        Return Query(sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Decimal, CDec(v).ToString("0.##"), v.ToString)))).ToArray
-    End Function
-
     <Fact>
     Public Sub ImportsTheWorkbookForEachCodeThroughTheExe()
         For Each c In {Tuple.Create("1", "2", "12", "令和5年4月1日付一般", "道路改良"),

@@ -233,15 +233,4 @@ Public Class MinistryEngniaringWorksTests
         Assert.Equal({"D40040|砕石|0"}, Rows(Query("SELECT tanka_code, meisyo, tanka FROM wk_kj_tanka_ichiran")))
     End Sub
 
-    ''' <summary>A cell as plain text: NULL as "", numbers without trailing zeros.</summary>
-    Private Shared Function Plain(v As Object) As String
-        If v Is Nothing OrElse IsDBNull(v) Then Return ""
-        If TypeOf v Is Decimal OrElse TypeOf v Is Double Then Return CDbl(v).ToString("0.####")
-        Return v.ToString
-    End Function
-
-    Private Shared Function Rows(t As DataTable) As String()
-        Return t.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) Plain(v)))).ToArray
-    End Function
-
 End Class

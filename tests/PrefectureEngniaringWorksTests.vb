@@ -108,15 +108,6 @@ Public Class PrefectureEngniaringWorksTests
         Execute("INSERT INTO ma_unit_cost_effective_date (anno_domini_date, ad_publications_date, years) VALUES ('2023-10-01', '2023-09-15', 5), ('2024-04-01', '2024-03-15', 6), ('2024-10-01', '2024-09-15', 6)")
     End Sub
 
-    ''' <summary>One text a row of a work table: the given columns joined with "|", numbers without trailing zeros.</summary>
-    Public Shared Function Lines(sql As String) As String()
-        Dim result As New List(Of String)
-        For Each r As DataRow In Query(sql).Rows
-            result.Add(String.Join("|", r.ItemArray.Select(Function(v) If(TypeOf v Is Decimal OrElse TypeOf v Is Double, CDbl(v).ToString(), v.ToString()))))
-        Next
-        Return result.ToArray
-    End Function
-
     <Fact>
     Public Sub CivilEngineeringAndWaterWorkbooksAreImportedIntoTheWorkTables()
         ' Code 0 (general civil engineering, kind 1, agency 11) and code 5 (water works, kind 4,
@@ -130,22 +121,22 @@ Public Class PrefectureEngniaringWorksTests
 
             Assert.True(1 = result.ExitCode, result.Log & result.Output)
             Assert.Equal({"00001|" & c.Kind & "|" & c.Kind & "|県道改良工事|鹿児島市谷山|" & c.Kousyu & "|00001|鹿児島|2024/04/01 0:00:00|40|10|2|3|1|5"},
-                         Lines("SELECT kouji_nbr, work_kbn, type_nbr, kouji_name, kouji_basyo, kousyu, tiku_code, tiku_name, tan_tek_ymd, maebarai, shohi_zei, hosyou, shukyu_flag, ict_flag, productivity_years FROM wk_kj_kouji_h"))
+                         Rows("SELECT kouji_nbr, work_kbn, type_nbr, kouji_name, kouji_basyo, kousyu, tiku_code, tiku_name, tan_tek_ymd, maebarai, shohi_zei, hosyou, shukyu_flag, ict_flag, productivity_years FROM wk_kj_kouji_h"))
             Assert.Equal({"1|0,0|本工事費||式|1|X0001", "2|1,0|道路土工|切土・盛土|式|1|Y11000000",
                           "3|1,1|掘削|土砂 バックホウ|ｍ３|1200|S0001", "4|1,2|盛土|路体|ｍ３|800|F0002"},
-                         Lines("SELECT nbr, CONCAT(block_nbr1, ',', meisai_nbr), meisyo, kikaku, tani_name, suryo1, bikou1 FROM wk_kj_uchiwake_d ORDER BY nbr"))
+                         Rows("SELECT nbr, CONCAT(block_nbr1, ',', meisai_nbr), meisyo, kikaku, tani_name, suryo1, bikou1 FROM wk_kj_uchiwake_d ORDER BY nbr"))
             Assert.Equal({"1|1,0|共通仮設||式|1|10110000", "2|2,0|運搬費||式|1|10000000",
                           "3|2,1|重機運搬|バックホウ 0.8m3|回|2|10000000", "4|2,2|交通誘導警備員|交通誘導警備員Ａ|人日|10|10000000"},
-                         Lines("SELECT nbr, CONCAT(block_nbr1, ',', meisai_nbr), meisyo, kikaku, tani_name, suryo1, keihi_kbn FROM wk_kj_uchiwake_k ORDER BY nbr"))
+                         Rows("SELECT nbr, CONCAT(block_nbr1, ',', meisai_nbr), meisyo, kikaku, tani_name, suryo1, keihi_kbn FROM wk_kj_uchiwake_k ORDER BY nbr"))
             Assert.Equal({"施工01001号|A001|掘削工|土砂|バックホウ|100|m3", "施工01002号|A001|盛土工|土砂|バックホウ|100|m3"},
-                         Lines("SELECT uchiwake_nbr, local_code, meisyo, kikaku, tekiyo, suryo, tani_name FROM wk_kj_sekouchiwake ORDER BY uchiwake_nbr"))
+                         Rows("SELECT uchiwake_nbr, local_code, meisyo, kikaku, tekiyo, suryo, tani_name FROM wk_kj_sekouchiwake ORDER BY uchiwake_nbr"))
             Assert.Equal({"1|施工01001号|バックホウ運転|山積0.8m3|排出ガス対策型|0.5|日|S0101",
                           "2|施工01001号|運転手（特殊）|||0.5|人|V0102",
                           "3|施工01002号|ブルドーザ運転|山積0.8m3|排出ガス対策型|0.3|日|S0101",
                           "4|施工01002号|普通作業員|||1.2|人|V0102"},
-                         Lines("SELECT meisai_gyo_nbr, uchiwake_nbr, meisyo, kikaku, tekiyo, suryo, tani_name, bikou1 FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
+                         Rows("SELECT meisai_gyo_nbr, uchiwake_nbr, meisyo, kikaku, tekiyo, suryo, tani_name, bikou1 FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
             Assert.Equal({"A0001|普通作業員|一般|人|22500|1", "B0001|軽油|パトロール給油|L|150.5|2"},
-                         Lines("SELECT tanka_code, meisyo, kikaku1, tani_name, tanka, syukei_kbn FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
+                         Rows("SELECT tanka_code, meisyo, kikaku1, tani_name, tanka, syukei_kbn FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
         Next
     End Sub
 
@@ -187,7 +178,7 @@ Public Class PrefectureEngniaringWorksTests
                       "4|1,1,1|バックホウ運転|山積0.8m3|日|3.5|20|41110000|S0001|施工01001号|K=2",
                       "5|1,1,2|普通作業員||人|5|0|65000101|V0002||",
                       "6|1,1,3|盛土|路体|ｍ３|800|0|65000101|F0003||"},
-                     Lines("SELECT nbr, CONCAT(block_nbr1, ',', block_nbr2, ',', meisai_nbr), meisyo, kikaku, tani_name, suryo1, suryo2, keihi_kbn, bikou1, bikou2, bikou3 FROM wk_kj_uchiwake_d ORDER BY nbr"))
+                     Rows("SELECT nbr, CONCAT(block_nbr1, ',', block_nbr2, ',', meisai_nbr), meisyo, kikaku, tani_name, suryo1, suryo2, keihi_kbn, bikou1, bikou2, bikou3 FROM wk_kj_uchiwake_d ORDER BY nbr"))
         Assert.Empty(Query("SELECT * FROM wk_kj_uchiwake_k").Rows)
     End Sub
 
@@ -224,13 +215,13 @@ Public Class PrefectureEngniaringWorksTests
                 Row(16, 6, "- 1 -"))
 
         Assert.Equal({"施工02001号|B001|舗装工|表層|t=5cm|100|m2", "施工03001号|C001|土工|土砂|掘削|10|m3"},
-                     Lines("SELECT uchiwake_nbr, local_code, meisyo, kikaku, tekiyo, suryo, tani_name FROM wk_kj_sekouchiwake ORDER BY uchiwake_nbr"))
+                     Rows("SELECT uchiwake_nbr, local_code, meisyo, kikaku, tekiyo, suryo, tani_name FROM wk_kj_sekouchiwake ORDER BY uchiwake_nbr"))
         Assert.Equal({"1|施工02001号|アスファルト混合物|密粒度13|t=5cm|0||T0201|K=1|||アスファルト混合物(東京)|密粒度13",
                       "2|施工02001号|乳剤|PK-3||0||T0202|||||",
                       "3|施工03001号|床掘り|土砂|機械施工|12.5|m3|S0301|施工03001号|K=1|23||",
                       "4|施工03001号|残土処理|||12.5|m3|S0302|||||",
                       "5|施工03001号|運搬|DID区間||2|km|S0303|||||"},
-                     Lines("SELECT meisai_gyo_nbr, uchiwake_nbr, meisyo, kikaku, tekiyo, suryo, tani_name, bikou1, bikou2, bikou3, zappi_hosei, meisyo_tokyo, kikaku_tokyo FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
+                     Rows("SELECT meisai_gyo_nbr, uchiwake_nbr, meisyo, kikaku, tekiyo, suryo, tani_name, bikou1, bikou2, bikou3, zappi_hosei, meisyo_tokyo, kikaku_tokyo FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
     End Sub
 
     <Fact>
@@ -248,10 +239,10 @@ Public Class PrefectureEngniaringWorksTests
 
         Assert.True(1 = result.ExitCode, result.Log & result.Output)
         Assert.Equal({"2|2019/10/01 0:00:00|2019/09/15 0:00:00|40|1"},
-                     Lines("SELECT kouji_kbn, tan_tek_ymd, tan_tek_ymd2, maebarai, productivity_years FROM wk_kj_kouji_h"))
+                     Rows("SELECT kouji_kbn, tan_tek_ymd, tan_tek_ymd2, maebarai, productivity_years FROM wk_kj_kouji_h"))
         Assert.Equal({"A0001|UF00001|A0001|普通作業員|一般|人|22500", "B0001|UF00001|B0001|軽油|パトロール給油|L|150.5",
                       "D1234501|UF00001|D123450|鉄筋||t|95000", "D1234502|UF00001|D123451|鉄筋||t|96000"},
-                     Lines("SELECT tanka_code, common_code, meisyo, kikaku1, tani_name, tanka FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
+                     Rows("SELECT tanka_code, common_code, meisyo, kikaku1, tani_name, tanka FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
     End Sub
 
 End Class

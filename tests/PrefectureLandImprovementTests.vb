@@ -82,10 +82,6 @@ Public Class PrefectureLandImprovementTests
         Return RunProgram("user01", "3", "13", book)
     End Function
 
-    Private Shared Function Rows(sql As String) As String()
-        Return Query(sql).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) If(IsDBNull(v), "", v.ToString)))).ToArray
-    End Function
-
     <Fact>
     Public Sub LandImprovementWorkbookFillsTheWorkTables()
         AddMasters()

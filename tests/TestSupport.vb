@@ -123,6 +123,16 @@ Public Module TestSupport
         End Using
     End Function
 
+    ''' <summary>The rows of a query as text, one line a row: columns joined with "|", NULL as "", numbers without trailing zeros.</summary>
+    Public Function Rows(sql As String, ParamArray values() As Object) As String()
+        Return Rows(Query(sql, values))
+    End Function
+
+    Public Function Rows(table As DataTable) As String()
+        Return table.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(
+            Function(v) If(TypeOf v Is Decimal OrElse TypeOf v Is Double, CDbl(v).ToString(), If(IsDBNull(v), "", v.ToString()))))).ToArray
+    End Function
+
     ''' <summary>A command whose parameters @p0, @p1, ... take the values in order.</summary>
     Private Function Command(con As MySqlConnection, sql As String, values() As Object) As MySqlCommand
         Dim cmd As New MySqlCommand(sql, con)
