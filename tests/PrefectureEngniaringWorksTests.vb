@@ -7,11 +7,12 @@ Public Class PrefectureEngniaringWorksTests
     ''' <summary>
     ''' A workbook laid out as the reader reads it: a cover sheet (設計概要 with 工事名) for the
     ''' detection, the design sheet (工事設計書) with the basic information, the 本工事費内訳表 with
-    ''' direct and common temporary rows, two 施工内訳表 sheets and a 登録単価一覧表.
+    ''' direct and common temporary rows, two 施工内訳表 sheets (the first with two conditions under its
+    ''' total) and a 登録単価一覧表.
     ''' </summary>
     Public Shared Function JobWorkbook(filePath As String, workType As String) As String
         Return MakeWorkbook(filePath, CoverSheet(), DesignSheet(workType, "　令和6年4月1日", "４０％"), DetailSheet(),
-            BreakdownSheet("施工1", "第01-001号表", "掘削工", "バックホウ運転", "0.5", "日", "運転手（特殊）", "0.5", "人"),
+            BreakdownSheet("施工1", "第01-001号表", "掘削工", "バックホウ運転", "0.5", "日", "運転手（特殊）", "0.5", "人", "K=2 人力据付", "S=1 標準"),
             BreakdownSheet("施工2", "第01-002号表", "盛土工", "ブルドーザ運転", "0.3", "日", "普通作業員", "1.2", "人"),
             UnitListSheet())
     End Function
@@ -83,11 +84,19 @@ Public Class PrefectureEngniaringWorksTests
         Assert.True(1 = result.ExitCode, result.Log & result.Output)
     End Sub
 
-    ''' <summary>A 施工内訳表 sheet of layout 1 (名称・規格など searched from row 2) with two items.</summary>
+    ''' <summary>
+    ''' A 施工内訳表 sheet of layout 1 (名称・規格など searched from row 2) with two items, and the given
+    ''' condition lines in column 2 under its total.
+    ''' </summary>
     Private Shared Function BreakdownSheet(name As String, number As String, title As String,
                                            item1 As String, qty1 As String, unit1 As String,
-                                           item2 As String, qty2 As String, unit2 As String) As Sheet
-        Return New Sheet(name).Row(2, 3, "施工内訳表").
+                                           item2 As String, qty2 As String, unit2 As String,
+                                           ParamArray conditions() As String) As Sheet
+        Dim sheet = New Sheet(name)
+        For i As Integer = 0 To conditions.Length - 1
+            sheet.Row(13 + i, 2, conditions(i))
+        Next
+        Return sheet.Row(2, 3, "施工内訳表").
             Row(3, 1, title, Nothing, "A001", Nothing, Nothing, number).
             Row(4, 1, "土砂", Nothing, Nothing, Nothing, "バックホウ", Nothing, "100 m3当り").
             Row(5, 2, "名称・規格など", "数量", "単位", "単価", "金額", "備考").
@@ -97,7 +106,7 @@ Public Class PrefectureEngniaringWorksTests
             Row(9, 2, item2).Row(9, 7, "V0102").
             Row(10, 3, qty2, unit2).
             Row(12, 2, "＊＊＊合計＊＊＊").
-            Row(13, 6, "- 1 -")
+            Row(13 + conditions.Length, 6, "- 1 -")
     End Function
 
     ''' <summary>The master rows the job reads: the detection row, the kind and the effective dates.</summary>
@@ -137,6 +146,8 @@ Public Class PrefectureEngniaringWorksTests
                          Rows("SELECT meisai_gyo_nbr, uchiwake_nbr, meisyo, kikaku, tekiyo, suryo, tani_name, bikou1 FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
             Assert.Equal({"A0001|普通作業員|一般|人|22500|1", "B0001|軽油|パトロール給油|L|150.5|2"},
                          Rows("SELECT tanka_code, meisyo, kikaku1, tani_name, tanka, syukei_kbn FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
+            Assert.Equal({"施工01001号|K|2|人力据付", "施工01001号|S|1|標準"},
+                         Rows("SELECT uchiwake_nbr, type_id, setting_value, setting_name FROM wk_kj_tanka_tokutei ORDER BY type_id"))
         Next
     End Sub
 

@@ -403,10 +403,12 @@ p10:
                         DetailStartRow = DetailStartRow + _Meisaigyou
                     End If
 
-                    ' A totals row ends this breakdown. Later detail reads take one row each, and
-                    ' the title probe starts again at row 2 on the next sheet.
+                    ' A totals row ends this breakdown. The unit-price conditions below it are
+                    ' read, later detail reads take one row each, and the title probe starts again
+                    ' at row 2 on the next sheet.
                     If _npo.GetCellString(DetailStartRow, 2, False, True).Equals("＊＊＊合計＊＊＊") _
                       OrElse _npo.GetCellString(DetailStartRow, 2, False, True).Equals("＊＊＊単位当り計＊＊＊") Then
+                        GetUnitPriceIdentification(DetailStartRow + 1, _npo.LastRowNum, False)
                         _Meisaigyou = 1
                         _GeneHyoSheet = 2
                         DetailSheet = DetailSheet + 1
