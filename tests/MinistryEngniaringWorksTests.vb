@@ -106,6 +106,32 @@ Public Class MinistryEngniaringWorksTests
                      Rows(Query("SELECT tanka_code, meisyo, kikaku1, tani_name, tanka, bikou FROM wk_kj_tanka_ichiran ORDER BY tanka_code")))
     End Sub
 
+    <Fact>
+    Public Sub UnitPricePagesAfterTheFirstAndALineOverAPageBreakAreRead()
+        ' The lines of Details() broken after バックホウ運転 (row 8) onto a second page of the same
+        ' length, whose header is read again; the unit list goes on on a second page.
+        Dim queries = {"SELECT nbr, meisyo, kikaku, tani_name, suryo1, block_nbr1, block_nbr2, bikou2 FROM wk_kj_uchiwake_d ORDER BY nbr",
+                       "SELECT nbr, meisyo, kikaku, tani_name, suryo1 FROM wk_kj_uchiwake_k ORDER BY nbr",
+                       "SELECT uchiwake_nbr, meisyo, kikaku, suryo, tani_name FROM wk_kj_sekouchiwake",
+                       "SELECT meisai_gyo_nbr, meisyo, kikaku, tekiyo, tani_name, suryo, bikou2 FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr",
+                       "SELECT sequence, type_name, setting_name FROM wk_kj_tanka_tokutei ORDER BY sequence"}
+        Assert.Equal(1, Import(Cover(), Conditions(), Details(), UnitPrices()).ExitCode)
+        Dim unbroken = queries.Select(Function(q) String.Join(",", Rows(q))).ToArray
+        Dim page1 = DetailSheet("本工事費内訳1"), page2 = DetailSheet("本工事費内訳2")
+        page1.Cells.AddRange(Details().Cells.Where(Function(c) c.Item1 >= 5 AndAlso c.Item1 <= 8))
+        page2.Cells.AddRange(Details().Cells.Where(Function(c) c.Item1 >= 9).Select(Function(c) Tuple.Create(c.Item1 - 4, c.Item2, c.Item3)))
+        Dim prices2 = New Sheet("登録単価一覧表2").Row(1, 2, "登録単価一覧表") _
+            .Row(2, 1, "コード", "資材名", "規格（形状・品質規格）", "単位", "数量", "単価", "市況ゾーン", "特記事項", "図面番号") _
+            .Row(4, 1, "C30030", "砕石", "RC-40", "m3", "5", "3000") _
+            .Row(5, 1, "- 2 -")
+
+        Dim result = Import(Cover(), Conditions(), page1.Row(13, 1, "- 1 -"), page2, UnitPrices(), prices2)
+
+        Assert.True(result.ExitCode = 1, result.Log)
+        Assert.Equal(unbroken, queries.Select(Function(q) String.Join(",", Rows(q))).ToArray)
+        Assert.Equal({"A10010", "B20020", "C30030"}, Rows("SELECT tanka_code FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
+    End Sub
+
     ''' <summary>Fresh master rows, the workbook written and the program run as the suite runs it.</summary>
     Private Shared Function Import(ParamArray sheets() As Sheet) As RunResult
         AddMasterRows()

@@ -498,7 +498,7 @@ Namespace Utility
         ''/*--------------------------------------------------------------------*/
         Private Sub FindUnitSheetStartIndex()
             ' Scans rows 1 to 3 and columns 2 to 4 from _StartSheet for 登録単価一覧表, and sets
-            ' _UnitListSheetStart only on a hit.
+            ' _UnitListSheetStart, and _UnitListSheetEnd to the last sheet, only on a hit.
             Dim iRet As Integer = 0
             Dim iRow() As Integer = {1, 3}
             Dim iCol() As Integer = {2, 4}
@@ -513,6 +513,7 @@ Namespace Utility
                                 _TitleCol = iCols
 
                                 _UnitListSheetStart = iSheet
+                                _UnitListSheetEnd = _npo.NumberOfSheets
                                 iRet = iSheet
                                 Exit For
                             End If
@@ -1691,8 +1692,8 @@ EXIT_HANDLER:
                     Else
 
                         row = row + 1
-                        ' Moving past the last row continues on the next sheet, and the header row
-                        ' position is recomputed for that sheet's size.
+                        ' Moving past the last row continues on the next sheet, whose header row
+                        ' position is recomputed for its size and read again.
                         If row > max Then
                             sheet = sheet + 1
 
@@ -1706,6 +1707,7 @@ EXIT_HANDLER:
                             Else
                                 intKubunRow = 8
                             End If
+                            row = intKubunRow
                         End If
                     End If
                 Loop
@@ -2093,7 +2095,6 @@ EXIT_HANDLER:
 
                         _npo.SetWorksheet(wkSheet)
                         ' The read stops at a design sheet form or once wkSheet passes EndSheet.
-                        ' With EndSheet 0 this is always the first sheet change.
                         If _npo.GetCellString(3, 2, False, True).MatchingValues({"工事設計書", "工事等設計書", "設計基本情報"}) OrElse
                             _npo.GetCellString(2, 1, False, True).Equals("設計基本情報") OrElse      '複数の登録単価一覧表無し処理を汎用化
                             wkSheet > EndSheet Then
