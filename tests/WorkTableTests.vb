@@ -171,15 +171,15 @@ Public Class WorkTableTests
     End Sub
 
     <Fact>
-    Public Sub WithAHeaderAndNoOtherRowOrWhenAnInsertFailsTheInsertsAreRolledBackAndTheSummaryEndsInError()
+    Public Sub WithAHeaderAndNoOtherRowOrWhenAnInsertFailsTheInsertsAreRolledBackAndTheRunEndsWithMinusOne()
         Dim breakdown = New Sheet("本工事費内訳").
             Row(2, 1, "本工事費内訳表").
             Row(3, 3, "積算参考資料").
             Row(4, 1, "工種・種目", "規格", "単位", "数量", "金額", "備考")
         ' A workbook with a header and no other row; then the full workbook whose wk_kj_uchiwake_k
         ' insert fails after the header and wk_kj_uchiwake_d rows were written.
-        Dim cases = {(MakeWorkbook(Path.Combine(NewFolder(), "header-only.xls"), AgriculturalBureauCover(), breakdown), "1件, 本工事費内訳表(直接工事)：0件, 本工事費内訳表(共通仮設)：0件", False),
-                     (MakeAgriculturalBureauWorkbook(NewFolder()), "1件, 本工事費内訳表(直接工事)：4件, 本工事費内訳表(共通仮設)：0件", True)}
+        Dim cases = {(MakeWorkbook(Path.Combine(NewFolder(), "header-only.xls"), AgriculturalBureauCover(), breakdown), "1件, 本工事費内訳表(直接工事)：0件, 本工事費内訳表(共通仮設)：0件", False, "追加できませんでした。"),
+                     (MakeAgriculturalBureauWorkbook(NewFolder()), "1件, 本工事費内訳表(直接工事)：4件, 本工事費内訳表(共通仮設)：0件", True, "test failure")}
         For Each c In cases
             ClearTables()
             AddAgriculturalBureauMasters()
@@ -192,6 +192,8 @@ Public Class WorkTableTests
                 If c.Item3 Then Execute("DROP TRIGGER wk_fail")
             End Try
 
+            Assert.Equal(255, result.ExitCode)
+            Assert.Contains(c.Item4, result.Log)
             Assert.Contains("基本設計情報：" & c.Item2, result.Log)
             Assert.Contains("処理結果：異常終了", result.Log)
             Assert.DoesNotContain("処理結果：正常終了", result.Log)

@@ -358,6 +358,7 @@ Namespace Batch
 
                         'ログ出力
                         Logger.WriteInformation(String.Format(logMessage, excelFileAddress, cntInsert(0), cntInsert(1), cntInsert(2), cntInsert(3), cntInsert(4), cntInsert(5), cntInsert(6), "異常"))
+                        Throw
 
                     End Try
 
