@@ -29,7 +29,9 @@ Public Class AgricultureAndForestryWorksTests
             Row(12, 1, "直接工事費計").Row(13, 1, "共通仮設費（積上げ）").
             Row(14, 1, "運搬費").Row(15, 2, "1", "式").
             Row(16, 1, "  ダンプ運搬").Row(17, 1, "10t車", "20", "台", Nothing, "S0002").
-            Row(18, 1, "共通仮設費計").Row(19, 1, "純工事費").Row(20, 1, "工事価格").Row(21, 1, "-").Row(22, 1, "- 1 -")
+            Row(18, 1, "安全施設").Row(19, 2, "1", "式").
+            Row(20, 1, "  交通誘導").Row(21, 1, "警備員", "10", "人日", Nothing, "S0003").
+            Row(22, 1, "共通仮設費計").Row(23, 1, "純工事費").Row(24, 1, "工事価格").Row(25, 1, "-").Row(26, 1, "- 1 -")
         Dim detail = New Sheet("明細").Row(2, 1, "第1明細書").
             Row(4, 2, "名称・規格", "数量", "単位", "単価", "金額", "明細単価番号", "摘要").
             Row(5, 2, "バックホウ掘削").Row(5, 7, "S0101").Row(6, 2, "山積0.8m3", "120", "m3", "850").
@@ -79,10 +81,13 @@ Public Class AgricultureAndForestryWorksTests
                           "4|1|1|1|1|バックホウ掘削|山積0.8m3|120|m3|S0101", "5|1|1|1|2|ダンプトラック運搬|10t積|120|m3|S0102",
                           "6|1|1|1|3|法面工|土羽|50|m2|S0001"},
                          Rows("SELECT nbr, block_nbr1, block_nbr2, block_nbr3, meisai_nbr, meisyo, kikaku, suryo1, tani_name, bikou1 FROM wk_kj_uchiwake_d ORDER BY nbr"))
-            Assert.Equal({"1|1|0|運搬費||1|式|", "2|1|1|ダンプ運搬|10t車|20|台|S0002"},
+            ' 安全施設 has no code: code 1 stores it as a detail line, 6 and 7 as a heading by its indent.
+            Assert.Equal({"1|1|0|運搬費||1|式|", "2|1|1|ダンプ運搬|10t車|20|台|S0002",
+                          If(c.Item1 = "1", "3|1|2|安全施設||1|式|", "3|2|0|安全施設||1|式|"),
+                          If(c.Item1 = "1", "4|1|3|交通誘導|警備員|10|人日|S0003", "4|2|1|交通誘導|警備員|10|人日|S0003")},
                          Rows("SELECT nbr, block_nbr1, meisai_nbr, meisyo, kikaku, suryo1, tani_name, bikou2 FROM wk_kj_uchiwake_k ORDER BY nbr"))
             Assert.Equal({"第1号施工単価表|掘削工|土砂 普通|100|m3"},
-                         Rows("SELECT uchiwake_nbr, meisyo, kikaku, suryo, TRIM(tani_name) FROM wk_kj_sekouchiwake"))
+                         Rows("SELECT uchiwake_nbr, meisyo, kikaku, suryo, tani_name FROM wk_kj_sekouchiwake"))
             Assert.Equal({"第1号施工単価表|1|バックホウ運転|山積0.8m3|2.5|日|45000|第1単価表", "第1号施工単価表|2|普通作業員|世話役含む|1|人|21000|"},
                          Rows("SELECT uchiwake_nbr, meisai_gyo_nbr, meisyo, kikaku, suryo, tani_name, tanka, bikou2 FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
             Assert.Equal({"L0001|UF00001|L0001|生コンクリート|18-8-40|高炉|m3|15000", "L0002|UF00001|L0002|異形棒鋼|D13||t|98000"},

@@ -329,16 +329,17 @@ Namespace Utility
                     End If
                     _SkipFlg = False
                     row += w
-                ElseIf (itemPrice1.Substring(0, 1).Equals("K")) Then
+                ElseIf (CommonFunctions.Substring(itemPrice1, 0, 1).Equals("K")) Then
                     aFlg = 1
                     _SkipFlg = False
                     row += w
-                ElseIf (_NourinFlg) AndAlso (itemPrice1 = "") Then
-                    ' Level 6 is a detail line. It only adds one to meisai.
+                ElseIf (_NourinFlg) AndAlso (itemPrice1 = "") AndAlso Not _SkipFlg Then
+                    ' Level 6 is a detail line. It only adds one to meisai. A row without a code
+                    ' while _SkipFlg is set, such as a total row, stores nothing.
                     aFlg = 6
                     _SkipFlg = False
                     row += w
-                ElseIf (itemPrice1.Substring(0, 1).Equals("施")) Then
+                ElseIf (CommonFunctions.Substring(itemPrice1, 0, 1).Equals("施")) Then
                     aFlg = 6
                     _SkipFlg = False
                     row += w

@@ -121,7 +121,7 @@ Namespace Utility
 							KoujiUchiwake.Suryo = CDbl(Result(1))
 						End If
 						If Not String.IsNullOrEmpty(Result(2)) Then
-							KoujiUchiwake.TaniName = Result(2)
+							KoujiUchiwake.TaniName = Trim(Result(2))
 						End If
 					ElseIf Cnt = 4 Then
 						If Not String.IsNullOrEmpty(Result(0)) Then
@@ -147,7 +147,7 @@ Namespace Utility
 							Cnt += 1
 						End If
 						If Not String.IsNullOrEmpty(Result(3)) Then
-							KoujiUchiwake.TaniName = Result(3)
+							KoujiUchiwake.TaniName = Trim(Result(3))
 							Cnt += 1
 						End If
 					ElseIf Cnt > 4 Then
@@ -177,7 +177,7 @@ Namespace Utility
 							KoujiUchiwake.Suryo = CDbl(Result(Cnt - 2))
 						End If
 						If Not String.IsNullOrEmpty(Result(Cnt - 1)) Then
-							KoujiUchiwake.TaniName = Result(Cnt - 1)
+							KoujiUchiwake.TaniName = Trim(Result(Cnt - 1))
 						End If
 					End If
 				Else
@@ -194,7 +194,7 @@ Namespace Utility
 							Cnt += 1
 						End If
 						If Not String.IsNullOrEmpty(Result(Cnt)) Then
-							KoujiUchiwake.TaniName = Result(Cnt)
+							KoujiUchiwake.TaniName = Trim(Result(Cnt))
 							Cnt += 1
 						End If
 					Else
@@ -218,7 +218,7 @@ Namespace Utility
 							Cnt += 1
 						End If
 						If Not String.IsNullOrEmpty(Result(Cnt)) Then
-							KoujiUchiwake.TaniName = Result(Cnt)
+							KoujiUchiwake.TaniName = Trim(Result(Cnt))
 							Cnt += 1
 						End If
 					End If
