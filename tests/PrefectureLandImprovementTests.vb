@@ -208,6 +208,38 @@ Public Class PrefectureLandImprovementTests
                      Rows("SELECT nbr, meisyo, tani_name, CAST(suryo1 AS DOUBLE), keihi_kbn, CAST(keijyo_ritsu AS DOUBLE) FROM wk_kj_uchiwake_k ORDER BY nbr"))
     End Sub
 
+    ''' <summary>
+    ''' A 施工単価表 line with a one-character name and one whose quantity is no number, then an SP
+    ''' header whose lines (one with a ratio below a quantity) are passed over, then a second
+    ''' breakdown: the bad line is logged and passed over, the rest stored with their own numbers.
+    ''' </summary>
+    <Fact>
+    Public Sub ConstructionTableWithAOneCharacterNameAndAQuantityThatIsNoNumber()
+        AddMasters()
+        Dim package = New Sheet("施工単価表").Row(2, 1, "施工単価表") _
+            .Row(6, 1, "コード", "名称", "数量", "単位", "単価", "金額", "備考") _
+            .Row(7, 2, "＊＊＊Ｓ単－１号＊＊＊") _
+            .Row(9, 2, "Ｓ単－１号", Nothing, "m2", Nothing, "50") _
+            .Row(10, 2, "舗装工").Row(11, 2, "t=5cm").Row(12, 2, "車道部").Row(13, 2, "名称") _
+            .Row(14, 2, "砂").Row(15, 2, "細目", "2", "m3") _
+            .Row(16, 2, "アスファルト合材").Row(17, 2, "密粒度13", "約0.5", "t") _
+            .Row(18, 2, "乳剤").Row(19, 2, "PK-3", "0.4", "L") _
+            .Row(20, 2, "SP舗装", Nothing, "m2") _
+            .Row(26, 2, "端数調整", "1").Row(27, 3, "0.05") _
+            .Row(28, 2, "＊＊＊Ｓ単－２号＊＊＊") _
+            .Row(30, 2, "Ｓ単－２号", Nothing, "m", Nothing, "10") _
+            .Row(31, 2, "区画線工").Row(32, 2, "白線").Row(33, 2, "15cm").Row(34, 2, "名称") _
+            .Row(35, 2, "溶融式区画線").Row(36, 2, "15cm", "10", "m") _
+            .Row(37, 1, "- 1 -")
+        Dim result = Import(Cover(), New Sheet("積算書鏡２"), SecondCover(), Detail(), package)
+        Assert.True(result.ExitCode = 1, result.Log)
+        Assert.Contains("Conversion from string ""約0.5""", result.Log)
+
+        Assert.Equal({"Ｓ単１号|舗装工", "Ｓ単２号|区画線工"}, Rows("SELECT uchiwake_nbr, meisyo FROM wk_kj_sekouchiwake ORDER BY uchiwake_nbr"))
+        Assert.Equal({"Ｓ単１号|1|砂|細目|m3|2", "Ｓ単１号|2|乳剤|PK-3|L|0.4", "Ｓ単２号|1|溶融式区画線|15cm|m|10"},
+                     Rows("SELECT uchiwake_nbr, meisai_gyo_nbr, meisyo, kikaku, tani_name, CAST(suryo AS DOUBLE) FROM wk_kj_sekouchiwake_d ORDER BY uchiwake_nbr, meisai_gyo_nbr"))
+    End Sub
+
     ''' <summary>The block table 特別単価表 up to the Ｔ単 header's name and spec rows.</summary>
     Private Function SpecialSheetHead() As Sheet
         Return New Sheet("特別単価表").Row(2, 1, "特別単価表") _

@@ -1703,7 +1703,7 @@ Public Class PrefectureLandImprovementReader
                     End If
 
                     '空行またはSタイプ行または備考行の場合は飛ばす
-                    If codeStr.Equals(String.Empty) OrElse (IsNumeric(codeStr.Substring(0, 1)) And InStr(codeStr.Substring(0, codeketa), ")")) > 0 Then
+                    If codeStr.Equals(String.Empty) OrElse (IsNumeric(codeStr.Substring(0, 1)) And InStr(CommonFunctions.Substring(codeStr, 0, codeketa), ")")) > 0 Then
                         num = num + 1
                     ElseIf Me._npo.GetCellString(num, columnindex.Unit, False, True).Equals(String.Empty) And
                         Me._npo.GetCellString(num, columnindex.Quantity, False, True).Equals(String.Empty) Then
@@ -1750,6 +1750,8 @@ Public Class PrefectureLandImprovementReader
                         If typeFlag = False AndAlso GetConstructionDetail1(blockNo, num, columnindex, uchiwaketiti) Then
                             blockNo = blockNo + 1
                             num = num + 2
+                        Else
+                            num = num + 1
                         End If
                     ElseIf (Not Me._npo.GetCellString(num + 1, columnindex.Unit, False, True).Equals(String.Empty) And
                         Not Me._npo.GetCellString(num + 1, columnindex.Quantity, False, True).Equals(String.Empty)) Then
@@ -2264,7 +2266,6 @@ Public Class PrefectureLandImprovementReader
             Entity.UchiwakeNumber = UchiwakeNumber
             '工事内訳行数取得
             Entity.MeisaGyoNumber = number
-            _constDetail.Add(Entity)
 
 
             '名称取得
@@ -2295,6 +2296,7 @@ Public Class PrefectureLandImprovementReader
                     Entity.Suryo = CDbl(Value)
                 End If
             End If
+            _constDetail.Add(Entity)
 
         Catch ex As Exception
             Logger.WriteError(ex)
