@@ -118,11 +118,7 @@ Public Class PrefectureLandImprovementTests
     <Fact>
     Public Sub ConstructionLayoutsAndPriceListCells()
         AddMasters()
-        Dim package = New Sheet("施工単価表").Row(2, 1, "施工単価表") _
-            .Row(6, 1, "コード", "名称", "数量", "単位", "単価", "金額", "備考") _
-            .Row(7, 2, "＊＊＊Ｓ単－１号＊＊＊") _
-            .Row(9, 2, "Ｓ単－１号", Nothing, "m2", Nothing, "50", "備考A") _
-            .Row(10, 2, "舗装工").Row(11, 2, "t=5cm").Row(12, 2, "車道部").Row(13, 2, "名称") _
+        Dim package = PackageSheetHead() _
             .Row(14, 2, "アスファルト合材").Row(15, 2, "密粒度13", "12.5", "t") _
             .Row(16, 2, "諸雑費").Row(17, 2, Nothing, "0.05")
         Dim special = SpecialSheetHead() _
@@ -216,11 +212,7 @@ Public Class PrefectureLandImprovementTests
     <Fact>
     Public Sub ConstructionTableWithAOneCharacterNameAndAQuantityThatIsNoNumber()
         AddMasters()
-        Dim package = New Sheet("施工単価表").Row(2, 1, "施工単価表") _
-            .Row(6, 1, "コード", "名称", "数量", "単位", "単価", "金額", "備考") _
-            .Row(7, 2, "＊＊＊Ｓ単－１号＊＊＊") _
-            .Row(9, 2, "Ｓ単－１号", Nothing, "m2", Nothing, "50") _
-            .Row(10, 2, "舗装工").Row(11, 2, "t=5cm").Row(12, 2, "車道部").Row(13, 2, "名称") _
+        Dim package = PackageSheetHead() _
             .Row(14, 2, "砂").Row(15, 2, "細目", "2", "m3") _
             .Row(16, 2, "アスファルト合材").Row(17, 2, "密粒度13", "約0.5", "t") _
             .Row(18, 2, "乳剤").Row(19, 2, "PK-3", "0.4", "L") _
@@ -239,6 +231,15 @@ Public Class PrefectureLandImprovementTests
         Assert.Equal({"Ｓ単１号|1|砂|細目|m3|2", "Ｓ単１号|2|乳剤|PK-3|L|0.4", "Ｓ単２号|1|溶融式区画線|15cm|m|10"},
                      Rows("SELECT uchiwake_nbr, meisai_gyo_nbr, meisyo, kikaku, tani_name, CAST(suryo AS DOUBLE) FROM wk_kj_sekouchiwake_d ORDER BY uchiwake_nbr, meisai_gyo_nbr"))
     End Sub
+
+    ''' <summary>The 施工単価表 up to the Ｓ単－１号 header's rows (name, spec, summary, 名称).</summary>
+    Private Function PackageSheetHead() As Sheet
+        Return New Sheet("施工単価表").Row(2, 1, "施工単価表") _
+            .Row(6, 1, "コード", "名称", "数量", "単位", "単価", "金額", "備考") _
+            .Row(7, 2, "＊＊＊Ｓ単－１号＊＊＊") _
+            .Row(9, 2, "Ｓ単－１号", Nothing, "m2", Nothing, "50", "備考A") _
+            .Row(10, 2, "舗装工").Row(11, 2, "t=5cm").Row(12, 2, "車道部").Row(13, 2, "名称")
+    End Function
 
     ''' <summary>The block table 特別単価表 up to the Ｔ単 header's name and spec rows.</summary>
     Private Function SpecialSheetHead() As Sheet
