@@ -23,9 +23,9 @@ Public Class WorkTableTests
                 user, eda, codeId, key, name1, name5)
     End Sub
 
-    Private Shared Sub AddArea(prefecture As String, code As String, name As String)
-        Execute("INSERT INTO ma_area (prefectures_code, area_code, area_name, apply_date_start, apply_date_end) VALUES (@p0, @p1, @p2, '2000-01-01', '9999-03-31')",
-                prefecture, code, name)
+    Private Shared Sub AddArea(prefecture As String, code As String, name As String, Optional applyEnd As String = Nothing)
+        Execute("INSERT INTO ma_area (prefectures_code, area_code, area_name, apply_date_start, apply_date_end) VALUES (@p0, @p1, @p2, '2000-01-01', IFNULL(@p3, '9999-03-31'))",
+                prefecture, code, name, applyEnd)
     End Sub
 
     ''' <summary>A header and one row in each detail table, all with this construction number.</summary>
@@ -88,19 +88,20 @@ Public Class WorkTableTests
 
     <Fact>
     Public Sub AreaCodeIsTakenFromTheAreaMasterOfPrefecture46()
-        ' Each case: areas (prefecture, code, name), constructions (number, tiku_name, tiku_code),
-        ' then the expected tiku_code of the header and both detail tables per construction.
+        ' Each case: areas (prefecture, code, name[, end date]), constructions (number, tiku_name,
+        ' tiku_code), then the expected tiku_code of the header and both detail tables per construction.
         Dim cases = {
             ({"46,00010,東", "46,00011,東地区", "47,00012,東"}, {"00001,東,"}, {"00010,00010,00010"}),
             ({"46,00020,西地区", "47,00021,西"}, {"00001,西,"}, {"00020,00020,00020"}),
             ({"46,00030,南", "46,00031,北"}, {"00001,南,", "00002,北,"}, {"00001,00001,00001", "00001,00001,00001"}),
             ({"46,00040,中"}, {"00001,中,00099"}, {"00099,00099,00099"}),
-            ({"47,00050,北"}, {"00001,北,"}, {",,"})}
+            ({"47,00050,北"}, {"00001,北,"}, {",,"}),
+            ({"46,00060,東,2010-03-31", "46,00061,東"}, {"00001,東,"}, {"00061,00061,00061"})}
         For Each c In cases
             ClearTables()
             For Each a As String In c.Item1
                 Dim f = a.Split(","c)
-                AddArea(f(0), f(1), f(2))
+                AddArea(f(0), f(1), f(2), f.ElementAtOrDefault(3))
             Next
             For Each k As String In c.Item2
                 Dim f = k.Split(","c)

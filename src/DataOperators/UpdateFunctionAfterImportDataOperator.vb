@@ -321,7 +321,7 @@ Namespace DataOperators
 			If Not isVagueSearch Then
 				' Exact mode: the names must be equal, or equal once every ・ is removed and both
 				' ends are trimmed, so "北・南" matches "北南".
-				builder.Append("		  a.area_name = h.tiku_name Or Trim(Replace(a.area_name, '・','')) = Trim(Replace(h.tiku_name, '・','')) ")
+				builder.Append("		  (a.area_name = h.tiku_name Or Trim(Replace(a.area_name, '・','')) = Trim(Replace(h.tiku_name, '・',''))) ")
 			Else
 				' Vague mode: the area name only has to start with the header name. One header can
 				' therefore match several areas and return several rows with the same kouji_nbr.
