@@ -205,6 +205,26 @@ Public Class WorkTableTests
     End Sub
 
     <Fact>
+    Public Sub WhenAConstructionBreakdownInsertFailsTheImportIsRolledBackAndTheRunEndsWithMinusOne()
+        PrefectureEngniaringWorksTests.AddJobMasters()
+        AddEarlierImport()
+        Execute("CREATE TRIGGER wk_fail BEFORE INSERT ON wk_kj_sekouchiwake FOR EACH ROW SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'test failure'")
+        Dim result As RunResult
+        Try
+            result = RunProgram("user01", "1", "11", PrefectureEngniaringWorksTests.JobWorkbook(Path.Combine(NewFolder(), "doboku.xls"), "01道路改良"))
+        Finally
+            Execute("DROP TRIGGER wk_fail")
+        End Try
+
+        Assert.Equal(255, result.ExitCode)
+        Assert.Contains("test failure", result.Log)
+        Assert.Contains("処理結果：異常終了", result.Log)
+        For Each t As String In WorkTables
+            Assert.Equal(0, Count(t))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub AfterTheImportTheUpdatesRunOnItsRowsAndAFailingStepEndsTheRunWithMinusOne()
         ClearTables()
         AddAgriculturalBureauMasters()

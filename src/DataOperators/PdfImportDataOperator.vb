@@ -67,6 +67,7 @@ Namespace DataOperators
 
             Catch ex As Exception
                 Logger.WriteError(ex, Me.SelectCommand)
+                Throw ex
             End Try
 
             Return returnValue
@@ -528,6 +529,7 @@ Namespace DataOperators
                 returnValue = Me.InsertData()
             Catch ex As Exception
                 Logger.WriteError(ex, Me.InsertCommand)
+                Throw ex
             End Try
 
             Return returnValue
@@ -1015,7 +1017,7 @@ Namespace DataOperators
             sql.Append("From ma_division md ")
             sql.Append("Where md.identity_id = ?IdentityId ")
             sql.Append("  And md.type_number = ?TypeNumber ")
-            sql.Append("  And md.division_number = ?DivisionNumber ")
+            sql.Append("  And md.work_division = ?WorkDivision ")
             sql.Append("  And md.division_name Like ?DivisionName ")
             ' Same rule as the work category lookup: with an empty TargetDate only rows with the
             ' fixed end date in the literal match. Keep this test in step with
