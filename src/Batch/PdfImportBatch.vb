@@ -1129,8 +1129,8 @@ Namespace Batch
 
         ''' <summary>
         ''' Looks at the sheets after currentSheetIndex and before the 本工事費内訳 sheet for the unit
-        ''' price date text and returns 0, 1, 6 or empty. It switches worksheets, so the caller's
-        ''' operator is left on the last sheet visited.
+        ''' price date text and returns 0, 1, 6 or empty. It switches worksheets and then sets the
+        ''' caller's operator back on currentSheetIndex.
         ''' </summary>
         Private Function JudgementAgricultureForestry(ByVal npo As NpoiOperator, _
                                                        ByVal currentSheetIndex As Integer, _
@@ -1291,6 +1291,7 @@ Namespace Batch
                 Logger.WriteError(ex)
             End Try
 
+            npo.SetWorksheet(currentSheetIndex)
             Return strCodeJudgement
 
         End Function
