@@ -101,8 +101,8 @@ Public Class AgriculturalBureauLandsImprovementTests
     ''' The rows (GetDetailDirect, GetDetailDirectData, GetDetailTemporaryData): the level is the
     ''' count of ・ or － marks after the first, levels 0-2 are one 式, deeper ones read unit and
     ''' quantity; rows without a mark (other than the listed headings) or without a name are skipped;
-    ''' a note starting 数量 adds a row with the sheet's quantity; a row whose quantity is empty is
-    ''' lost; a later sheet without 積算参考資料 at (3,3) keeps the columns and starts on row 3, its last
+    ''' a note starting 数量 adds a row with the sheet's quantity, in the common temporary list under
+    ''' its code; a row whose quantity is empty is stored with 0; a later sheet without 積算参考資料 at (3,3) keeps the columns and starts on row 3, its last
     ''' row included; 間接工事費 starts the common temporary list numbered from 1, where (1)運搬費 is
     ''' skipped; a 工事設計書 sheet ends the reading.
     ''' </summary>
@@ -124,7 +124,7 @@ Public Class AgriculturalBureauLandsImprovementTests
             Row(4, 1, "間接工事費").
             Row(5, 1, "(1)運搬費").
             Row(6, 1, "・・・・運搬", "ダンプ", "台", "5").
-            Row(7, 1, "・・・・安全費", "交通誘導", "人日", "20")
+            Row(7, 1, "・・・・安全費", "交通誘導", "人日", "20", "", "数量計算書 No.2")
         Dim design = New Sheet("設計書").Row(3, 2, "工事設計書").Row(5, 1, "・・・・設計書の行", "", "m", "1")
 
         Dim result = RunProgram("user01", "3", "03", MakeWorkbook(Path.Combine(NewFolder, "a.xls"), AgriculturalBureauCover(), first, second, design))
@@ -134,11 +134,14 @@ Public Class AgriculturalBureauLandsImprovementTests
                       "2|－－用水路工|||式|1|1,1,0,0,0",
                       "3|・・・用水路||数量計算書 No.1|式|1|1,1,1,0,0",
                       "4|・・・用水路||数量計算書 No.1|m|45|1,1,2,0,0",
-                      "6|・・・・埋戻し|良質土||m3|1200|1,1,2,1,0",
-                      "7|・・・・床掘|||m3|30|1,1,2,2,0"}, Lines("wk_kj_uchiwake_d"))
+                      "5|・・・・掘削|土砂||m3|0|1,1,2,1,0",
+                      "6|・・・・埋戻し|良質土||m3|1200|1,1,2,2,0",
+                      "7|・・・・床掘|||m3|30|1,1,2,3,0"}, Lines("wk_kj_uchiwake_d"))
         Assert.Equal("6", Query("SELECT kousyu_nbr FROM wk_kj_uchiwake_d WHERE nbr = 4").Rows(0)(0).ToString)
         Assert.Equal({"1|・・・・運搬|ダンプ||台|5|0,0,0,1,0",
-                      "2|・・・・安全費|交通誘導||人日|20|0,0,0,2,0"}, Lines("wk_kj_uchiwake_k"))
+                      "2|・・・・安全費|交通誘導|数量計算書 No.2|人日|20|0,0,0,2,0",
+                      "3|・・・・安全費|交通誘導|数量計算書 No.2|人日|20|0,0,0,3,0"}, Lines("wk_kj_uchiwake_k"))
+        Assert.Equal(0, Query("SELECT * FROM wk_kj_uchiwake_k WHERE keihi_kbn <> '10110000'").Rows.Count)
     End Sub
 
     ''' <summary>One text a row of a detail table: number, name, spec, note, unit, quantity, block numbers.</summary>

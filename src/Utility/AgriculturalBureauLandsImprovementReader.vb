@@ -215,7 +215,7 @@ Namespace Utility
                 Logger.WriteError(ex)
             End Try
 
-            Me._npo.Close()
+            If Not Me._npo Is Nothing Then Me._npo.Close()
         End Sub
 
         Private Function GetConstrunctionNameAndPlace() As Integer
@@ -427,6 +427,7 @@ Namespace Utility
                 Dim note_f As String = String.Empty
                 Dim kindinfo As String
                 Dim len As Integer = 0
+                Dim quantity As String
                 Static detailCount_f As Integer = 0
                 Dim importCommon As New PdfImportCommon
 
@@ -497,6 +498,7 @@ Namespace Utility
                 ElseIf Substring(Me._npo.GetCellString(sheet, row, columnIndex.Note, True, False), 0, 2).Equals("数量") Then
                     _SkipFlg = True
                 End If
+                quantity = Me._npo.GetCellString(sheet, row, columnIndex.Quantity, True, False)
 
                 detailRow = New Entities.KoujiUchiwakeDEntity
                 detailRow.WorkKubun = Me.Hent.WorkKubun
@@ -510,16 +512,14 @@ Namespace Utility
                     .Meisyo = Me._npo.GetCellString(sheet, row, columnIndex.Construction, True, False)
                     .Kikaku = Me._npo.GetCellString(sheet, row, columnIndex.Standard, True, False)
                     ' Levels 0 to 2 are summary rows stored as one 式. Only level 3 and deeper read
-                    ' the unit and quantity cells. CDbl on an empty or non-numeric quantity
-                    ' throws, and the catch below logs it. The row is then not added, although
-                    ' number has already been incremented.
+                    ' the unit and quantity cells. An empty or non-numeric quantity is stored as 0.
                     If len < 3 Then
                         .TaniName = "式"
                         .Suryo1 = 1
                         .Suryo2 = 0
                     Else
                         .TaniName = Me._npo.GetCellString(sheet, row, columnIndex.Unit, True, False)
-                        .Suryo1 = CDbl(Me._npo.GetCellString(sheet, row, columnIndex.Quantity, True, False))
+                        .Suryo1 = If(IsNumeric(quantity), CDbl(quantity), 0)
                         .Suryo2 = 0
                     End If
                     .Bikou1 = Me._npo.GetCellString(sheet, row, columnIndex.Note, True, False)
@@ -577,7 +577,7 @@ Namespace Utility
                         .Meisyo = Me._npo.GetCellString(sheet, row, columnIndex.Construction, True, False)
                         .Kikaku = Me._npo.GetCellString(sheet, row, columnIndex.Standard, True, False)
                         .TaniName = Me._npo.GetCellString(sheet, row, columnIndex.Unit, True, False)
-                        .Suryo1 = CDbl(Me._npo.GetCellString(sheet, row, columnIndex.Quantity, True, False))
+                        .Suryo1 = If(IsNumeric(quantity), CDbl(quantity), 0)
                         .Suryo2 = 0
                         .Bikou1 = Me._npo.GetCellString(sheet, row, columnIndex.Note, True, False)
                     End With
@@ -642,6 +642,7 @@ Namespace Utility
                 Dim note_f As String = String.Empty
                 Dim kindinfo As String
                 Dim len As Integer = 0
+                Dim quantity As String
                 Static detailCount_f As Integer = 0
 
                 Dim importCommon As New PdfImportCommon
@@ -699,6 +700,7 @@ Namespace Utility
                 ElseIf Substring(Me._npo.GetCellString(sheet, row, columnIndex.Note, True, False), 0, 2).Equals("数量") Then
                     _SkipFlg = True
                 End If
+                quantity = Me._npo.GetCellString(sheet, row, columnIndex.Quantity, True, False)
 
                 detailRow = New Entities.KoujiUchiwakeKEntity
                 detailRow.WorkKubun = Me.Hent.WorkKubun
@@ -720,7 +722,7 @@ Namespace Utility
                         .Suryo2 = 0
                     Else
                         .TaniName = Me._npo.GetCellString(sheet, row, columnIndex.Unit, True, False)
-                        .Suryo1 = CDbl(Me._npo.GetCellString(sheet, row, columnIndex.Quantity, True, False))
+                        .Suryo1 = If(IsNumeric(quantity), CDbl(quantity), 0)
                         .Suryo2 = 0
                     End If
                     .Bikou1 = Me._npo.GetCellString(sheet, row, columnIndex.Note, True, False)
@@ -763,14 +765,14 @@ Namespace Utility
                     detailRow.TypeNumber = Me.Hent.TypeNumber
                     detailRow.KoujiNumber = Me.Hent.KoujiNumber
                     detailRow.TankaTekiyoubi = Me.Hent.TanTekYmd
-                    detailRow.KeihiKubun = "10000000"   '経費区分 直接工事費：10000000 共通仮設費(工事原価)：10110000
+                    detailRow.KeihiKubun = "10110000"   '経費区分 直接工事費：10000000 共通仮設費(工事原価)：10110000
                     number += 1
                     detailRow.Number = number
                     With detailRow
                         .Meisyo = Me._npo.GetCellString(sheet, row, columnIndex.Construction, True, False)
                         .Kikaku = Me._npo.GetCellString(sheet, row, columnIndex.Standard, True, False)
                         .TaniName = Me._npo.GetCellString(sheet, row, columnIndex.Unit, True, False)
-                        .Suryo1 = CDbl(Me._npo.GetCellString(sheet, row, columnIndex.Quantity, True, False))
+                        .Suryo1 = If(IsNumeric(quantity), CDbl(quantity), 0)
                         .Suryo2 = 0
                         .Bikou1 = Me._npo.GetCellString(sheet, row, columnIndex.Note, True, False)
                     End With
