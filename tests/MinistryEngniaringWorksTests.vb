@@ -130,6 +130,13 @@ Public Class MinistryEngniaringWorksTests
         Assert.True(result.ExitCode = 1, result.Log)
         Assert.Equal(unbroken, queries.Select(Function(q) String.Join(",", Rows(q))).ToArray)
         Assert.Equal({"A10010", "B20020", "C30030"}, Rows("SELECT tanka_code FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
+
+        ' A first page shorter than the second: the second page is read to its own last row.
+        Dim short1 = DetailSheet("本工事費内訳1")
+        short1.Cells.AddRange(Details().Cells.Where(Function(c) c.Item1 >= 5 AndAlso c.Item1 <= 8))
+        result = Import(Cover(), Conditions(), short1.Row(9, 1, "- 1 -"), page2, UnitPrices())
+        Assert.True(result.ExitCode = 1, result.Log)
+        Assert.Equal(unbroken, queries.Select(Function(q) String.Join(",", Rows(q))).ToArray)
     End Sub
 
     ''' <summary>Fresh master rows, the workbook written and the program run as the suite runs it.</summary>
@@ -206,7 +213,7 @@ Public Class MinistryEngniaringWorksTests
     <Fact>
     Public Sub ASecondConstructionFollowsItsOwnConditionsSheet()
         ' 工事費計 followed by a conditions sheet starts construction 2: its own number, the name with
-        ' a full-width count, its conditions sheet, its lines, 施工 numbers from 1 again, and the
+        ' a full-width count, its conditions sheet, its lines, block and 施工 numbers from 1 again, and the
         ' unit list read once more under its number.
         Dim second = DetailSheet("本工事費内訳2") _
             .Row(5, 1, "河川改修", Nothing, Nothing, "式", "1") _
@@ -215,7 +222,7 @@ Public Class MinistryEngniaringWorksTests
         Dim result = Import(Cover(), Conditions(), Details(), Conditions(kind:="河川改修"), Closing(second, 8), UnitPrices())
         Assert.Equal(1, result.ExitCode)
         Assert.Equal({"00001|国道10号改良工事|0101", "00002|国道10号改良工事２|0102"}, Rows(Query("SELECT kouji_nbr, kouji_name, kousyu FROM wk_kj_kouji_h ORDER BY kouji_nbr")))
-        Assert.Equal({"00002|河川改修", "00002|護岸工"}, Rows(Query("SELECT kouji_nbr, meisyo FROM wk_kj_uchiwake_d WHERE kouji_nbr = '00002' ORDER BY nbr")))
+        Assert.Equal({"00002|河川改修|1", "00002|護岸工|1"}, Rows(Query("SELECT kouji_nbr, meisyo, block_nbr1 FROM wk_kj_uchiwake_d WHERE kouji_nbr = '00002' ORDER BY nbr")))
         Assert.Equal({"00001|施工00001号|掘削工", "00002|施工00001号|護岸工"}, Rows(Query("SELECT kouji_nbr, uchiwake_nbr, meisyo FROM wk_kj_sekouchiwake ORDER BY kouji_nbr")))
         Assert.Equal({"00001|A10010", "00001|B20020", "00002|A10010", "00002|B20020"}, Rows(Query("SELECT kouji_nbr, tanka_code FROM wk_kj_tanka_ichiran ORDER BY kouji_nbr, tanka_code")))
     End Sub

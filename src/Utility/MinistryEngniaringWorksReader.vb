@@ -916,6 +916,8 @@ Namespace Utility
                     End If
 
                     wkRow = wkRow + 1
+                    ' A line over a page break has moved wkSheet and intSheetMaxRows to a later sheet.
+                    iCells(IdxMax) = intSheetMaxRows
                     ' Past the last row the scan continues on the next sheet. Past the last sheet,
                     ' _NewFlg is cleared, so Read stops after this construction.
                     If wkRow > iCells(IdxMax) Then
@@ -1107,9 +1109,8 @@ Namespace Utility
             ' creates breakdown records when 名称 rows carry quantities.
             Dim iRet As Boolean = False
             ' These Static locals belong to the instance and keep their values across every call,
-            ' including calls for later constructions. wkBlockNumber is never cleared when wkBlock
-            ' is reset, so block counters carry on from the previous section until a level match
-            ' zeroes the deeper ones.
+            ' including calls for later constructions. The first line after wkBlock is reset
+            ' restarts the block counters, so each construction's blocks count from 1.
             Static wkData As Entities.KoujiUchiwakeDEntity = Nothing
             Static wkBlockNumber(4) As Integer
             Dim sekou As Integer = 0
@@ -1191,6 +1192,7 @@ Namespace Utility
                     ' level 3 with width 4.
                     If wkBlock(IdxMin) < 0 Then
                         wkBlock(IdxMin) = sekou
+                        wkBlockNumber(IdxMin) = 0
                         sekouNumber = 0
                     ElseIf (sekou > wkBlock(IdxMin)) AndAlso
                         (wkBlock(IdxMax) < 0) Then
@@ -1400,6 +1402,7 @@ EXIT_HANDLER:
                     ' without one fixes the level 2 width.
                     If wkBlock(IdxMin) < 0 Then
                         wkBlock(IdxMin) = sekou
+                        wkBlockNumber(IdxMin) = 0
                         sekouNumber = 0
                     ElseIf (sekou > wkBlock(IdxMin)) AndAlso
                                 (wkBlock(IdxMax) < 0) Then
@@ -2333,7 +2336,7 @@ EXIT_HANDLER:
 
 
             End If
-            wkData.Dispose()
+            wkData?.Dispose()
             wkData = Nothing
 
         End Sub
