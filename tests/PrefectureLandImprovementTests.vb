@@ -232,6 +232,35 @@ Public Class PrefectureLandImprovementTests
                      Rows("SELECT uchiwake_nbr, meisai_gyo_nbr, meisyo, kikaku, tani_name, CAST(suryo AS DOUBLE) FROM wk_kj_sekouchiwake_d ORDER BY uchiwake_nbr, meisai_gyo_nbr"))
     End Sub
 
+    ''' <summary>
+    ''' A header the block does not read: in the 特別単価表 before any ＊＊＊ heading (passed over by one
+    ''' row), in the 施工単価表 under a Ｔ単 heading (passed over with its rows). Each keeps only its block
+    ''' number; the run goes on and the blocks and lines after them are read.
+    ''' </summary>
+    <Fact>
+    Public Sub HeaderOfNoOrAnotherBlockIsPassedOver()
+        AddMasters()
+        Dim special = New Sheet("特別単価表").Row(2, 1, "特別単価表") _
+            .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
+            .Row(7, 2, "仮設工").Row(8, 2, "一式", Nothing, "式", Nothing, "1") _
+            .Row(9, 2, "＊＊＊Ｔ単－２号＊＊＊").Row(10, 2, "Ｔ単－２号") _
+            .Row(11, 2, "区画線工", Nothing, "箇所", Nothing, "3").Row(12, 2, "白線 15cm") _
+            .Row(13, 2, "溶融式区画線").Row(14, 2, "15cm", "40", "m")
+        Dim package = PackageSheetHead() _
+            .Row(14, 2, "アスファルト合材").Row(15, 2, "密粒度13", "12.5", "t") _
+            .Row(16, 2, "＊＊＊Ｔ単－３号＊＊＊") _
+            .Row(18, 2, "Ｔ単－３号", Nothing, "m", Nothing, "10") _
+            .Row(19, 2, "区画線工").Row(20, 2, "白線").Row(21, 2, "15cm").Row(22, 2, "名称") _
+            .Row(23, 2, "溶融式区画線").Row(24, 2, "15cm", "10", "m")
+        Dim result = Import(Cover(), New Sheet("積算書鏡２"), SecondCover(), Detail(), special, package)
+        Assert.True(result.ExitCode = 1, result.Log)
+
+        Assert.Equal({"||||0", "Ｔ単２号|区画線工|白線 15cm|箇所|3", "Ｓ単１号|舗装工|t=5cm|m2|50", "Ｔ単３号||||0"},
+                     Rows("SELECT uchiwake_nbr, meisyo, kikaku, tani_name, suryo FROM wk_kj_sekouchiwake"))
+        Assert.Equal({"Ｔ単２号|1|溶融式区画線|15cm|m|40", "Ｓ単１号|1|アスファルト合材|密粒度13|t|12.5", "Ｔ単３号|1|溶融式区画線|15cm|m|10"},
+                     Rows("SELECT uchiwake_nbr, meisai_gyo_nbr, meisyo, kikaku, tani_name, CAST(suryo AS DOUBLE) FROM wk_kj_sekouchiwake_d"))
+    End Sub
+
     ''' <summary>The 施工単価表 up to the Ｓ単－１号 header's rows (name, spec, summary, 名称).</summary>
     Private Function PackageSheetHead() As Sheet
         Return New Sheet("施工単価表").Row(2, 1, "施工単価表") _

@@ -1625,7 +1625,7 @@ Public Class PrefectureLandImprovementReader
 
                         If Not CommonFunctions.MatchingValues(codeStr, "合計", "単価", "単位") Then
                             ' GetConstructionHeader moves num past the header rows itself: 2 rows
-                            ' for Ｂ単, 3 rows for Ｔ単 or Ｃ単.
+                            ' for Ｂ単, 3 rows for Ｔ単 or Ｃ単, 1 row otherwise.
                             If GetConstructionHeader(idx, num, columnindex, uchiwaketiti) Then
                                 'なし
                             End If
@@ -1883,9 +1883,9 @@ Public Class PrefectureLandImprovementReader
             'Uchiwake No
             Entity.UchiwakeNumber = UchiwakeNumber
 
-            ' The first two characters of the last ＊＊＊ heading choose the layout. Fewer than two
-            ' characters makes Substring raise; the Catch logs it.
-            Dim strName1 As String = UchiwakeNumber.Substring(0, 2)
+            ' The first two characters of the last ＊＊＊ heading choose the layout. A header before
+            ' any heading, or of another block, is passed over by one row.
+            Dim strName1 As String = CommonFunctions.Substring(UchiwakeNumber, 0, 2)
             Select Case strName1
                 Case "Ｂ単"
                     '名称取得
@@ -1937,7 +1937,7 @@ Public Class PrefectureLandImprovementReader
                     Entity.Bikou = Value
                     row = row + 3
                 Case Else
-
+                    row = row + 1
             End Select
 
         Catch ex As Exception
@@ -1970,7 +1970,7 @@ Public Class PrefectureLandImprovementReader
             'Uchiwake No
             Entity.UchiwakeNumber = UchiwakeNumber
 
-            Dim strName1 As String = UchiwakeNumber.Substring(0, 2)
+            Dim strName1 As String = CommonFunctions.Substring(UchiwakeNumber, 0, 2)
             Select Case strName1
                 Case "Ｓ単"
                     '単位取得
@@ -2118,7 +2118,9 @@ Public Class PrefectureLandImprovementReader
                     End If
 
                 Case Else
-
+                    ' A header before any heading, or of another block, is passed over with the
+                    ' rows a Ｓ単 header takes.
+                    row = row + 5
             End Select
 
 
