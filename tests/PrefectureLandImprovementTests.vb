@@ -235,10 +235,11 @@ Public Class PrefectureLandImprovementTests
     ''' <summary>
     ''' A header the block does not read: in the 特別単価表 before any ＊＊＊ heading (passed over by one
     ''' row), in the 施工単価表 under a Ｔ単 heading (passed over with its rows). Each keeps only its block
-    ''' number; the run goes on and the blocks and lines after them are read.
+    ''' number; the run goes on and the blocks and lines after them are read, as is a Ｓ単 header on the
+    ''' first row of the next 施工単価表 sheet.
     ''' </summary>
     <Fact>
-    Public Sub HeaderOfNoOrAnotherBlockIsPassedOver()
+    Public Sub HeaderOfNoOrAnotherBlockIsPassedOverAndOneAtASheetTopIsRead()
         AddMasters()
         Dim special = New Sheet("特別単価表").Row(2, 1, "特別単価表") _
             .Row(6, 1, "コード", "名称（規格）", "数量", "単位", "単価", "金額", "備考") _
@@ -251,13 +252,21 @@ Public Class PrefectureLandImprovementTests
             .Row(16, 2, "＊＊＊Ｔ単－３号＊＊＊") _
             .Row(18, 2, "Ｔ単－３号", Nothing, "m", Nothing, "10") _
             .Row(19, 2, "区画線工").Row(20, 2, "白線").Row(21, 2, "15cm").Row(22, 2, "名称") _
-            .Row(23, 2, "溶融式区画線").Row(24, 2, "15cm", "10", "m")
-        Dim result = Import(Cover(), New Sheet("積算書鏡２"), SecondCover(), Detail(), special, package)
+            .Row(23, 2, "溶融式区画線").Row(24, 2, "15cm", "10", "m") _
+            .Row(25, 2, "＊＊＊Ｓ単－４号＊＊＊").Row(27, 1, "- 2 -")
+        Dim nextPage = New Sheet("施工単価表２").Row(2, 1, "施工単価表") _
+            .Row(6, 1, "コード", "名称", "数量", "単位", "単価", "金額", "備考") _
+            .Row(7, 2, "Ｓ単－４号", Nothing, "m", Nothing, "8") _
+            .Row(8, 2, "排水工").Row(9, 2, "U字溝").Row(10, 2, "300型").Row(11, 2, "名称") _
+            .Row(12, 2, "U字溝据付").Row(13, 2, "300B", "20", "m")
+        Dim result = Import(Cover(), New Sheet("積算書鏡２"), SecondCover(), Detail(), special, package, nextPage)
         Assert.True(result.ExitCode = 1, result.Log)
 
-        Assert.Equal({"||||0", "Ｔ単２号|区画線工|白線 15cm|箇所|3", "Ｓ単１号|舗装工|t=5cm|m2|50", "Ｔ単３号||||0"},
+        Assert.Equal({"||||0", "Ｔ単２号|区画線工|白線 15cm|箇所|3", "Ｓ単１号|舗装工|t=5cm|m2|50", "Ｔ単３号||||0",
+                      "Ｓ単４号|排水工|U字溝|m|8"},
                      Rows("SELECT uchiwake_nbr, meisyo, kikaku, tani_name, suryo FROM wk_kj_sekouchiwake"))
-        Assert.Equal({"Ｔ単２号|1|溶融式区画線|15cm|m|40", "Ｓ単１号|1|アスファルト合材|密粒度13|t|12.5", "Ｔ単３号|1|溶融式区画線|15cm|m|10"},
+        Assert.Equal({"Ｔ単２号|1|溶融式区画線|15cm|m|40", "Ｓ単１号|1|アスファルト合材|密粒度13|t|12.5", "Ｔ単３号|1|溶融式区画線|15cm|m|10",
+                      "Ｓ単４号|1|U字溝据付|300B|m|20"},
                      Rows("SELECT uchiwake_nbr, meisai_gyo_nbr, meisyo, kikaku, tani_name, CAST(suryo AS DOUBLE) FROM wk_kj_sekouchiwake_d"))
     End Sub
 

@@ -2113,7 +2113,7 @@ Public Class PrefectureLandImprovementReader
                     ' gyoCount is always 0 by this point, so row advances by 5: a header at row 20
                     ' moves to 25. After a sheet change that lands on row 7, row stays where it
                     ' is.
-                    If row <> 7 Then
+                    If row <> 7 OrElse Not sheetChange Then
                         row = row + (6 + gyoCount - 1)
                     End If
 
