@@ -144,11 +144,11 @@ Public Class AgricultureAndForestryWorksTests
         Execute("INSERT INTO ma_unit_cost_effective_date (anno_domini_date, ad_publications_date, years) VALUES ('2019-05-01', '2019-05-01', 2019)")
         Dim cover = New Sheet("表紙").Row(2, 4, "表紙")
         Dim cases = {
-            Tuple.Create("設計書データ一覧表: digits narrowed and padded, spaces and width dropped, first digit of the advance rate, 4週8休",
+            Tuple.Create("設計書データ一覧表: digits narrowed and padded, spaces and width dropped, the 15% advance class, 4週8休",
                 New Sheet("一覧").Row(2, 2, "設計書データ一覧表").Row(3, 1, "工種区分", "道路 改良").Row(4, 1, "基礎単価適用年度", "令和５年４月１日").
                     Row(5, 1, "単価地区", "西地区").Row(6, 1, "施工地域及び工事場所", "山間僻地及び離島").Row(7, 1, "前払い金支出割合", "１５％以下").
                     Row(8, 1, "週休2日補正", "4週8休補正").Row(9, 1, "-"),
-                "2023/04/01 0:00:00|2022|西地区||110|010|20|0|3|1"),
+                "2023/04/01 0:00:00|2022|西地区||110|010|10|0|3|1"),
             Tuple.Create("工事設計書 + 設計書総括情報: 付 and what follows dropped, 元年, code and name split, 金銭的保証",
                 New Sheet("設計書").Row(2, 2, "工事設計書").Row(3, 2, "設計書総括情報").Row(8, 1, "単価適用年月日", "令和元年5月1日付").
                     Row(9, 1, "単価適用地区", "東地区").Row(10, 1, "前払率（％）", "2").Row(11, 1, "工種", "道路", "改良").
@@ -165,6 +165,69 @@ Public Class AgricultureAndForestryWorksTests
             Dim got As String = Fields(h, "TanTekYmd", "ProductivityYears", "TikuName", "TikuCode", "Kousyu", "TikuHosei", "Maebarai", "Hosyou", "ShukyuFlag", "ImageUp")
             Assert.True(c.Item3 = got, c.Item1 & ": " & got)
         Next
+    End Sub
+
+    <Fact>
+    Public Sub CoverValuesAreReadWhateverTheirLengthOrClass()
+        AddMasters(2, "道路改良")
+        Dim cover = New Sheet("表紙").Row(2, 4, "表紙")
+        Dim header = Function(r As Object) Fields(CType(r.GetType.GetProperty("ConstructionHeaderData", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(r), IList)(0),
+                                                  "KoujiName", "KoujiBasyo", "TikuCode", "TikuName", "Maebarai", "Hosyou", "ImageUp")
+        Dim got As New List(Of String)
+        ' 設計書データ一覧表: the name as read, the 25% class, a guarantee text under four characters.
+        got.Add(header(ReadBook("", cover, New Sheet("一覧").Row(2, 2, "設計書データ一覧表").Row(3, 1, "工事名称", "林道工事").
+                                    Row(4, 1, "前払い金支出割合", "２５％以下").Row(5, 1, "契約保証", "なし").Row(6, 1, "-"), Summary())))
+        ' 設計書総括情報: the advance rate by its first digit or by its class.
+        For Each advance In {"１", "２５％以下", "３５％以下"}
+            got.Add(header(ReadBook("工事", cover, New Sheet("設計書").Row(2, 2, "工事設計書").Row(3, 2, "設計書総括情報").Row(8, 1, "前払率（％）", advance).Row(9, 1, "-"), Summary())))
+        Next
+        ' 経費計算条件表: the rate read is kept.
+        got.Add(header(ReadBook("工事", cover, New Sheet("経費").Row(2, 2, "経費計算条件表").Row(3, 1, "前払金支出割合区分", Nothing, "２").Row(4, 1, "消費税率の選択").Row(5, 1, "-"), Summary())))
+        ' 工事年度: a two-digit area code, a short value above 備考, the class after the
+        ' advance-payment label, and rows below 備考 left unread.
+        got.Add(header(ReadBook("工事", cover, New Sheet("年度").Row(2, 2, "工事年度", Nothing, "令和5年度").Row(3, 1, "単価地区", Nothing, "46南地区").
+                                    Row(4, 1, "工種", Nothing, "道路").Row(5, 1, "備考", Nothing, "前払金支出割合区分：２５％以下").
+                                    Row(6, 1, Nothing, Nothing, "契約保証に係る補正を行わない").Row(7, 1, "単価地区", Nothing, "北地区").Row(8, 1, "-"), Summary())))
+        ' A title sheet with the name above the place.
+        got.Add(header(ReadBook("", New Sheet("表紙").Row(3, 1, "工事名", "林道工事").Row(4, 1, "施工位置", "霧島市").Row(5, 1, "-"), Summary())))
+        Assert.Equal({"林道工事||||20|9|1", "工事|場所|||20|0|", "工事|場所|||20|0|", "工事|場所|||30|0|", "工事|場所|||30|0|",
+                      "工事|場所|46|南地区|20|9|", "林道工事|霧島市|||0|0|"}, got)
+    End Sub
+
+    <Fact>
+    Public Sub CommonTemporaryDetailSheetRowsWithoutQuantityAreKept()
+        ' A 共通仮設費 row links 明2, a 明細書 whose quantity runs over two columns: a row with
+        ' no quantity is stored with 0.
+        AddMasters(2, "道路改良")
+        Dim cover = New Sheet("表紙").Row(2, 4, "表紙")
+        Dim design = New Sheet("設計書").Row(2, 2, "工事設計書").Row(5, 9, "基礎単価適用年月日", "令和5年4月1日").Row(6, 9, "契約保証に掛る補正", "しない").Row(7, 1, "-")
+        Dim summary = New Sheet("内訳").Row(2, 1, "本工事費内訳書").Row(3, 1, "費目・工種・種別・細目", "数量", "単位", "単価", "明細単価番号", "摘要").
+            Row(4, 1, "本工事費").Row(5, 2, "1", "式").Row(6, 1, "  法面工").Row(7, 1, "土羽", "50", "m2", Nothing, "S0001").
+            Row(8, 1, "直接工事費計").Row(9, 1, "共通仮設費（積上げ）").Row(10, 1, "運搬費").Row(11, 2, "1", "式", Nothing, "明2").
+            Row(12, 1, "共通仮設費計").Row(13, 1, "純工事費").Row(14, 1, "工事価格").Row(15, 1, "-").Row(16, 1, "- 1 -")
+        Dim detail = New Sheet("明細").Row(2, 1, "第2明細書").Row(4, 1, "名称・規格", "数量", Nothing, "単位", "単価", "金額", "明細単価番号", "摘要").
+            Row(5, 1, "ダンプ運搬").Row(6, 1, "10t車", "2", "0", "台").Row(7, 1, "交通誘導").Row(8, 1, "警備員", Nothing, Nothing, "人日").
+            Row(9, 1, "計").Row(10, 1, "-").Row(11, 1, "- 2 -")
+        Dim reader = ReadBook("工事", cover, design, summary, detail)
+        Assert.Equal({"運搬費||1|式", "ダンプ運搬|10t車|20|台", "交通誘導|警備員|0|人日"},
+                     List(reader, "CommonTemporaryInstallation", "Meisyo", "Kikaku", "Suryo1", "TaniName"))
+    End Sub
+
+    <Fact>
+    Public Sub LinkedUnitPriceSheetIsReadUpToItsTotal()
+        ' A detail row whose code links M1 and whose remark is a unit-price table reads the sheet
+        ' holding M1 below its title, row after row up to its 計.
+        AddMasters(2, "道路改良")
+        Dim cover = New Sheet("表紙").Row(2, 4, "表紙")
+        Dim design = New Sheet("設計書").Row(2, 2, "工事設計書").Row(5, 9, "基礎単価適用年月日", "令和5年4月1日").Row(6, 9, "契約保証に掛る補正", "しない").Row(7, 1, "-")
+        Dim summary = New Sheet("内訳").Row(2, 1, "本工事費内訳書").Row(3, 1, "費目・工種・種別・細目", "数量", "単位", "単価", "明細単価番号", "摘要").
+            Row(4, 1, "本工事費").Row(5, 2, "1", "式").Row(6, 1, "  掘削工").Row(6, 5, "M1").Row(7, 1, "土砂", "100", "m3", Nothing, "施1").
+            Row(8, 1, "工事価格").Row(9, 1, "-").Row(10, 1, "- 1 -")
+        Dim linked = New Sheet("明細").Row(2, 1, "第1明細書").Row(3, 2, "M1 掘削工").Row(4, 2, "名称・規格", "数量", "単位", "単価", "金額", "明細単価番号", "摘要").
+            Row(5, 2, "バックホウ運転").Row(6, 2, "山積0.8m3", "2.5", "日", "45000").Row(7, 2, "普通作業員").Row(8, 2, "世話役含む", "1", "人", "21000").
+            Row(9, 2, "計").Row(10, 1, "-").Row(11, 1, "- 2 -")
+        Dim reader = ReadBook("工事", cover, design, summary, linked)
+        Assert.Equal({"バックホウ運転|山積0.8m3|2.5", "普通作業員|世話役含む|1"}, List(reader, "ConstructionBreakdownDetailData", "Meisyo", "Kikaku", "Suryo"))
     End Sub
 
     <Fact>
@@ -198,7 +261,7 @@ Public Class AgricultureAndForestryWorksTests
     Public Sub SheetsAreFoundByTheirTitles()
         AddMasters(2, "道路改良")
         ' Without a name from detection it is read from the sheet two before the summary (本工事内訳書
-        ' is the other summary title; the scan ends at the name, so the place comes first); a ローカルマスタ一覧表 title may sit in column 3 and the list
+        ' is the other summary title; here the place comes first); a ローカルマスタ一覧表 title may sit in column 3 and the list
         ' goes on while the next sheet has it at the same place. A price that is no number leaves
         ' the record at 0.
         Dim title = New Sheet("表紙").Row(3, 1, "施工位置", "霧島市").Row(4, 1, "工事名", "林道", "工事").Row(5, 1, "-")

@@ -131,7 +131,7 @@ Partial Public Class AgricultureAndForestryWorksReader
                             ' question mark.
                             If InStr(Hent.KoujiName, "？") > 0 OrElse Hent.KoujiName = "" Then
                                 wkdetail = _npo.GetCellString(i, j + 1, False, True)
-                                Hent.KoujiName = GetKindOfConstructionCode(wkdetail)
+                                Hent.KoujiName = wkdetail
                             End If
                         Case "工種区分"
                             wkdetail = _npo.GetCellString(i, j + 1, False, True)
@@ -191,17 +191,16 @@ Partial Public Class AgricultureAndForestryWorksReader
 
                         Case "前払い金支出割合"
                             ' Wide makes the digits and % full-width to match the literals below.
-                            ' The branches run in order, so a value that starts with 1, 2, 3 or 5
-                            ' is decided by that digit before the phrase checks after it. No match
-                            ' gives 0.
+                            ' A value that starts with 1, 2, 3 or 5 is decided by that digit, unless
+                            ' it is one of the percentage classes. No match gives 0.
                             wkdetail = StrConv(_npo.GetCellString(i, j + 1, False, True), VbStrConv.Wide)
                             If CommonFunctions.MatchingValues(wkdetail, "補正無し", "４０％以下") Then
                                 Hent.Maebarai = 40
-                            ElseIf CommonFunctions.Substring(wkdetail, 0, 1) = "３" Then
+                            ElseIf CommonFunctions.Substring(wkdetail, 0, 1) = "３" AndAlso Not CommonFunctions.MatchingValues(wkdetail, "３５％以下") Then
                                 Hent.Maebarai = 40
-                            ElseIf CommonFunctions.Substring(wkdetail, 0, 1) = "２" OrElse CommonFunctions.MatchingValues(wkdetail, "３５％以下") Then
+                            ElseIf (CommonFunctions.Substring(wkdetail, 0, 1) = "２" AndAlso Not CommonFunctions.MatchingValues(wkdetail, "２５％以下")) OrElse CommonFunctions.MatchingValues(wkdetail, "３５％以下") Then
                                 Hent.Maebarai = 30
-                            ElseIf CommonFunctions.Substring(wkdetail, 0, 1) = "１" OrElse CommonFunctions.MatchingValues(wkdetail, "２５％以下") Then
+                            ElseIf (CommonFunctions.Substring(wkdetail, 0, 1) = "１" AndAlso Not CommonFunctions.MatchingValues(wkdetail, "１５％以下")) OrElse CommonFunctions.MatchingValues(wkdetail, "２５％以下") Then
                                 Hent.Maebarai = 20
                             ElseIf CommonFunctions.Substring(wkdetail, 0, 1) = "５" OrElse CommonFunctions.MatchingValues(wkdetail, "１５％以下") Then
                                 Hent.Maebarai = 10
@@ -220,7 +219,7 @@ Partial Public Class AgricultureAndForestryWorksReader
                                 wkdetail &= _npo.GetCellString(i, k, False, True)
                             Next
 
-                            If CommonFunctions.MatchingValues(wkdetail.Substring(wkdetail.Length - 4, 4), "する場合", "してある", "てある。") Then
+                            If CommonFunctions.MatchingValues(CommonFunctions.Substring(wkdetail, wkdetail.Length - 4, 4), "する場合", "してある", "てある。") Then
                                 Hent.Hosyou = "1"
                             Else
                                 Hent.Hosyou = "9"

@@ -163,12 +163,12 @@ Namespace Utility
 
                                 If wkCellStr = "補正無し" OrElse wkCellStr = "４０％以下" Then
                                     Hent.Maebarai = 40
-                                ElseIf CommonFunctions.Substring(wkCellStr, 0, 1) = "３" Then
+                                ElseIf CommonFunctions.Substring(wkCellStr, 0, 1) = "３" AndAlso wkCellStr <> "３５％以下" Then
                                     Hent.Maebarai = 40
-                                ElseIf CommonFunctions.Substring(wkCellStr, 0, 1) = "２" OrElse wkCellStr = "３５％以下" Then
+                                ElseIf (CommonFunctions.Substring(wkCellStr, 0, 1) = "２" AndAlso wkCellStr <> "２５％以下") OrElse wkCellStr = "３５％以下" Then
                                     Hent.Maebarai = 30
-                                ElseIf CommonFunctions.Substring(wkCellStr, 0, 1) = "１" OrElse wkCellStr = "２５％以下" Then
-                                    Hent.Maebarai = wkCellStr
+                                ElseIf (CommonFunctions.Substring(wkCellStr, 0, 1) = "１" AndAlso wkCellStr <> "１５％以下") OrElse wkCellStr = "２５％以下" Then
+                                    Hent.Maebarai = 20
                                 ElseIf CommonFunctions.Substring(wkCellStr, 0, 1) = "５" OrElse wkCellStr = "１５％以下" Then
                                     Hent.Maebarai = 10
                                 Else
@@ -404,9 +404,8 @@ Namespace Utility
                                     wkCellStr = wkCellStr & _npo.GetCellString(intRow, intCol2, False, True)
                                 Next
 
-                                ' Compares everything after the first four characters. Text
-                                ' shorter than four characters throws.
-                                If wkCellStr.Substring(4).Equals("する場合") Then
+                                ' Compares everything after the first four characters.
+                                If CommonFunctions.Substring(wkCellStr, 4).Equals("する場合") Then
                                     Hent.Hosyou = "1"
                                 Else
                                     Hent.Hosyou = "9"
@@ -520,11 +519,9 @@ Namespace Utility
                                 ' 地区名称
                                 wkCellStr = _npo.GetCellString(intRow, intCol + wkStrCol, True, True)
 
-                                ' The numeric test reads different positions from the ones used to
-                                ' take the code.
                                 If IsNumeric(CommonFunctions.Substring(wkCellStr, 0, 2)) Then
                                     ' 両方
-                                    Hent.TikuCode = CommonFunctions.Substring(wkCellStr, 1, 2)
+                                    Hent.TikuCode = CommonFunctions.Substring(wkCellStr, 0, 2)
                                     Hent.TikuName = CommonFunctions.Substring(wkCellStr, 2)
                                 Else
                                     Hent.TikuCode = String.Empty
@@ -540,7 +537,7 @@ Namespace Utility
                                 wkCellStr = _npo.GetCellString(intRow - 1, intCol + wkStrCol, True, True)
 
                                 If Not wkCellStr.Equals(String.Empty) Then
-                                    If wkCellStr.Substring(0, 4) = "施工地域" Then
+                                    If CommonFunctions.Substring(wkCellStr, 0, 4) = "施工地域" Then
 
                                         Select Case Tortalix.Standard.CommonFunctions.Substring(wkCellStr, 5)
                                             Case "市街地(1)"
@@ -562,9 +559,9 @@ Namespace Utility
                                 wkCellStr = _npo.GetCellString(intRow, intCol + wkStrCol, True, True)
                                 If wkCellStr.Equals(String.Empty) Then
                                     Hent.Maebarai = 40
-                                ElseIf wkCellStr.Substring(0, 9) = "前払金支出割合区分" Then
-                                    Dim wkKubun As String = Tortalix.Standard.CommonFunctions.Substring(wkCellStr, 5)
-                                    If wkKubun.Substring(0, 4) = "補正無し" OrElse wkKubun = "４０％以下" Then
+                                ElseIf CommonFunctions.Substring(wkCellStr, 0, 9) = "前払金支出割合区分" Then
+                                    Dim wkKubun As String = Tortalix.Standard.CommonFunctions.Substring(wkCellStr, 10)
+                                    If CommonFunctions.Substring(wkKubun, 0, 4) = "補正無し" OrElse wkKubun = "４０％以下" Then
                                         Hent.Maebarai = 40
                                     ElseIf wkKubun = "３５％以下" Then
                                         Hent.Maebarai = 30
@@ -581,7 +578,7 @@ Namespace Utility
                                 wkCellStr = _npo.GetCellString(intRow + 1, intCol + wkStrCol, True, True)
 
                                 ' If the label is not there, Hosyou is left unchanged.
-                                If Not wkCellStr.Equals(String.Empty) AndAlso wkCellStr.Substring(0, 9) = "契約保証に係る補正" Then
+                                If Not wkCellStr.Equals(String.Empty) AndAlso CommonFunctions.Substring(wkCellStr, 0, 9) = "契約保証に係る補正" Then
 
                                     ' Only text ending in 行わない gives "9". Anything else after the
                                     ' label gives "0", unlike the other layouts, which use "1" or
@@ -594,7 +591,7 @@ Namespace Utility
                                 End If
 
                                 ' 項目を全て検索するとあるタイミングで値がクリアされる為、工事所在地の検索を行うタイミングで処理を終了
-                                Exit For
+                                Exit Sub
                         End Select
                     Next
                 Next

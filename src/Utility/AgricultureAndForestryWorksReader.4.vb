@@ -183,7 +183,6 @@ Namespace Utility
                                         Hent.Maebarai = KoujiHEntity.KoujiHMaebarai.S40
                                     End If
                                 End If
-                                Hent.Maebarai = KoujiHEntity.KoujiHMaebarai.No
                             Case "契約保証補正の有無"
                                 wroutputstring = _npo.GetCellString(i, j + 2, False, True)
                                 If wroutputstring.Substring(wroutputstring.Length - 2).Equals("要す") Then

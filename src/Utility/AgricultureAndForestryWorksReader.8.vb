@@ -114,10 +114,9 @@ Namespace Utility
                 End If
 
                 ' When one column separates Quantity and Unit, the quantity continues in that
-                ' column and its text is appended before conversion. If CDec cannot read the
-                ' result it throws, so the row is logged and row is not advanced.
+                ' column and its text is appended before it is read below.
                 If columnIndex.Unit - columnIndex.Quantity = 2 Then
-                    suuryou = CStr(CDec(suuryou & _npo.GetCellString(row + lvAdd, columnIndex.Quantity + 1, True, False)))
+                    suuryou = suuryou & _npo.GetCellString(row + lvAdd, columnIndex.Quantity + 1, True, False)
                 End If
 
                 Dim wk数量 As Decimal = 0
@@ -614,10 +613,9 @@ Namespace Utility
                                     wkrow = rowRng(0)
                                 End If
                             End If
-                            If _npo.GetCellString(wkrow, 2, False, True).Equals("計") Then
-                                Continue Do
-                            Else
-                                If _npo.GetCellString(wkrow, 7, False, True).Equals("P0000001") Then
+                            ' The item rows go on until the next row is the total.
+                            If Not _npo.GetCellString(wkrow, 2, False, True).Equals("計") Then
+                                If Not _npo.GetCellString(wkrow, 7, False, True).Equals("P0000001") Then
                                     Continue Do
                                 End If
                             End If

@@ -410,7 +410,8 @@ Namespace Utility
                         Next
 
                         ''各シートの設計書データ一覧表から工事名が拾えた場合
-                        If Hent.KoujiName.Equals(String.Empty) = False Then
+                        ' The scan goes on below the name for the place, up to the last row.
+                        If Hent.KoujiName.Equals(String.Empty) = False AndAlso (Hent.KoujiBasyo.Equals(String.Empty) = False OrElse I = IRange(IdxMax)) Then
 
                             cntSheet += 1
                             Exit For
