@@ -181,8 +181,11 @@ Public Class AgricultureAndForestryWorksTests
         For Each advance In {"１", "２５％以下", "３５％以下"}
             got.Add(header(ReadBook("工事", cover, New Sheet("設計書").Row(2, 2, "工事設計書").Row(3, 2, "設計書総括情報").Row(8, 1, "前払率（％）", advance).Row(9, 1, "-"), Summary())))
         Next
-        ' 経費計算条件表: the rate read is kept.
-        got.Add(header(ReadBook("工事", cover, New Sheet("経費").Row(2, 2, "経費計算条件表").Row(3, 1, "前払金支出割合区分", Nothing, "２").Row(4, 1, "消費税率の選択").Row(5, 1, "-"), Summary())))
+        ' 経費計算条件表: the rate read is kept, a one-character guarantee is read, and the area
+        ' correction has the code of the other layouts.
+        Dim expense = ReadBook("工事", cover, New Sheet("経費").Row(2, 2, "経費計算条件表").Row(3, 1, "前払金支出割合区分", Nothing, "２").
+                                   Row(4, 1, "施工地域・工事場所", "一般交通影響有り(2)").Row(5, 1, "契約保証補正の有無", Nothing, "無").Row(6, 1, "消費税率の選択").Row(7, 1, "-"), Summary())
+        got.Add(header(expense))
         ' 工事年度: a two-digit area code, a short value above 備考, the class after the
         ' advance-payment label, and rows below 備考 left unread.
         got.Add(header(ReadBook("工事", cover, New Sheet("年度").Row(2, 2, "工事年度", Nothing, "令和5年度").Row(3, 1, "単価地区", Nothing, "46南地区").
@@ -190,8 +193,9 @@ Public Class AgricultureAndForestryWorksTests
                                     Row(6, 1, Nothing, Nothing, "契約保証に係る補正を行わない").Row(7, 1, "単価地区", Nothing, "北地区").Row(8, 1, "-"), Summary())))
         ' A title sheet with the name above the place.
         got.Add(header(ReadBook("", New Sheet("表紙").Row(3, 1, "工事名", "林道工事").Row(4, 1, "施工位置", "霧島市").Row(5, 1, "-"), Summary())))
-        Assert.Equal({"林道工事||||20|9|1", "工事|場所|||20|0|", "工事|場所|||20|0|", "工事|場所|||30|0|", "工事|場所|||30|0|",
+        Assert.Equal({"林道工事||||20|9|1", "工事|場所|||20|0|", "工事|場所|||20|0|", "工事|場所|||30|0|", "工事|場所|||30|9|",
                       "工事|場所|46|南地区|20|9|", "林道工事|霧島市|||0|0|"}, got)
+        Assert.Equal({"005"}, List(expense, "ConstructionHeaderData", "TikuHosei"))
     End Sub
 
     <Fact>

@@ -145,16 +145,15 @@ Namespace Utility
                                 ElseIf wroutputstring = "一般交通影響有り(1)" Then
                                     Hent.TikuHosei = "004"
                                 ElseIf wroutputstring = "一般交通影響有り(2)" Then
-                                    Hent.TikuHosei = "0052"
+                                    Hent.TikuHosei = "005"
                                 Else
                                     Hent.TikuHosei = "008"
                                 End If
 
                             Case "現場環境改善費の補正", "イメージアップ経費の補正"
                                 wroutputstring = _npo.GetCellString(i, j + 2, False, False)
-                                ' The last two characters decide the flag. A value shorter than
-                                ' two characters throws and is logged.
-                                If wroutputstring.Substring(wroutputstring.Length - 2).Equals("なし") Then
+                                ' The last two characters decide the flag.
+                                If CommonFunctions.Substring(wroutputstring, wroutputstring.Length - 2).Equals("なし") Then
                                     Hent.ImageUp = "0"
                                 Else
                                     Hent.ImageUp = "1"
@@ -185,7 +184,7 @@ Namespace Utility
                                 End If
                             Case "契約保証補正の有無"
                                 wroutputstring = _npo.GetCellString(i, j + 2, False, True)
-                                If wroutputstring.Substring(wroutputstring.Length - 2).Equals("要す") Then
+                                If CommonFunctions.Substring(wroutputstring, wroutputstring.Length - 2).Equals("要す") Then
                                     Hent.Hosyou = "1"
                                 Else
                                     Hent.Hosyou = "9"
