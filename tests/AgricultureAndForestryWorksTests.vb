@@ -110,6 +110,67 @@ Public Class AgricultureAndForestryWorksTests
         Assert.Equal(2, Rows("SELECT * FROM wk_kj_sekouchiwake_d").Length)
     End Sub
 
+    ' ---- Quantities over two columns, short names and rows below a detail line, through the exe (code 6) ----
+
+    ''' <summary>Runs code 6 on the cover and design sheets of Workbook, the given sheets before and after the design sheet.</summary>
+    Private Shared Function RunCode6(before As Sheet(), ParamArray after() As Sheet) As RunResult
+        AddMasters(1, "道路改良")
+        Dim cover = New Sheet("表紙").Row(2, 4, "閲覧設計書").Row(3, 1, "工事名", "林道開設工事").Row(4, 1, "工事箇所", "霧島市牧園町")
+        Dim design = New Sheet("設計書").Row(2, 2, "工事設計書").Row(4, 9, "工種区分", "道路改良").Row(5, 9, "基礎単価適用年月日", "令和5年4月1日付公共").Row(10, 1, "- 0 -")
+        Dim sheets = {cover}.Concat(before).Concat({design}).Concat(after).ToArray
+        Dim result = RunProgram("user01", "1", "11", MakeWorkbook(Path.Combine(NewFolder(), "norin.xls"), sheets))
+        Assert.True(result.ExitCode = 1, result.Log)
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub QuantitiesOverTwoColumnsAndRowsBelowADetailLineAreStored()
+        ' 数量 spans two columns (the unit two columns right of it). A heading without a quantity
+        ' stores 0; 準備費 without a code is a heading; a row indented under a heading after a
+        ' detail line is a detail line too. The 施工単価表 (title on row 3) joins ".5" from the
+        ' second quantity column also when a blank row stands under the name.
+        Dim summary = New Sheet("内訳").Row(2, 1, "本工事費内訳書").Row(3, 1, "費目・工種・種別・細目", "数量", Nothing, "単位", "単価", "明細単価番号", "摘要").
+            Row(4, 1, "本工事費").Row(5, 2, "1", Nothing, "式").Row(6, 1, "  準備費").Row(7, 2, "1", Nothing, "式").
+            Row(8, 1, "    掘削工").Row(9, 2, "1", Nothing, "式").
+            Row(10, 1, "      バックホウ掘削").Row(11, 1, "山積0.8m3", "120", Nothing, "m3", Nothing, "S0101").
+            Row(12, 1, "      床掘り").Row(13, 2, "12", ".5", "m3").Row(14, 1, "    法面工").Row(15, 4, "式").
+            Row(16, 1, "直接工事費計").Row(17, 1, "共通仮設費（積上げ）").Row(18, 1, "運搬費").Row(19, 2, "1", Nothing, "式").
+            Row(20, 1, "  ダンプ運搬").Row(21, 1, "10t車", "20", Nothing, "台", Nothing, "S0002").
+            Row(22, 1, "  交通誘導").Row(23, 1, "警備員", "10", Nothing, "人日").Row(24, 1, "安全施設").Row(25, 4, "式").
+            Row(26, 1, "工事価格").Row(27, 1, "-").Row(28, 1, "- 1 -")
+        Dim breakdown = New Sheet("単価表").Row(3, 2, "【第1号施工単価表】").Row(4, 2, "掘削工 100 m3 当り").Row(5, 2, "土砂 普通").
+            Row(6, 2, "名称・規格", "数量", Nothing, "単位", "単価", "金額", "明細単価番号", "摘要").
+            Row(7, 2, "バックホウ運転").Row(8, 2, "山積0.8m3", "2", ".5", "日", "45000").
+            Row(9, 2, "普通作業員").Row(11, 2, "世話役含む", "1", ".5", "人", "21000").
+            Row(12, 2, "特殊作業員").Row(14, 3, "3", Nothing, "人", "24000").Row(15, 2, "計").Row(16, 1, "-").Row(17, 1, "- 2 -")
+        RunCode6({}, summary, breakdown)
+        Assert.Equal({"1|1|0|0|0|本工事費||1|式|", "2|1|1|0|0|準備費||1|式|", "3|1|1|1|0|掘削工||1|式|",
+                      "4|1|1|1|1|バックホウ掘削|山積0.8m3|120|m3|S0101", "5|1|1|1|2|床掘り||12.5|m3|", "6|1|1|2|0|法面工||0|式|"},
+                     Rows("SELECT nbr, block_nbr1, block_nbr2, block_nbr3, meisai_nbr, meisyo, kikaku, suryo1, tani_name, bikou1 FROM wk_kj_uchiwake_d ORDER BY nbr"))
+        Assert.Equal({"1|1|0|運搬費||1|式|", "2|1|1|ダンプ運搬|10t車|20|台|S0002", "3|1|2|交通誘導|警備員|10|人日|", "4|2|0|安全施設||0|式|"},
+                     Rows("SELECT nbr, block_nbr1, meisai_nbr, meisyo, kikaku, suryo1, tani_name, bikou2 FROM wk_kj_uchiwake_k ORDER BY nbr"))
+        Assert.Equal({"1|バックホウ運転|山積0.8m3|2.5|日|45000", "2|普通作業員|世話役含む|1.5|人|21000", "3|特殊作業員||3|人|24000"},
+                     Rows("SELECT meisai_gyo_nbr, meisyo, kikaku, suryo, tani_name, tanka FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
+    End Sub
+
+    <Fact>
+    Public Sub NamesEndingInACodeKeepTheirLevelsAndShortNames()
+        ' Under 積算条件表 a code may end the name; names shorter than five characters are kept,
+        ' the level follows the indent, and a heading without a quantity stores 0.
+        Dim conditions = New Sheet("条件").Row(2, 2, "積算条件表").Row(4, 1, "単価適用年月日", Nothing, "：令和5年4月1日").Row(5, 1, "単価", Nothing, "東地区").Row(6, 1, "-")
+        Dim summary = New Sheet("内訳").Row(2, 1, "本工事費内訳書").Row(3, 1, "費目・工種・施工名称など", "数量", Nothing, "単位", "単価", "備考").
+            Row(4, 1, "道路改良工事その1").Row(5, 2, "1", Nothing, "式").Row(6, 1, "  擁壁設置工").Row(7, 2, "1", Nothing, "式").
+            Row(8, 1, "    床掘りS0012").Row(9, 2, "12", ".5", "m3").Row(10, 1, "  土工").Row(11, 2, "1", Nothing, "式").
+            Row(12, 1, "直接工事費計").Row(13, 1, "運搬費").Row(14, 2, "1", Nothing, "式").
+            Row(15, 1, "  ダンプ運搬S0002").Row(16, 1, "10t車", "20", Nothing, "台").Row(17, 1, "交通安全施設").Row(18, 4, "式").
+            Row(19, 1, "工事価格").Row(20, 1, "-").Row(21, 1, "- 1 -")
+        RunCode6({conditions}, summary)
+        Assert.Equal({"1|1|0|0|道路改良工事その1||1|式|", "2|1|1|0|擁壁設置工||1|式|", "3|1|1|1|床掘り||12.5|m3|S0012", "4|1|2|0|土工||1|式|"},
+                     Rows("SELECT nbr, block_nbr1, block_nbr2, meisai_nbr, meisyo, kikaku, suryo1, tani_name, bikou1 FROM wk_kj_uchiwake_d ORDER BY nbr"))
+        Assert.Equal({"1|1|0|運搬費||1|式|", "2|1|1|ダンプ運搬|10t車|20|台|S0002", "3|2|0|交通安全施設||0|式|"},
+                     Rows("SELECT nbr, block_nbr1, meisai_nbr, meisyo, kikaku, suryo1, tani_name, bikou1 FROM wk_kj_uchiwake_k ORDER BY nbr"))
+    End Sub
+
     ' ---- The reader's own rules, read in this process (the reader is Public, its members Friend) ----
 
     ''' <summary>Runs AgricultureAndForestryWorksReader.Read on a workbook, as PdfImportBatch does.</summary>

@@ -223,12 +223,11 @@ Namespace Utility
 
                                 ' When the unit column is two columns after quantity, the quantity
                                 ' is split over Quantity and Quantity+1, and the two cells are
-                                ' joined before conversion, e.g. "12" and ".5" give 12.5. If the
-                                ' joined text is not numeric, CDec throws and the row ends in the
-                                ' Catch.
+                                ' joined before conversion, e.g. "12" and ".5" give 12.5. Joined
+                                ' text that is not numeric is read as below (empty gives 0).
                                 If columnIndex.Unit - columnIndex.Quantity = 2 Then
                                     'マニラの場合は数量
-                                    Tn = CDec(Tn + _npo.GetCellString(row + NextStep1, columnIndex.Quantity + 1, True, False))
+                                    Tn = Tn + _npo.GetCellString(row + NextStep1, columnIndex.Quantity + 1, True, False)
                                 End If
 
                                 '単位をTnに設定されて場合
@@ -284,16 +283,19 @@ Namespace Utility
                             End If
 
                             Sn = wStr.Length
-                            ' The name needs at least five characters here, or Substring throws
-                            ' and the row ends in the Catch. For example, "掘削工S0012" gives Ty
-                            ' "S0012" and the name "掘削工". A tail starting with a letter other than
-                            ' S, R or T stays in the name.
-                            Ky = wStr.Substring(Sn - 5)
+                            ' Only a name of five characters or more can end in a code. For
+                            ' example, "掘削工S0012" gives Ty "S0012" and the name "掘削工". A tail
+                            ' starting with a letter other than S, R or T stays in the name.
+                            If Sn >= 5 Then
+                                Ky = wStr.Substring(Sn - 5)
 
-                            If Ky.Substring(0, 1) = "S" OrElse Ky.Substring(0, 1) = "R" OrElse Ky.Substring(0, 1) = "T" Then
-                                Ty = Ky
-                                wStr = wStr.Substring(0, Sn - 5)
+                                If Ky.Substring(0, 1) = "S" OrElse Ky.Substring(0, 1) = "R" OrElse Ky.Substring(0, 1) = "T" Then
+                                    Ty = Ky
+                                    wStr = wStr.Substring(0, Sn - 5)
+                                End If
                             End If
+                            ' The indent below is counted from 0, as in the other layout.
+                            Sn = 0
 
                             ' Up to three following rows are probed for the unit. Kt keeps the
                             ' first non-empty remark.
@@ -348,7 +350,7 @@ Namespace Utility
 
                             If columnIndex.Unit - columnIndex.Quantity = 2 Then
                                 'マニラの場合は数量
-                                Tn = CDec(Tn + _npo.GetCellString(row + NextStep1, columnIndex.Quantity + 1, True, False))
+                                Tn = Tn + _npo.GetCellString(row + NextStep1, columnIndex.Quantity + 1, True, False)
                             End If
 
                             If IsNumeric(Tn) Then
@@ -385,7 +387,7 @@ Namespace Utility
                              , "技術管理費" _
                              , "事業損失防止施設費" _
                              } _
-                             ) AndAlso Ty.Substring(0, 1).Equals("H")) _
+                             ) AndAlso CommonFunctions.Substring(Ty, 0, 1).Equals("H")) _
                           OrElse (InStr(wStr, "一括計上価格") > 0 OrElse InStr(wStr, "無償貸与機械･支給品費") > 0)) Then
 
                     _SkipFlg = False
@@ -641,6 +643,9 @@ Namespace Utility
                     End If
                     row = row + NextStep1
                 End If
+
+                ' A row one level below a detail line (6) is a detail line too.
+                If _KatanOuNum > 6 Then _KatanOuNum = 6
 
                 ' This remembers the indent for the level just chosen, so the lookups below can
                 ' map a later indent back to this level.

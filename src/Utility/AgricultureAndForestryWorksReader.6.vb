@@ -189,7 +189,7 @@ Namespace Utility
                                 ' split over two cells and joined before conversion. For example,
                                 ' "12" and ".5" become 12.5.
                                 If (columnIndex.Unit - columnIndex.Quantity) = 2 Then
-                                    suryoString = CStr(CDec(suryoString & _npo.GetCellString(row + w, columnIndex.Quantity + 1)))
+                                    suryoString = suryoString & _npo.GetCellString(row + w, columnIndex.Quantity + 1)
                                 End If
 
                                 If IsNumeric(suryoString) Then
@@ -215,15 +215,17 @@ Namespace Utility
                                 kindOfConstructionTemp = kindOfConstructionTemp.Substring(0, length - 1)
                             End If
                             length = kindOfConstructionTemp.Length
-                            ' In this layout, a code may be attached to the end of the name. When
-                            ' the last five characters start with S, R or T, they become the code
-                            ' and are removed from the name. For example, a name ending in "S1234"
-                            ' gives itemPrice1 "S1234".
-                            constructionNameOriginal = kindOfConstructionTemp.Substring((length - 5))
+                            ' In this layout, a code may be attached to the end of a name of five
+                            ' characters or more. When the last five characters start with S, R or
+                            ' T, they become the code and are removed from the name. For example, a
+                            ' name ending in "S1234" gives itemPrice1 "S1234".
+                            If length >= 5 Then
+                                constructionNameOriginal = kindOfConstructionTemp.Substring((length - 5))
 
-                            If (constructionNameOriginal.Substring(0, 1) = "S" OrElse constructionNameOriginal.Substring(0, 1) = "R" OrElse constructionNameOriginal.Substring(0, 1) = "T") Then
-                                itemPrice1 = constructionNameOriginal
-                                kindOfConstructionTemp = kindOfConstructionTemp.Substring(0, (length - 5))
+                                If (constructionNameOriginal.Substring(0, 1) = "S" OrElse constructionNameOriginal.Substring(0, 1) = "R" OrElse constructionNameOriginal.Substring(0, 1) = "T") Then
+                                    itemPrice1 = constructionNameOriginal
+                                    kindOfConstructionTemp = kindOfConstructionTemp.Substring(0, (length - 5))
+                                End If
                             End If
 
                             ' Only up to three rows below are searched here. The first non-empty
@@ -250,7 +252,7 @@ Namespace Utility
                             suryoString = _npo.GetCellString(row + w, columnIndex.Quantity)
 
                             If (columnIndex.Unit - columnIndex.Quantity) = 2 Then
-                                suryoString = CStr(CDec(suryoString & _npo.GetCellString(row + w, columnIndex.Quantity + 1)))
+                                suryoString = suryoString & _npo.GetCellString(row + w, columnIndex.Quantity + 1)
                             End If
 
                             If IsNumeric(suryoString) Then
@@ -445,6 +447,9 @@ Namespace Utility
 
                     End If
                 End If
+
+                ' A row one level below a detail line (6) is a detail line too.
+                If aFlg > 6 Then aFlg = 6
 
                 ' Records this row's indent against its level, so a later row with less indent can
                 ' find its level in the search below. The index is the level just chosen, so aFlg

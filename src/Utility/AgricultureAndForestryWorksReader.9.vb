@@ -375,6 +375,7 @@ Namespace Utility
 						For j As Integer = 0 To 2
 							Wk2 += _npo.GetCellString(row + i, columnindex.ItemPrice + j, True, False)
 						Next
+						Wk1 = _npo.GetCellString(row + i, columnindex.Quantity, True, False)
 					End If
 					If Wk.Equals(String.Empty) AndAlso Wk2.Equals(String.Empty) AndAlso Wk1.Equals(String.Empty) Then
 						i += 1
@@ -470,8 +471,8 @@ Namespace Utility
 					SuryouF = _npo.GetCellString(row + i, columnindex.Quantity, True, False)
 					' In this layout the quantity can be split over two cells. A numeric second
 					' part is appended as text before parsing, so "12" and ".5" give 12.5.
-					If _TitleRow = 3 And columnindex.Unit - columnindex.Quantity = 2 AndAlso IsNumeric(_npo.GetCellString(row + i, columnindex.Quantity + i, True, False)) Then
-						SuryouF = SuryouF & _npo.GetCellString(row + i, columnindex.Quantity + i, True, False)
+					If _TitleRow = 3 And columnindex.Unit - columnindex.Quantity = 2 AndAlso IsNumeric(_npo.GetCellString(row + i, columnindex.Quantity + 1, True, False)) Then
+						SuryouF = SuryouF & _npo.GetCellString(row + i, columnindex.Quantity + 1, True, False)
 					End If
 					' Blank or non-numeric quantities are stored as 0.
 					If IsNumeric(SuryouF) Then
