@@ -202,8 +202,7 @@ Namespace Utility
                         PricerowArr(1) = _npo.LastRowNum
                         pricecol = New PriceListColumnIndex(sheetNo)
                         ' Without a header on a later sheet, the read ends. On the first sheet the
-                        ' exception below is caught by the empty handler, so this also only ends
-                        ' the read.
+                        ' exception below is logged by the handler, and the read ends too.
                         If Not GetProceListColumnIndex(row, pricecol) Then
                             If number > 0 Then
                                 Exit Do
@@ -235,7 +234,7 @@ Namespace Utility
                     End If
                 Loop
             Catch ex As Exception
-
+                Logger.WriteError(ex)
             End Try
         End Sub
 
@@ -353,9 +352,9 @@ Namespace Utility
                         worksList.TaniName = wStr
 
                         wStr = _npo.GetCellString(row + 1, columnindex.UnitPrice, True, False)
-                        ' CDbl throws on non-numeric text after the record is already in the list.
-                        ' The exception is logged here.
-                        worksList.Tanka = CDbl(wStr)
+                        ' A price that is no number leaves Tanka at 0, and the rest of the record
+                        ' is still read.
+                        If IsNumeric(wStr) Then worksList.Tanka = CDbl(wStr)
                         wStr = _npo.GetCellString(row, columnindex.Summary, True, False)
                         ' The summary can span both rows, and the two parts are joined with no
                         ' separator.
@@ -460,7 +459,7 @@ Namespace Utility
                     Next
                 End If
             End If
-            table.Dispose()
+            If table IsNot Nothing Then table.Dispose()
             table = Nothing
         End Sub
 

@@ -297,10 +297,9 @@ Namespace Utility
 
                     ' When the unit column is two to the right of quantity, the quantity is split
                     ' over two cells whose text is joined before conversion, e.g. "12" and ".5"
-                    ' give 12.5. Two empty cells make CDec throw, so the row is logged and
-                    ' dropped.
+                    ' give 12.5. Joined text that is not numeric is read as below.
                     If (columnIndex.Unit - columnIndex.Quantity) = 2 Then
-                        Tanka = CStr(CDec(Tanka + _npo.GetCellString(row + gy, (columnIndex.Quantity + 1), True, False)))
+                        Tanka = Tanka + _npo.GetCellString(row + gy, (columnIndex.Quantity + 1), True, False)
                     End If
 
                     ''数量が文字の場合
@@ -468,6 +467,8 @@ jump:
                         lvl = 6
                 End Select
 Jump2:
+                ' A row one level below a detail line (6) is a detail line too.
+                If lvl > 6 Then lvl = 6
                 ' Record this row's indent for its level; later shallower rows are matched against
                 ' these values.
                 wkFlgXYSkip(lvl) = space
