@@ -256,4 +256,26 @@ Public Class PrefectureEngniaringWorksTests
                      Rows("SELECT tanka_code, common_code, meisyo, kikaku1, tani_name, tanka FROM wk_kj_tanka_ichiran ORDER BY tanka_code"))
     End Sub
 
+    <Fact>
+    Public Sub BasicInformationOfTheThreeDesignLayouts()
+        ' Layouts 1 (工事設計書, labels in column 2) and 2 (設計基本情報, labels in column 1): an
+        ' image-up value with no half-width space is read to its end, and the rows below it still
+        ' count. Layout 3 (積算条件表, then 経費計算条件表): labels in column 2, values in column 3.
+        For Each design In {New Sheet("設計書").Row(3, 2, "工事設計書").Row(7, 2, "単価適用日", "　令和6年4月1日").
+                                Row(8, 2, "現場環境改善費", "２．計上あり").Row(9, 2, "工種", "01道路改良").Row(10, 6, "- 1 -"),
+                            New Sheet("基本情報").Row(2, 1, "設計基本情報").Row(8, 1, "単価適用日", "　令和6年4月1日").
+                                Row(9, 1, "現場環境改善費", "２．計上あり").Row(10, 1, "工種", "01道路改良").Row(11, 6, "- 1 -")}
+            RunJob(CoverSheet(), design, DetailSheet())
+            Assert.Equal({"2024/04/01 0:00:00|2|010"}, Rows("SELECT tan_tek_ymd, image_up, kousyu FROM wk_kj_kouji_h"))
+        Next
+
+        RunJob(CoverSheet(), New Sheet("設計書").Row(3, 2, "工事設計書").Row(4, 6, "- 1 -"),
+            New Sheet("積算条件").Row(2, 3, "積算条件表").Row(4, 2, "単価適用日", "　令和6年4月1日").
+                Row(5, 2, "単価", "鹿児島地区").Row(7, 6, "- 1 -"),
+            New Sheet("経費条件").Row(2, 3, "経費計算条件表").Row(4, 2, "工種区分", "01道路改良").
+                Row(5, 2, "現場環境改善経費の補正", "計上あり").Row(7, 6, "- 2 -"),
+            DetailSheet())
+        Assert.Equal({"2024/04/01 0:00:00|鹿児島地区|2|010"}, Rows("SELECT tan_tek_ymd, tiku_name, image_up, kousyu FROM wk_kj_kouji_h"))
+    End Sub
+
 End Class

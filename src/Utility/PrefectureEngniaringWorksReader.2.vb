@@ -196,9 +196,8 @@ Namespace Utility
                     If Me._npo.GetCellString(2, 3, False, True).Equals("積算条件表") Then
                         Me.GetBasicInformationPartten3(ChikuHosei3)
                         ' The scan resumes at the sheet GetBasicInformationPartten3 leaves
-                        ' selected. If that is still sheetStart, the same sheet is read again and
-                        ' the loop does not advance.
-                        sheetStart = _npo.WorksheetIndex
+                        ' selected, and at least at the next sheet when it stayed on this one.
+                        sheetStart = Math.Max(_npo.WorksheetIndex, sheetStart + 1)
                     Else
                         sheetStart += 1
                     End If
@@ -407,11 +406,11 @@ Namespace Utility
                             chikuHosei3(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, locationCode - 2), VbStrConv.Narrow, 0)
                         Case "現場環境改善費", "現場環境改善・ｲﾒｰｼﾞｱｯﾌﾟ", "イメージアップ", "現場環境改善ｲﾒｰｼﾞｱｯﾌﾟ" '機能拡張対応、ブロックメニュー追加 2020/06/12
                             strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
-                            locationCode = InStr(strTemp, " ")
-                            ' This tests the text from index 2 through the first half-width space.
-                            ' For example, "X1計上あり 注" gives "計上あり ". With no half-width space the
-                            ' length is negative and Substring throws.
-                            strTemp = strTemp.Substring(2, locationCode - 2)
+                            locationCode = InStr(strTemp & " ", " ")
+                            ' This tests the text from index 2 up to the first half-width space, or
+                            ' to the end when there is none. For example, "X1計上あり 注" and
+                            ' "X1計上あり" both give "計上あり".
+                            strTemp = Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, locationCode - 2)
                             If strTemp.Contains("計上あり") Then
                                 ' For a plain 計上あり or 計上有り entry, the result depends on
                                 ' chikuHosei3(0). That value reflects the region row only if that
@@ -427,7 +426,7 @@ Namespace Utility
                                 Hent.ImageUp = "2"
                             ElseIf strTemp.Contains("計上有り（市街地以外）") Then
                                 Hent.ImageUp = "1"
-                            ElseIf strTemp.Substring(0, 4).Equals("計上有り") Then
+                            ElseIf Tortalix.Standard.CommonFunctions.Substring(strTemp, 0, 4).Equals("計上有り") Then
                                 If chikuHosei3(0) = "1" Then
                                     Hent.ImageUp = "1"
                                 Else

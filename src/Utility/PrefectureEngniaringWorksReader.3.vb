@@ -126,10 +126,10 @@ Partial Public Class PrefectureEngniaringWorksReader
                         chikuHosei2(1) = StrConv(CommonFunctions.Substring(text, 2, flg - 2), VbStrConv.Narrow)
                     Case "現場環境改善費", "現場環境改善・ｲﾒｰｼﾞｱｯﾌﾟ", "イメージアップ", "現場環境改善ｲﾒｰｼﾞｱｯﾌﾟ"
                         text = Replace((_npo.GetCellString(row, 2, False, False)), "　", String.Empty)
-                        flg = InStr(text, " ")
-                        ' This is the same cut with String.Substring, so a cell with no half-width
-                        ' space throws.
-                        text = text.Substring(2, flg - 2)
+                        ' The same cut, except that a cell with no half-width space keeps the rest
+                        ' of its text.
+                        flg = InStr(text & " ", " ")
+                        text = CommonFunctions.Substring(text, 2, flg - 2)
                         ' chikuHosei3(0) is set only by the 地域補正区分 row, so it decides between "1"
                         ' and "2" only when that row lies above this one.
                         If text.Contains("計上あり") Then
@@ -142,7 +142,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                             Hent.ImageUp = "2"
                         ElseIf text.Contains("計上有り（市街地以外）") Then
                             Hent.ImageUp = "1"
-                        ElseIf text.Substring(0, 4).Equals("計上有り") Then
+                        ElseIf CommonFunctions.Substring(text, 0, 4).Equals("計上有り") Then
                             If chikuHosei3(0) = "1" Then
                                 Hent.ImageUp = "1"
                             Else
@@ -242,7 +242,7 @@ Partial Public Class PrefectureEngniaringWorksReader
         Try
             Dim text As String = String.Empty
 
-            ' Rows start at 4 here, and both the label and the value are read from column 2.
+            ' Rows start at 4 here. Labels are read from column 2 and values from column 3.
             Dim iCRange As Integer() = {4, _npo.LastRowNum}
             Dim dataCodeEntity As New CodeDataEntity
             Dim importCommon As New PdfImportCommon
@@ -251,7 +251,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                 Dim strCheck As String = _npo.GetCellString(row, 2, False, True)
                 Select Case strCheck
                     Case "単価適用日"
-                        text = _npo.GetCellString(row, 2, False, True)
+                        text = _npo.GetCellString(row, 3, False, True)
                         text = StrConv(text, VbStrConv.Narrow).Substring(1)
 
                         If ((text.Substring(3, 1)).Equals("年")) And (Not (text.Substring(2, 1)).Equals("元")) Then
@@ -272,7 +272,7 @@ Partial Public Class PrefectureEngniaringWorksReader
 
                         GetEffectiveDate(text, Hent.TanTekYmd, Hent.TanTekYmd2, Hent.ProductivityYears, Hent.CostsYears, Hent.MachineYears)
                     Case "単価"
-                        text = _npo.GetCellString(row, 2, False, True)
+                        text = _npo.GetCellString(row, 3, False, True)
                         text = importCommon.DeleteUnnecessaryCharacter(text, PdfImportCommon.DeleteCharacterPattern.One)
                         If IsNumeric(CommonFunctions.Substring(text, 1, 2)) Then
                             Hent.TikuCode = CommonFunctions.Substring(text, 1, 2)
@@ -296,7 +296,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                     Dim strCheck As String = _npo.GetCellString(row, 2, False, True)
                     Select Case strCheck
                         Case "工種区分"
-                            text = _npo.GetCellString(row, 2, False, True)
+                            text = _npo.GetCellString(row, 3, False, True)
                             text = importCommon.DeleteUnnecessaryCharacter(CommonFunctions.Substring(text, 2), PdfImportCommon.DeleteCharacterPattern.One)
                             Hent.Kousyu = GetKindOfConstructionCode(text)
                         Case "施工地域・工事場所"
@@ -315,7 +315,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                         ' chikuHosei3(0) comes from the 施工地域・工事場所 row and decides between "1" and
                         ' "2" only when that row lies above this one.
                         Case "現場環境改善経費の補正", "イメージアップ経費の補正"
-                            text = _npo.GetCellString(row, 2, False, False)
+                            text = _npo.GetCellString(row, 3, False, False)
                             If text.Contains("計上あり") Then
                                 If chikuHosei3(0) = "1" Then
                                     Hent.ImageUp = "1"
