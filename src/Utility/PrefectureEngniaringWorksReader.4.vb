@@ -140,6 +140,7 @@ Namespace Utility
                 res = False
             Catch ex As Exception
                 Logging.Logger.WriteError(ex)
+                res = False
             End Try
             Return res
         End Function

@@ -260,7 +260,7 @@ Namespace Utility
                     Me.Hent.ShohiZei = pcc.GetTaxRate()
                     Dim ConstNameIndex As Integer = Me.GetConstrunctionNameAndPlace(lastBukkenCode)
 
-                    Me._ChangeFlg = Me.ChangeDetermination()
+                    Me._ChangeFlg = Me.ChangeDetermination(lastBukkenCode)
 
                     ' A result of 0 maps to KoujiKubun "1", and 1 maps to "2".
                     If Me._ChangeFlg = 0 Then
@@ -313,13 +313,13 @@ Namespace Utility
 
         ''' <summary>
         ''' Returns 1 when the unit-price application date is longer than 14 characters, otherwise
-        ''' 0. The search always starts at sheet 1, so every job in the workbook gets the result
-        ''' from the first design sheet. Having no design sheet, or any exception, yields 0.
+        ''' 0. The search starts at the job's own start sheet, or at the first job's when the jobs
+        ''' were split from one design sheet. Having no design sheet, or any exception, yields 0.
         ''' </summary>
-        Private Function ChangeDetermination() As Integer
+        Private Function ChangeDetermination(ByVal number As Integer) As Integer
 
             Dim ChangeFlag As Integer = 0
-            Dim EditFlag As Integer = 0
+            Dim EditFlag As Integer = Me._StartSheet(If(Me._NewFlg, 1, number)) - 1
 
             Try
 
@@ -531,8 +531,7 @@ match:
                     ' 2 gets "２".
                     ListNumber = StrConv(number.ToString(), VbStrConv.Wide)
                 End If
-                ' This loop has no bound on the sheet count. It leaves only through a title match
-                ' or an exception.
+                ' The loop leaves through a title match or after the last sheet.
                 Do
 
                     For Line = LineArry(0) To LineArry(1)
@@ -549,7 +548,7 @@ match:
                                 ' Points two sheets before the cost breakdown sheet, but never
                                 ' below 1.
                                 EncountFlag = EditSheet - 2
-                                If EncountFlag = 0 Then
+                                If EncountFlag < 1 Then
                                     EncountFlag = 1
                                 End If
                                 GoTo match
@@ -560,7 +559,7 @@ match:
                         Next
                     Next
                     EditSheet += 1
-                Loop
+                Loop While EditSheet <= Me._npo.NumberOfSheets
 match:
                 'シートの工事名・工事場所が0ならば一覧表から取得する参照シートを変更する
                 If Not Me._KoujiName.Equals(String.Empty) Then
