@@ -28,6 +28,7 @@ Namespace Utility
         Private Function GetDetailDirectData(ByRef number As Integer, sheet As Integer, row As Integer, columnIndex As DetailColumnIndex) As Boolean
 
             Dim returnFlg As Boolean = False
+            Dim listCount As Integer = _directDetail.Count
             Try
 
                 ' Static locals survive between calls on the same reader instance, because VB
@@ -102,8 +103,8 @@ Namespace Utility
                         koujiUchiwakeDEntity.TankaTekiyoubi = Hent.TanTekYmd
                         ' The entity is added to _directDetail before its fields are set, and the
                         ' static reference keeps pointing at it. Later continuation rows therefore
-                        ' fill in the same list item. If anything below throws, the Catch logs it
-                        ' and the item stays in the list with only the fields set so far.
+                        ' fill in the same list item. If anything below throws, the Catch logs it,
+                        ' takes the item out of the list again and gives its number back.
                         _directDetail.Add(koujiUchiwakeDEntity)
                         ' number is the caller's counter, and each entity added takes the next
                         ' value.
@@ -255,8 +256,8 @@ Namespace Utility
                             unitQuantity = "1.000"
                         End If
 
-                        ' A quantity that is not a number after cleanup throws here, so Suryo1 and
-                        ' the notes below stay unset for this entity.
+                        ' A quantity that is not a number after cleanup throws here, and the Catch
+                        ' drops this entity.
                         Dim qDecimal As Decimal = Convert.ToDecimal(unitQuantity)
 
                         koujiUchiwakeDEntity.Suryo1 = Convert.ToDouble(unitQuantity)
@@ -453,15 +454,15 @@ Namespace Utility
                                         If kind0.Equals(String.Empty) Then
                                             ' With the quantity column empty, a last name cell of
                                             ' more than two space-separated tokens is taken to end
-                                            ' with the quantity. That token is removed from the
-                                            ' text before appending and also serves as the
+                                            ' with the quantity. That token is cut from the end of
+                                            ' the text before appending and also serves as the
                                             ' quantity below. If it is not numeric, the text is
                                             ' not appended.
                                             Dim cntLabor = Split(_npo.GetCellString(row, columnIndex.KindOfConstructionMax, False, False), " ").Count
                                             If cntLabor > 2 Then
                                                 kind0 = Split(_npo.GetCellString(row, columnIndex.KindOfConstructionMax, True, False), " ")(cntLabor - 1)
                                                 If IsNumeric(kind0) Then
-                                                    koujiUchiwakeDEntity.Tekiyo1 += Replace(hyoushoumei, kind0, "")
+                                                    koujiUchiwakeDEntity.Tekiyo1 += Left(hyoushoumei, hyoushoumei.Length - kind0.Length)
                                                 End If
                                             Else
                                                 koujiUchiwakeDEntity.Tekiyo1 += hyoushoumei
@@ -553,10 +554,8 @@ Namespace Utility
                                     koujiUchiwakeDEntity.TikuCode = Hent.TikuCode
                                     Dim code = String.Empty
 
-                                    ' workName.Substring throws for names shorter than eight
-                                    ' characters. The Catch logs it, and the entity keeps what was
-                                    ' set above.
-                                    code = workName.Substring(4, 4)
+                                    ' A name shorter than eight characters gives a shorter code.
+                                    code = Substring(workName, 4, 4)
                                     koujiUchiwakeDEntity.Bikou1 = "M" & code
                                     koujiUchiwakeDEntity.Bikou2 = workName.Substring(0, workName.Length - 1)
                                     GetWorkClassBreakdown(_WorkClassStart, workName, koujiUchiwakeDEntity.Meisyo)
@@ -626,6 +625,11 @@ Namespace Utility
 
             Catch ex As Exception
                 Logger.WriteError(ex)
+                ' An entity this row added is not kept half filled, and its number is given back.
+                If _directDetail.Count > listCount Then
+                    _directDetail.RemoveAt(_directDetail.Count - 1)
+                    number -= 1
+                End If
             End Try
 
             ' Every other row returns False, including one that ended in an exception.

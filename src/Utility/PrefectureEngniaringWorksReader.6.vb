@@ -18,6 +18,7 @@ Partial Public Class PrefectureEngniaringWorksReader
 
         '単価行か？
         Dim result As Boolean = False
+        Dim listCount As Integer = _commonTemporary.Count
 
         Try
 
@@ -210,8 +211,8 @@ Partial Public Class PrefectureEngniaringWorksReader
                     If suryo1.Equals(String.Empty) Then
                         suryo1 = "1.000"
                     End If
-                    ' A quantity that is not a number throws here. The catch logs it, and the
-                    ' record already added to _commonTemporary keeps only the fields set so far.
+                    ' A quantity that is not a number throws here. The catch logs it and takes
+                    ' the record already added to _commonTemporary out again.
                     Dim suryok1 As Decimal = Convert.ToDecimal(suryo1)
                     If suryok1.ToString("#,##0.0000").EndsWith("0") Then
 
@@ -428,10 +429,10 @@ Partial Public Class PrefectureEngniaringWorksReader
                                     KoujiUchiwakeK0.KeihiKubun = keihiKubun
                                     KoujiUchiwakeK0.TikuCode = Hent.TikuCode
                                     Dim bikou2 As String = String.Empty
-                                    ' The note must be at least 8 characters long, or Substring
-                                    ' throws into the catch. For example, a note "ABCDEFGHI" gives
-                                    ' Bikou1 "MEFGH" and Bikou2 "ABCDEFGH".
-                                    bikou2 = bikou.Substring(4, 4)
+                                    ' For example, a note "ABCDEFGHI" gives Bikou1 "MEFGH" and
+                                    ' Bikou2 "ABCDEFGH"; a note shorter than 8 characters gives a
+                                    ' shorter Bikou1.
+                                    bikou2 = CommonFunctions.Substring(bikou, 4, 4)
                                     KoujiUchiwakeK0.Bikou1 = "M" & bikou2
                                     KoujiUchiwakeK0.Bikou2 = bikou.Substring(0, bikou.Length - 1)
                                     GetWorkClassBreakdown(_WorkClassStart, bikou, KoujiUchiwakeK0.Meisyo)
@@ -493,6 +494,11 @@ Partial Public Class PrefectureEngniaringWorksReader
 
         Catch ex As Exception
             Logger.WriteError(ex)
+            ' A record this row added is not kept half filled, and its number is given back.
+            If _commonTemporary.Count > listCount Then
+                _commonTemporary.RemoveAt(_commonTemporary.Count - 1)
+                number -= 1
+            End If
         End Try
 
         Return result

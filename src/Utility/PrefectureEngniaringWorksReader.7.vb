@@ -38,13 +38,13 @@ Partial Public Class PrefectureEngniaringWorksReader
             Dim fstSheet As Integer = 0
             Dim col As Integer = 1
             While True
-                ' The start sheet is compared with the first construction sheet and the first
-                ' unit-list sheet. A start of 0 turns that limit off.
-                If KoshuSheet >= _ConstSheetStart And _ConstSheetStart > 0 Then
+                ' The sheet being read is compared with the first construction sheet and the
+                ' first unit-list sheet. A start of 0 turns that limit off.
+                If sheet >= _ConstSheetStart And _ConstSheetStart > 0 Then
                     Exit While
                 End If
 
-                If KoshuSheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
+                If sheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
                     Exit While
                 End If
 
@@ -102,11 +102,11 @@ Partial Public Class PrefectureEngniaringWorksReader
 
                             _npo.SetWorksheet(sheet)
 
-                            If KoshuSheet >= _ConstSheetStart And _ConstSheetStart > 0 Then
+                            If sheet >= _ConstSheetStart And _ConstSheetStart > 0 Then
                                 Exit While
                             End If
 
-                            If KoshuSheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
+                            If sheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
                                 Exit While
                             End If
                             row = wkrow(0) 'R=5
@@ -122,7 +122,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                         Exit While
                     End If
                     sheet += 1
-                    If sheet > _npo.NumberOfSheets OrElse KoshuSheet >= _ConstSheetStart And _ConstSheetStart > 0 OrElse KoshuSheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
+                    If sheet > _npo.NumberOfSheets OrElse sheet >= _ConstSheetStart And _ConstSheetStart > 0 OrElse sheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
                         Exit While
                     End If
                     col = 1
@@ -144,6 +144,7 @@ Partial Public Class PrefectureEngniaringWorksReader
     Private Function GetWorkClassData(ByRef number As Integer, sheet As Integer, row As Integer, columnIndex As DetailColumnIndex) As Boolean
         ' Stays False; True is returned only for the unit-total row.
         Dim result As Boolean = False
+        Dim listCount As Integer = _directDetail.Count
         Try
             ' Static locals keep their values across calls on this instance. This includes the
             ' nested call below, so a sub-table shares the current record, block counters and
@@ -382,8 +383,8 @@ Partial Public Class PrefectureEngniaringWorksReader
                     de.TaniName = wkUnitName
                     qty = wkRobin.DeleteUnnecessaryCharacter(qty, PdfImportCommon.DeleteCharacterPattern.Six)
                     If qty.Equals(String.Empty) Then qty = "1.000"
-                    ' A quantity that is not numeric throws here. The Catch logs it, and the
-                    ' record already added to _directDetail stays half filled.
+                    ' A quantity that is not numeric throws here. The Catch logs it and takes
+                    ' the half-filled record out of _directDetail again.
                     Dim wkSuryo As Decimal = Convert.ToDecimal(qty)
                     Dim wkSuryoStr As String = wkSuryo.ToString("#,##0.0000")
                     Dim notSymbol As Boolean = wkSuryoStr.EndsWith("0")
@@ -453,6 +454,11 @@ Partial Public Class PrefectureEngniaringWorksReader
             End Select
         Catch ex As Exception
             Logger.WriteError(ex)
+            ' A record this row added is not kept half filled, and its number is given back.
+            If _directDetail.Count > listCount Then
+                _directDetail.RemoveAt(_directDetail.Count - 1)
+                number -= 1
+            End If
         End Try
         Return result
     End Function

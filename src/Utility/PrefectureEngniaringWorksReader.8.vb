@@ -14,6 +14,7 @@ Namespace Utility
                                            sheet As Integer, row As Integer,
                                            columnIndex As DetailColumnIndex) As Boolean
             Dim ret As Boolean = False
+            Dim listCount As Integer = _commonTemporary.Count
             Try
                 'static declare==================================================
                 Static st_prev As KoujiUchiwakeKEntity = Nothing
@@ -82,8 +83,8 @@ Namespace Utility
                         st_prev.TypeNumber = Hent.TypeNumber
                         st_prev.TankaTekiyoubi = Hent.TanTekYmd
                         ' The entity is added to the list and number is advanced before its fields
-                        ' are filled. An exception further down leaves a partly filled row in the
-                        ' list, and its number stays used.
+                        ' are filled. An exception further down takes the row out again and gives
+                        ' its number back.
                         _commonTemporary.Add(st_prev)
                         number += 1
                         st_prevKindOfConstructionKind = String.Empty
@@ -228,7 +229,7 @@ Namespace Utility
                             quantity = "1.000"
                         End If
                         ' Convert.ToDecimal throws on text that is not a number. The catch below
-                        ' logs it, and this heading stays in the list half filled.
+                        ' logs it and takes this half-filled heading out of the list.
                         Dim wkSuryo As Decimal = Convert.ToDecimal(quantity)
                         Dim wkSuryoKeta As Boolean = wkSuryo.ToString("#,##0.0000").EndsWith("0")
 
@@ -286,8 +287,13 @@ Namespace Utility
                         End If
                 End Select
             Catch ex As Exception
-                ' Errors are logged and swallowed, so the caller only sees False.
+                ' Errors are logged and swallowed, so the caller only sees False. A row this
+                ' call added is not kept half filled, and its number is given back.
                 Logger.WriteError(ex)
+                If _commonTemporary.Count > listCount Then
+                    _commonTemporary.RemoveAt(_commonTemporary.Count - 1)
+                    number -= 1
+                End If
             End Try
 
             Return ret
@@ -315,11 +321,12 @@ Namespace Utility
                 Dim col As Integer = 1
 
                 Do While Not nullFlg
-                    ' When a start index is 0, this limit is skipped.
-                    If KoshuSheet >= _ConstSheetStart And _ConstSheetStart > 0 Then
+                    ' The sheet being read must lie before the first construction and unit-list
+                    ' sheets. When a start index is 0, this limit is skipped.
+                    If sheet >= _ConstSheetStart And _ConstSheetStart > 0 Then
                         Exit Do
                     End If
-                    If KoshuSheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
+                    If sheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
                         Exit Do
                     End If
                     _npo.SetWorksheet(sheet)
@@ -369,10 +376,10 @@ Namespace Utility
                                     End If
                                     _npo.SetWorksheet(sheet)
 
-                                    If KoshuSheet >= _ConstSheetStart And _ConstSheetStart > 0 Then
+                                    If sheet >= _ConstSheetStart And _ConstSheetStart > 0 Then
                                         Exit Do
                                     End If
-                                    If KoshuSheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
+                                    If sheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
                                         Exit Do
                                     End If
                                     row = selectedRowIndex(0)
@@ -392,10 +399,10 @@ Namespace Utility
                             Exit Do
                         End If
 
-                        If KoshuSheet >= _ConstSheetStart And _ConstSheetStart > 0 Then
+                        If sheet >= _ConstSheetStart And _ConstSheetStart > 0 Then
                             Exit Do
                         End If
-                        If KoshuSheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
+                        If sheet >= _UnitListSheetStart And _UnitListSheetStart > 0 Then
                             Exit Do
                         End If
                         col = 1
