@@ -301,4 +301,40 @@ Public Class PrefectureEngniaringWorksTests
                      Rows("SELECT nbr, meisyo, suryo1, tani_name, bikou1 FROM wk_kj_uchiwake_k ORDER BY nbr"))
     End Sub
 
+    <Fact>
+    Public Sub BreakdownHeadsAndConditionsOfOddInput()
+        ' 施工1 (layout 1) has a quantity cell without a space ("m3当り": 1 m3) and no total row;
+        ' 施工2, the next sheet, starts another breakdown (layout 3, "m3当り" too), read with its own
+        ' heading and columns, and one of its conditions has no name. 施工3's spec has more fields
+        ' than the heading holds: its failed heading is not stored. A unit list without its 集計
+        ' heading is logged.
+        AddJobMasters()
+        Dim result = RunProgram("user01", "1", "11", MakeWorkbook(Path.Combine(NewFolder(), "doboku.xls"),
+            CoverSheet(), DesignSheet("01道路改良", "　令和6年4月1日", "４０％"), DetailSheet(),
+            BreakdownSheet("施工1", "第01-001号表", "掘削工", "バックホウ運転", "0.5", "日", "運転手（特殊）", "0.5", "人").
+                Row(4, 7, "m3当り").Row(12, 2, ""),
+            New Sheet("施工2").Row(3, 3, "施工内訳表").
+                Row(4, 1, "土工", Nothing, "C001", Nothing, Nothing, "第03-001号表").
+                Row(5, 1, "土砂", Nothing, Nothing, Nothing, "掘削", Nothing, "m3当り").
+                Row(6, 2, "名称・規格など", "数量", "単位", "単価", "金額", "備考").
+                Row(7, 2, "床掘り").Row(7, 7, "S0301").
+                Row(8, 2, "土砂", "12.5", "m3").
+                Row(10, 2, "＊＊＊合計＊＊＊").
+                Row(11, 2, "K=2").Row(12, 2, "S=1 標準").
+                Row(13, 6, "- 1 -"),
+            BreakdownSheet("施工3", "第01-003号表", "盛土工", "ブルドーザ運転", "0.3", "日", "普通作業員", "1.2", "人").
+                Row(4, 1, "土砂  バックホウ  山積0.8m3  排出ガス対策型  クローラ型  標準  昼間  普通土  DID区間  片道  10km"),
+            New Sheet("単価").Row(2, 1, "登録単価一覧表").Row(4, 1, "コード", "名称・規格１・規格２", "単位", "単価").
+                Row(5, 1, "A0001", "普通作業員", "人", "22,500").Row(7, 4, "- 1 -")))
+
+        Assert.True(1 = result.ExitCode, result.Log & result.Output)
+        Assert.Equal({"施工01001号|A001|掘削工|土砂|バックホウ|1|m3", "施工03001号|C001|土工|土砂|掘削|1|m3"},
+                     Rows("SELECT uchiwake_nbr, local_code, meisyo, kikaku, tekiyo, suryo, tani_name FROM wk_kj_sekouchiwake ORDER BY uchiwake_nbr"))
+        Assert.Equal({"1|施工01001号|バックホウ運転|0.5|日", "2|施工01001号|運転手（特殊）|0.5|人", "3|施工03001号|床掘り|12.5|m3"},
+                     Rows("SELECT meisai_gyo_nbr, uchiwake_nbr, meisyo, suryo, tani_name FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
+        Assert.Equal({"施工03001号|K|2|", "施工03001号|S|1|標準"},
+                     Rows("SELECT uchiwake_nbr, type_id, setting_value, setting_name FROM wk_kj_tanka_tokutei ORDER BY type_id"))
+        Assert.Contains("登録単価一覧表データではありません", result.Log)
+    End Sub
+
 End Class

@@ -38,8 +38,8 @@ Partial Public Class PrefectureEngniaringWorksReader
             sechEntity.TypeNumber = Hent.TypeNumber
             sechEntity.KoujiNumber = Hent.KoujiNumber
 
-            ' The entity is added before any cell is read, so a failure part way through leaves a
-            ' partly filled header in the list.
+            ' The entity is added before any cell is read. A failure part way through takes it out
+            ' of the list again and returns False.
             _constHeader.Add(sechEntity)
 
             Select Case columnindex.ConstructionType
@@ -157,7 +157,9 @@ Partial Public Class PrefectureEngniaringWorksReader
                             ' The cell is read as "quantity unit" split at the first space. InStr
                             ' is 1-based, so spos - 1 is the zero-based position of the space. For
                             ' "10 m3", spos is 3, giving "10" and " m3", which is trimmed to "m3".
+                            ' Text without a space is all quantity part, e.g. "m3" gives 1 and "m3".
                             Dim spos As Integer = InStr(stekiyo, " ")
+                            If spos = 0 Then spos = stekiyo.Length + 1
                             Dim strnum As String = stekiyo.Substring(0, spos - 1)
                             wtekiyo = stekiyo.Substring(spos - 1, stekiyo.Length - spos + 1)
                             If wtekiyo.Equals(String.Empty) Then wtekiyo = "＊"
@@ -327,6 +329,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                             sechEntity.TaniName = "＊"
                         Else
                             Dim spos As Integer = InStr(stekiyo, " ")
+                            If spos = 0 Then spos = stekiyo.Length + 1
                             Dim strnum As String = stekiyo.Substring(0, spos - 1)
                             wtekiyo = stekiyo.Substring(spos - 1, stekiyo.Length - spos + 1)
                             If wtekiyo.Equals(String.Empty) Then wtekiyo = "＊"
@@ -406,9 +409,10 @@ Partial Public Class PrefectureEngniaringWorksReader
             End Select
 
         Catch ex As Exception
-            ' Errors are only logged and result stays True, so the caller cannot tell that a
-            ' failed read left a partial header in the list.
+            ' A failed read leaves no partial header in the list, and the caller is told.
             Logger.WriteError(ex)
+            _constHeader.Remove(sechEntity)
+            result = False
         End Try
 
         Return result
@@ -588,7 +592,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                         Dim spcindx As Integer = 0
 
                         ' Unlike the header split, any run of spaces, even a single one, starts a
-                        ' new field. Only four fields fit.
+                        ' new field. Only four fields fit; text past the fourth joins the fourth.
                         For i As Integer = 0 To bikou1.Length - 1
                             If bikou1.Substring(i, 1) = " " Then
                                 If spflag = False Then
@@ -596,7 +600,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                                     spflag = True
                                 End If
                             Else
-                                bafffer(spcindx) += bikou1.Substring(i, 1)
+                                bafffer(Math.Min(spcindx, 3)) += bikou1.Substring(i, 1)
                                 spflag = False
                             End If
                         Next

@@ -154,10 +154,11 @@ Namespace Utility
                         & _npo.GetCellString(row, 4, True, False)
 
                     ' InStr is 1-based and gives 0 when the text is absent. The test holds when
-                    ' "=" comes after the first space, meaning column 2 starts with a word before
-                    ' the pair. The text is then rebuilt from column 2 up to its first space, plus
-                    ' columns 3, 4 and 5. flg is set because column 5 is now used up.
-                    If InStr(moji, "=") > InStr(moji, " ") Then
+                    ' the text has a space and "=" comes after the first one, meaning column 2
+                    ' starts with a word before the pair. The text is then rebuilt from column 2 up
+                    ' to its first space, plus columns 3, 4 and 5. flg is set because column 5 is
+                    ' now used up.
+                    If InStr(moji, " ") > 0 AndAlso InStr(moji, "=") > InStr(moji, " ") Then
                         moji = _npo.GetCellString(row, 2, True, False)
                         Dim nint As Integer = InStr(moji, " ")
                         moji = moji.Substring(0, nint - 1)
@@ -183,8 +184,8 @@ Namespace Utility
 
                         ' The text before the first space is split on "=", and the trimmed rest is
                         ' the name. For example "K=2 標準" gives TypeId "K", SettingValue "2" and
-                        ' SettingName "標準".
-                        Dim sint As Integer = InStr(moji, " ")
+                        ' SettingName "標準"; "K=2" without a space gives no name.
+                        Dim sint As Integer = InStr(moji & " ", " ")
                         Dim setval As String = Substring(moji, 0, sint - 1)
                         Dim setName As String = Trim(Substring(moji, sint))
                         Dim mojv() As String = Split(setval, "=")
@@ -206,7 +207,7 @@ Namespace Utility
                         entity.UchiwakeNumber = _uchiwakeNumber
                         _unitPrice.Add(entity)
 
-                        Dim sint As Integer = InStr(moji, " ")
+                        Dim sint As Integer = InStr(moji & " ", " ")
                         Dim setval As String = Substring(moji, 0, sint - 1)
                         Dim setName As String = Trim(Substring(moji, sint))
                         Dim mojv() As String = Split(setval, "=")
@@ -290,7 +291,7 @@ Namespace Utility
                 Loop
 
             Catch ex As Exception
-
+                Logger.WriteError(ex)
             End Try
         End Sub
 
@@ -677,7 +678,7 @@ Namespace Utility
                     End If
                 Next
             End If
-            unitEffectiveDataTable.Dispose()
+            If unitEffectiveDataTable IsNot Nothing Then unitEffectiveDataTable.Dispose()
             unitEffectiveDataTable = Nothing
         End Sub
         Private Function GetKindOfConstructionCode(value As String) As String

@@ -274,8 +274,8 @@ p10:
                   OrElse _npo.GetCellString(3, 5, False, True).Equals("施工内訳表") Then
                     ' _GeneHyoSheet is passed here as a row number, not a sheet. It is 2 on the
                     ' first pass, rises by one on each fall-through to p10 and returns to 2 after
-                    ' a totals row. The start row and column layout are re-read only when the
-                    ' title sits on that row.
+                    ' a totals row or at a sheet that starts another breakdown. The start row and
+                    ' column layout are re-read only when the title sits on that row.
                     If _npo.GetCellString(_GeneHyoSheet, 3, False, True).Equals("施工内訳表") _
                       OrElse _npo.GetCellString(_GeneHyoSheet, 4, False, True).Equals("施工内訳表") _
                       OrElse _npo.GetCellString(_GeneHyoSheet, 5, False, True).Equals("施工内訳表") Then
@@ -371,6 +371,7 @@ p10:
                         Else
                             _npo.SetWorksheet(DetailSheet)
                             If Not GetConstHeadersabunn(DetailSheet, DetailStartRow, _ConstIndex, GyosakigenMeii, _bettuGeneHyo) Then
+                                _GeneHyoSheet = 2
                                 _rows(1) = _npo.LastRowNum
                                 DetailStartRow = _rows(0)
                                 _nowTIfg = True
