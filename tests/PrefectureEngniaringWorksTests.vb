@@ -278,4 +278,85 @@ Public Class PrefectureEngniaringWorksTests
         Assert.Equal({"2024/04/01 0:00:00|鹿児島地区|2|010"}, Rows("SELECT tan_tek_ymd, tiku_name, image_up, kousyu FROM wk_kj_kouji_h"))
     End Sub
 
+    <Fact>
+    Public Sub WorkClassTableWithoutItsTotalStopsBeforeTheBreakdownSheets()
+        ' The 本工事費内訳表 refers twice to a 工種明細 table that has no 単位当り計 row: unit cost 1
+        ' reads its items into the detail rows, a 工種明細 note reads them as a breakdown. Both reads
+        ' stop at the 施工内訳表 sheet after it. A Y row whose quantity is no number, in the direct rows
+        ' (排水工) or in a table the common temporary rows read (機械運搬), is not stored half filled.
+        RunJob(CoverSheet(), DesignSheet("01道路改良", "　令和6年4月1日", "４０％"),
+            New Sheet("内訳").Row(2, 1, "本工事費内訳表").
+                Row(4, 1, "工事区分・工種・種別・細別", Nothing, Nothing, Nothing, "数量", "単位", "単価", "金額", "備考").
+                Row(5, 1, "本工事費").Row(5, 9, "X0001").
+                Row(6, 1, "道路土工").Row(6, 5, "1", "式").Row(6, 9, "Y11000000").
+                Row(7, 5, "1").Row(7, 9, "工種明細0001号").
+                Row(8, 1, "排水工").Row(8, 5, "一式", "式").Row(8, 9, "Y11010000").
+                Row(9, 1, "舗装工").Row(9, 5, "1", "式").Row(9, 9, "Y11020000").
+                Row(10, 5, "2").Row(10, 9, "工種明細0001号").
+                Row(11, 1, "直接工事費").
+                Row(12, 1, "共通仮設").Row(12, 9, "X0002").
+                Row(13, 1, "運搬費").Row(13, 5, "1", "式").Row(13, 9, "Y12000000").
+                Row(14, 5, "1").Row(14, 9, "工種明細0002号").
+                Row(15, 1, "＊＊共通仮設費計＊＊").
+                Row(16, 8, "- 1 -"),
+            New Sheet("工種明細2").Row(2, 1, "工種明細表").Row(3, 1, "工種明細0002号").
+                Row(4, 1, "名称", Nothing, Nothing, "数量", "単位", "単価", "金額", "備考").
+                Row(5, 1, "機械運搬").Row(5, 4, "一式", "式").Row(5, 8, "Y12010000").
+                Row(6, 1, "普通作業員").Row(6, 8, "V0002").
+                Row(7, 4, "3", "人").
+                Row(8, 1, "＊＊＊単位当り計＊＊＊").
+                Row(9, 7, "- 1 -"),
+            New Sheet("工種明細").Row(2, 1, "工種明細表").Row(3, 1, "工種明細0001号").
+                Row(4, 1, "名称", Nothing, Nothing, "数量", "単位", "単価", "金額", "備考").
+                Row(5, 1, "普通作業員").Row(5, 8, "V0001").
+                Row(6, 4, "2", "人").
+                Row(7, 7, "- 1 -"),
+            BreakdownSheet("施工1", "第01-001号表", "掘削工", "バックホウ運転", "0.5", "日", "運転手（特殊）", "0.5", "人"),
+            UnitListSheet())
+
+        Assert.Equal({"1|0,0,0|本工事費|1|式|X0001", "2|1,0,0|道路土工|1|式|Y11000000",
+                      "3|0,0,1|普通作業員|2|人|V0001", "4|1,2,0|舗装工|2||M0001"},
+                     Rows("SELECT nbr, CONCAT(block_nbr1, ',', block_nbr2, ',', meisai_nbr), meisyo, suryo1, tani_name, bikou1 FROM wk_kj_uchiwake_d ORDER BY nbr"))
+        Assert.Equal({"1|工種明細0001|普通作業員", "2|施工01001号|バックホウ運転", "3|施工01001号|運転手（特殊）"},
+                     Rows("SELECT meisai_gyo_nbr, uchiwake_nbr, meisyo FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
+        Assert.Equal({"1|共通仮設|1|式|X0002", "2|運搬費|1|式|Y12000000", "3|普通作業員|3|人|V0002"},
+                     Rows("SELECT nbr, meisyo, suryo1, tani_name, bikou1 FROM wk_kj_uchiwake_k ORDER BY nbr"))
+    End Sub
+
+    <Fact>
+    Public Sub BreakdownHeadsAndConditionsOfOddInput()
+        ' 施工1 (layout 1) has a quantity cell without a space ("m3当り": 1 m3) and no total row;
+        ' 施工2, the next sheet, starts another breakdown (layout 3, "m3当り" too), read with its own
+        ' heading and columns, and one of its conditions has no name. 施工3's spec has more fields
+        ' than the heading holds: its failed heading is not stored. A unit list without its 集計
+        ' heading is logged.
+        AddJobMasters()
+        Dim result = RunProgram("user01", "1", "11", MakeWorkbook(Path.Combine(NewFolder(), "doboku.xls"),
+            CoverSheet(), DesignSheet("01道路改良", "　令和6年4月1日", "４０％"), DetailSheet(),
+            BreakdownSheet("施工1", "第01-001号表", "掘削工", "バックホウ運転", "0.5", "日", "運転手（特殊）", "0.5", "人").
+                Row(4, 7, "m3当り").Row(12, 2, ""),
+            New Sheet("施工2").Row(3, 3, "施工内訳表").
+                Row(4, 1, "土工", Nothing, "C001", Nothing, Nothing, "第03-001号表").
+                Row(5, 1, "土砂", Nothing, Nothing, Nothing, "掘削", Nothing, "m3当り").
+                Row(6, 2, "名称・規格など", "数量", "単位", "単価", "金額", "備考").
+                Row(7, 2, "床掘り").Row(7, 7, "S0301").
+                Row(8, 2, "土砂", "12.5", "m3").
+                Row(10, 2, "＊＊＊合計＊＊＊").
+                Row(11, 2, "K=2").Row(12, 2, "S=1 標準").
+                Row(13, 6, "- 1 -"),
+            BreakdownSheet("施工3", "第01-003号表", "盛土工", "ブルドーザ運転", "0.3", "日", "普通作業員", "1.2", "人").
+                Row(4, 1, "土砂  バックホウ  山積0.8m3  排出ガス対策型  クローラ型  標準  昼間  普通土  DID区間  片道  10km"),
+            New Sheet("単価").Row(2, 1, "登録単価一覧表").Row(4, 1, "コード", "名称・規格１・規格２", "単位", "単価").
+                Row(5, 1, "A0001", "普通作業員", "人", "22,500").Row(7, 4, "- 1 -")))
+
+        Assert.True(1 = result.ExitCode, result.Log & result.Output)
+        Assert.Equal({"施工01001号|A001|掘削工|土砂|バックホウ|1|m3", "施工03001号|C001|土工|土砂|掘削|1|m3"},
+                     Rows("SELECT uchiwake_nbr, local_code, meisyo, kikaku, tekiyo, suryo, tani_name FROM wk_kj_sekouchiwake ORDER BY uchiwake_nbr"))
+        Assert.Equal({"1|施工01001号|バックホウ運転|0.5|日", "2|施工01001号|運転手（特殊）|0.5|人", "3|施工03001号|床掘り|12.5|m3"},
+                     Rows("SELECT meisai_gyo_nbr, uchiwake_nbr, meisyo, suryo, tani_name FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
+        Assert.Equal({"施工03001号|K|2|", "施工03001号|S|1|標準"},
+                     Rows("SELECT uchiwake_nbr, type_id, setting_value, setting_name FROM wk_kj_tanka_tokutei ORDER BY type_id"))
+        Assert.Contains("登録単価一覧表データではありません", result.Log)
+    End Sub
+
 End Class
