@@ -263,7 +263,7 @@ Namespace Utility
 
 
             ' This line is reached even when the Try block fails, since the Catch only logs.
-            _npo.Close()
+            If Not _npo Is Nothing Then _npo.Close()
         End Sub
 
         ''工事一覧を取得する

@@ -307,7 +307,7 @@ Namespace Utility
             End Try
 
             ' Runs whether or not the loop threw, because the Try only logs.
-            Me._npo.Close()
+            If Not Me._npo Is Nothing Then Me._npo.Close()
 
         End Sub
 
