@@ -626,16 +626,24 @@ Namespace Utility
             Catch ex As Exception
                 Logger.WriteError(ex)
                 ' An entity this row added is not kept half filled, and its number is given back.
-                If _directDetail.Count > listCount Then
-                    _directDetail.RemoveAt(_directDetail.Count - 1)
-                    number -= 1
-                End If
+                DropUnfinishedRecord(_directDetail, listCount, number)
             End Try
 
             ' Every other row returns False, including one that ended in an exception.
             Return returnFlg
 
         End Function
+
+        ''' <summary>
+        ''' Takes out the record that a row read added to list after it held listCount records, when
+        ''' the read failed, so none is kept half filled, and gives its number back.
+        ''' </summary>
+        Private Sub DropUnfinishedRecord(Of T)(list As List(Of T), listCount As Integer, ByRef number As Integer)
+            If list.Count > listCount Then
+                list.RemoveAt(list.Count - 1)
+                number -= 1
+            End If
+        End Sub
 
 #End Region
 

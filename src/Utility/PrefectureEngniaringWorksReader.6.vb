@@ -495,10 +495,7 @@ Partial Public Class PrefectureEngniaringWorksReader
         Catch ex As Exception
             Logger.WriteError(ex)
             ' A record this row added is not kept half filled, and its number is given back.
-            If _commonTemporary.Count > listCount Then
-                _commonTemporary.RemoveAt(_commonTemporary.Count - 1)
-                number -= 1
-            End If
+            DropUnfinishedRecord(_commonTemporary, listCount, number)
         End Try
 
         Return result

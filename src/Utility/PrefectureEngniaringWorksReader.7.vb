@@ -455,10 +455,7 @@ Partial Public Class PrefectureEngniaringWorksReader
         Catch ex As Exception
             Logger.WriteError(ex)
             ' A record this row added is not kept half filled, and its number is given back.
-            If _directDetail.Count > listCount Then
-                _directDetail.RemoveAt(_directDetail.Count - 1)
-                number -= 1
-            End If
+            DropUnfinishedRecord(_directDetail, listCount, number)
         End Try
         Return result
     End Function

@@ -290,10 +290,7 @@ Namespace Utility
                 ' Errors are logged and swallowed, so the caller only sees False. A row this
                 ' call added is not kept half filled, and its number is given back.
                 Logger.WriteError(ex)
-                If _commonTemporary.Count > listCount Then
-                    _commonTemporary.RemoveAt(_commonTemporary.Count - 1)
-                    number -= 1
-                End If
+                DropUnfinishedRecord(_commonTemporary, listCount, number)
             End Try
 
             Return ret
