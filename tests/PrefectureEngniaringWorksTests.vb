@@ -283,7 +283,9 @@ Public Class PrefectureEngniaringWorksTests
         ' The 本工事費内訳表 refers twice to a 工種明細 table that has no 単位当り計 row: unit cost 1
         ' reads its items into the detail rows, a 工種明細 note reads them as a breakdown. Both reads
         ' stop at the 施工内訳表 sheet after it. A Y row whose quantity is no number, in the direct rows
-        ' (排水工) or in a table the common temporary rows read (機械運搬), is not stored half filled.
+        ' (排水工), in the common temporary rows (仮設工) or in a table either reads (型枠工, 機械運搬),
+        ' is not stored half filled, and the rows after it keep the block numbers and category
+        ' they had before it.
         RunJob(CoverSheet(), DesignSheet("01道路改良", "　令和6年4月1日", "４０％"),
             New Sheet("内訳").Row(2, 1, "本工事費内訳表").
                 Row(4, 1, "工事区分・工種・種別・細別", Nothing, Nothing, Nothing, "数量", "単位", "単価", "金額", "備考").
@@ -291,14 +293,19 @@ Public Class PrefectureEngniaringWorksTests
                 Row(6, 1, "道路土工").Row(6, 5, "1", "式").Row(6, 9, "Y11000000").
                 Row(7, 5, "1").Row(7, 9, "工種明細0001号").
                 Row(8, 1, "排水工").Row(8, 5, "一式", "式").Row(8, 9, "Y11010000").
-                Row(9, 1, "舗装工").Row(9, 5, "1", "式").Row(9, 9, "Y11020000").
-                Row(10, 5, "2").Row(10, 9, "工種明細0001号").
-                Row(11, 1, "直接工事費").
-                Row(12, 1, "共通仮設").Row(12, 9, "X0002").
-                Row(13, 1, "運搬費").Row(13, 5, "1", "式").Row(13, 9, "Y12000000").
-                Row(14, 5, "1").Row(14, 9, "工種明細0002号").
-                Row(15, 1, "＊＊共通仮設費計＊＊").
-                Row(16, 8, "- 1 -"),
+                Row(9, 1, "側溝").Row(9, 9, "F0005").
+                Row(10, 1, "U型").Row(10, 5, "20", "m").
+                Row(11, 1, "舗装工").Row(11, 5, "1", "式").Row(11, 9, "Y11020000").
+                Row(12, 5, "2").Row(12, 9, "工種明細0001号").
+                Row(13, 1, "直接工事費").
+                Row(14, 1, "共通仮設").Row(14, 9, "X0002").
+                Row(15, 1, "運搬費").Row(15, 5, "1", "式").Row(15, 9, "Y12000000").
+                Row(16, 5, "1").Row(16, 9, "工種明細0002号").
+                Row(17, 1, "仮設工").Row(17, 5, "一式", "式").Row(17, 9, "Y12010000").
+                Row(18, 1, "敷鉄板").Row(18, 9, "F0006").
+                Row(19, 1, "22mm").Row(19, 5, "10", "枚").
+                Row(20, 1, "＊＊共通仮設費計＊＊").
+                Row(21, 8, "- 1 -"),
             New Sheet("工種明細2").Row(2, 1, "工種明細表").Row(3, 1, "工種明細0002号").
                 Row(4, 1, "名称", Nothing, Nothing, "数量", "単位", "単価", "金額", "備考").
                 Row(5, 1, "機械運搬").Row(5, 4, "一式", "式").Row(5, 8, "Y12010000").
@@ -308,19 +315,22 @@ Public Class PrefectureEngniaringWorksTests
                 Row(9, 7, "- 1 -"),
             New Sheet("工種明細").Row(2, 1, "工種明細表").Row(3, 1, "工種明細0001号").
                 Row(4, 1, "名称", Nothing, Nothing, "数量", "単位", "単価", "金額", "備考").
-                Row(5, 1, "普通作業員").Row(5, 8, "V0001").
-                Row(6, 4, "2", "人").
-                Row(7, 7, "- 1 -"),
+                Row(5, 1, "型枠工").Row(5, 4, "一式", "式").Row(5, 8, "Y11010000").
+                Row(6, 1, "普通作業員").Row(6, 8, "V0001").
+                Row(7, 4, "2", "人").
+                Row(8, 7, "- 1 -"),
             BreakdownSheet("施工1", "第01-001号表", "掘削工", "バックホウ運転", "0.5", "日", "運転手（特殊）", "0.5", "人"),
             UnitListSheet())
 
-        Assert.Equal({"1|0,0,0|本工事費|1|式|X0001", "2|1,0,0|道路土工|1|式|Y11000000",
-                      "3|0,0,1|普通作業員|2|人|V0001", "4|1,2,0|舗装工|2||M0001"},
-                     Rows("SELECT nbr, CONCAT(block_nbr1, ',', block_nbr2, ',', meisai_nbr), meisyo, suryo1, tani_name, bikou1 FROM wk_kj_uchiwake_d ORDER BY nbr"))
+        Assert.Equal({"1|0,0,0|本工事費|1|式|X0001|10000000", "2|1,0,0|道路土工|1|式|Y11000000|10000000",
+                      "3|0,0,1|普通作業員|2|人|V0001|10000000", "4|1,0,1|側溝|20|ｍ|F0005|10000000",
+                      "5|1,1,0|舗装工|2||M0001|10000000"},
+                     Rows("SELECT nbr, CONCAT(block_nbr1, ',', block_nbr2, ',', meisai_nbr), meisyo, suryo1, tani_name, bikou1, keihi_kbn FROM wk_kj_uchiwake_d ORDER BY nbr"))
         Assert.Equal({"1|工種明細0001|普通作業員", "2|施工01001号|バックホウ運転", "3|施工01001号|運転手（特殊）"},
                      Rows("SELECT meisai_gyo_nbr, uchiwake_nbr, meisyo FROM wk_kj_sekouchiwake_d ORDER BY meisai_gyo_nbr"))
-        Assert.Equal({"1|共通仮設|1|式|X0002", "2|運搬費|1|式|Y12000000", "3|普通作業員|3|人|V0002"},
-                     Rows("SELECT nbr, meisyo, suryo1, tani_name, bikou1 FROM wk_kj_uchiwake_k ORDER BY nbr"))
+        Assert.Equal({"1|1,0,0|共通仮設|1|式|X0002|10110000", "2|1,1,0|運搬費|1|式|Y12000000|10110000",
+                      "3|0,0,1|普通作業員|3|人|V0002|10110000", "4|1,1,1|敷鉄板|10|枚|F0006|10110000"},
+                     Rows("SELECT nbr, CONCAT(block_nbr1, ',', block_nbr2, ',', meisai_nbr), meisyo, suryo1, tani_name, bikou1, keihi_kbn FROM wk_kj_uchiwake_k ORDER BY nbr"))
     End Sub
 
     <Fact>

@@ -29,21 +29,27 @@ Namespace Utility
 
             Dim returnFlg As Boolean = False
             Dim listCount As Integer = _directDetail.Count
+
+            ' Static locals survive between calls on the same reader instance, because VB
+            ' keeps them per instance for instance methods. Each call therefore continues from
+            ' the state the previous row left: the entity being built, the block counters, the
+            ' code of the last coded row, the expense category, the detail counter and a
+            ' pending quantity. Rows must be fed top to bottom, and a new instance starts from
+            ' these initial values.
+            Static koujiUchiwakeDEntity As KoujiUchiwakeDEntity = Nothing
+            Static blockNumbers(4) As Integer ' 0:1次,1:2次,2:3次,3:4次,4:5次
+            Static kindOfConstructionCode As String = String.Empty
+            Static kindOfConstructionNumber As String = "10000000"
+            Static detailFlg As Integer = 0
+            Static meisaiNumber As Integer = 0
+            Static workCost As Double = 0.0#
+            ' A row that fails gives back the block counters, expense category and detail counter
+            ' it changed, so the rows after it do not follow a record that was dropped.
+            Dim lastBlockNumbers() As Integer = CType(blockNumbers.Clone(), Integer())
+            Dim lastKindOfConstructionNumber As String = kindOfConstructionNumber
+            Dim lastMeisaiNumber As Integer = meisaiNumber
             Try
 
-                ' Static locals survive between calls on the same reader instance, because VB
-                ' keeps them per instance for instance methods. Each call therefore continues from
-                ' the state the previous row left: the entity being built, the block counters, the
-                ' code of the last coded row, the expense category, the detail counter and a
-                ' pending quantity. Rows must be fed top to bottom, and a new instance starts from
-                ' these initial values.
-                Static koujiUchiwakeDEntity As KoujiUchiwakeDEntity = Nothing
-                Static blockNumbers(4) As Integer ' 0:1次,1:2次,2:3次,3:4次,4:5次
-                Static kindOfConstructionCode As String = String.Empty
-                Static kindOfConstructionNumber As String = "10000000"
-                Static detailFlg As Integer = 0
-                Static meisaiNumber As Integer = 0
-                Static workCost As Double = 0.0#
                 Dim wkStr As String = String.Empty
 
                 Dim pdfimporter As New PdfImportCommon
@@ -627,6 +633,9 @@ Namespace Utility
                 Logger.WriteError(ex)
                 ' An entity this row added is not kept half filled, and its number is given back.
                 DropUnfinishedRecord(_directDetail, listCount, number)
+                lastBlockNumbers.CopyTo(blockNumbers, 0)
+                kindOfConstructionNumber = lastKindOfConstructionNumber
+                meisaiNumber = lastMeisaiNumber
             End Try
 
             ' Every other row returns False, including one that ended in an exception.

@@ -20,22 +20,28 @@ Partial Public Class PrefectureEngniaringWorksReader
         Dim result As Boolean = False
         Dim listCount As Integer = _commonTemporary.Count
 
+        ' These Static locals keep their values between calls on the same reader, so each call
+        ' continues the state left by the previous row: current record, block counters, last
+        ' item kind, expense code and carried quantity. Rows must be passed in sheet order,
+        ' and another sheet read with the same instance continues the same counters.
+        Static KoujiUchiwakeK0 As KoujiUchiwakeKEntity = Nothing
+
+        Static idx(4) As Integer
+        Static item As String = String.Empty
+        Static keihiKubun As String = "10110000"
+        Static KousyuNumber As Integer = 0
+        '項目ブロックであることを確認
+        Static blankBlock As Integer = 0
+        Static kajyoRitu As Double = 0
+        Static renshoFlag As Boolean = False
+        ' A row that fails gives back the block counters, expense code and detail counter it
+        ' changed, so the rows after it do not follow a record that was dropped.
+        Dim lastIdx() As Integer = CType(idx.Clone(), Integer())
+        Dim lastKeihiKubun As String = keihiKubun
+        Dim lastBlankBlock As Integer = blankBlock
+
         Try
 
-            ' These Static locals keep their values between calls on the same reader, so each call
-            ' continues the state left by the previous row: current record, block counters, last
-            ' item kind, expense code and carried quantity. Rows must be passed in sheet order,
-            ' and another sheet read with the same instance continues the same counters.
-            Static KoujiUchiwakeK0 As KoujiUchiwakeKEntity = Nothing
-
-            Static idx(4) As Integer
-            Static item As String = String.Empty
-            Static keihiKubun As String = "10110000"
-            Static KousyuNumber As Integer = 0
-            '項目ブロックであることを確認
-            Static blankBlock As Integer = 0
-            Static kajyoRitu As Double = 0
-            Static renshoFlag As Boolean = False
             Dim pc As New PdfImportCommon
             Dim kousyuname As String = String.Empty
             Dim ws As String
@@ -496,6 +502,9 @@ Partial Public Class PrefectureEngniaringWorksReader
             Logger.WriteError(ex)
             ' A record this row added is not kept half filled, and its number is given back.
             DropUnfinishedRecord(_commonTemporary, listCount, number)
+            lastIdx.CopyTo(idx, 0)
+            keihiKubun = lastKeihiKubun
+            blankBlock = lastBlankBlock
         End Try
 
         Return result

@@ -145,17 +145,22 @@ Partial Public Class PrefectureEngniaringWorksReader
         ' Stays False; True is returned only for the unit-total row.
         Dim result As Boolean = False
         Dim listCount As Integer = _directDetail.Count
+        ' Static locals keep their values across calls on this instance. This includes the
+        ' nested call below, so a sub-table shares the current record, block counters and
+        ' category.
+        Static de As KoujiUchiwakeDEntity = Nothing
+        Static wkBlockNumber(4) As Integer
+        Static wkSymbol As String = String.Empty
+        ' Default category. It is set again at the unit-total row and after each Y heading.
+        Static WkKeihiKubun As String = "10000000" '経費区分(1:現場管理費 2:一般管理費 3:工事原価
+        Static partitionNumber As Integer = 0
+        Static meisaiNumber As Integer = 0
+        ' A row that fails gives back the block counters, category and detail counter it changed,
+        ' so the rows after it do not follow a record that was dropped.
+        Dim lastBlockNumber() As Integer = CType(wkBlockNumber.Clone(), Integer())
+        Dim lastKeihiKubun As String = WkKeihiKubun
+        Dim lastMeisaiNumber As Integer = meisaiNumber
         Try
-            ' Static locals keep their values across calls on this instance. This includes the
-            ' nested call below, so a sub-table shares the current record, block counters and
-            ' category.
-            Static de As KoujiUchiwakeDEntity = Nothing
-            Static wkBlockNumber(4) As Integer
-            Static wkSymbol As String = String.Empty
-            ' Default category. It is set again at the unit-total row and after each Y heading.
-            Static WkKeihiKubun As String = "10000000" '経費区分(1:現場管理費 2:一般管理費 3:工事原価
-            Static partitionNumber As Integer = 0
-            Static meisaiNumber As Integer = 0
             Dim sNo As String = String.Empty
 
             Dim wkRobin As New PdfImportCommon
@@ -456,6 +461,9 @@ Partial Public Class PrefectureEngniaringWorksReader
             Logger.WriteError(ex)
             ' A record this row added is not kept half filled, and its number is given back.
             DropUnfinishedRecord(_directDetail, listCount, number)
+            lastBlockNumber.CopyTo(wkBlockNumber, 0)
+            WkKeihiKubun = lastKeihiKubun
+            meisaiNumber = lastMeisaiNumber
         End Try
         Return result
     End Function

@@ -15,15 +15,20 @@ Namespace Utility
                                            columnIndex As DetailColumnIndex) As Boolean
             Dim ret As Boolean = False
             Dim listCount As Integer = _commonTemporary.Count
+            'static declare==================================================
+            Static st_prev As KoujiUchiwakeKEntity = Nothing
+            Static st_blockIndexs As Integer() = New Integer(4) {}
+            Static st_prevKindOfConstructionKind As String = String.Empty
+            Static st_prevKeihiKubun As String = "10110000"
+            Static st_IsPrevRowTanItemHeader As Integer = 0
+            Static st_meisaiNumber As Integer = 0
+            'static declare==================================================
+            ' A row that fails gives back the block counters, category and detail counter it
+            ' changed, so the rows after it do not follow a record that was dropped.
+            Dim lastBlockIndexs As Integer() = CType(st_blockIndexs.Clone(), Integer())
+            Dim lastKeihiKubun As String = st_prevKeihiKubun
+            Dim lastMeisaiNumber As Integer = st_meisaiNumber
             Try
-                'static declare==================================================
-                Static st_prev As KoujiUchiwakeKEntity = Nothing
-                Static st_blockIndexs As Integer() = New Integer(4) {}
-                Static st_prevKindOfConstructionKind As String = String.Empty
-                Static st_prevKeihiKubun As String = "10110000"
-                Static st_IsPrevRowTanItemHeader As Integer = 0
-                Static st_meisaiNumber As Integer = 0
-                'static declare==================================================
 
                 Dim data As String = String.Empty
                 Dim pc As New PdfImportCommon
@@ -291,6 +296,9 @@ Namespace Utility
                 ' call added is not kept half filled, and its number is given back.
                 Logger.WriteError(ex)
                 DropUnfinishedRecord(_commonTemporary, listCount, number)
+                lastBlockIndexs.CopyTo(st_blockIndexs, 0)
+                st_prevKeihiKubun = lastKeihiKubun
+                st_meisaiNumber = lastMeisaiNumber
             End Try
 
             Return ret
