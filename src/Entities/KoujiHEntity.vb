@@ -452,7 +452,7 @@ Namespace Entities
 		''' This is an Integer, so the tax rate is a whole number such as 10. A rate like 8.5 cannot
 		''' be stored.
 		''' </summary>
-		Private _shohiZie As Integer = 0
+		Private _shohiZei As Integer = 0
 		''' <summary>
 		''' 消費税　：　消費税率
 		''' </summary>
@@ -461,10 +461,10 @@ Namespace Entities
 		''' <remarks>property for the database field</remarks>
 		Friend Property ShohiZei() As Integer
 			Set(Value As Integer)
-				_shohiZie = Value
+				_shohiZei = Value
 			End Set
 			Get
-				Return _shohiZie
+				Return _shohiZei
 			End Get
 		End Property
 

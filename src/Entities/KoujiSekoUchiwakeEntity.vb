@@ -109,7 +109,7 @@ Namespace Entities
 			End Get
 		End Property
 
-		Private _koujiMeisamNumberSubID As Integer = 0
+		Private _koujiMeisaiNumberSubID As Integer = 0
 		''' <summary>
 		''' 工事明細サブＩＤ　：
 		''' </summary>
@@ -118,10 +118,10 @@ Namespace Entities
 		''' <remarks>property for the database field</remarks>
 		Friend Property KoujiMeisaiNumberSubID() As Integer
 			Set(Value As Integer)
-				_koujiMeisamNumberSubID = Value
+				_koujiMeisaiNumberSubID = Value
 			End Set
 			Get
-				Return _koujiMeisamNumberSubID
+				Return _koujiMeisaiNumberSubID
 			End Get
 		End Property
 
