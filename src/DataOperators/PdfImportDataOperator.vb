@@ -672,7 +672,7 @@ Namespace DataOperators
             command.Parameters.Add(New DatabaseParameter("@Tani_Name", DbDataType.Int) With {.Value = ent.TaniName})
             command.Parameters.Add(New DatabaseParameter("@Tanka", DbDataType.Money) With {.Value = ent.Tanka})
             command.Parameters.Add(New DatabaseParameter("@Kingaku", DbDataType.Money) With {.Value = ent.Kingaku})
-            command.Parameters.Add(New DatabaseParameter("@Kouseihi", DbDataType.Money) With {.Value = ent.Kouseuhi})
+            command.Parameters.Add(New DatabaseParameter("@Kouseihi", DbDataType.Money) With {.Value = ent.Kouseihi})
             command.Parameters.Add(New DatabaseParameter("@Meisyo_Tokyo", DbDataType.Int) With {.Value = ent.MeisyoTokyo})
             command.Parameters.Add(New DatabaseParameter("@Kikaku_Tokyo", DbDataType.Int) With {.Value = ent.KikakuTokyo})
             command.Parameters.Add(New DatabaseParameter("@Tekiyo_Tokyo", DbDataType.Int) With {.Value = ent.TekiyoTokyo})

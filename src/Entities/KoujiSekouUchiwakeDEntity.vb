@@ -104,7 +104,7 @@ Public Class KoujiSekouUchiwakeDEntity
     ''' <summary>
     ''' 構成比
     ''' </summary>
-    Friend Property Kouseuhi As Double
+    Friend Property Kouseihi As Double
 
     ''' <summary>
     ''' 名称（東京）
