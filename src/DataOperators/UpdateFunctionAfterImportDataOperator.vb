@@ -350,10 +350,10 @@ Namespace DataOperators
 
 		''' <summary> 各エリアコードを更新する </summary>
 		''' <returns>Integer</returns>
-		Friend Function UpdateAreaCode(tableName As String, constructionNumner As String, areaCode As String) As Integer
+		Friend Function UpdateAreaCode(tableName As String, constructionNumber As String, areaCode As String) As Integer
 			Me.UpdateCommand.CommandType = CommandType.Text
-			Me.UpdateCommand.CommandText = GetUpdateAreaCodeCommandText(tableName, constructionNumner, areaCode)
-			SetUpdateAreaCodeSQLParameter(Me.UpdateCommand, tableName, constructionNumner, areaCode)
+			Me.UpdateCommand.CommandText = GetUpdateAreaCodeCommandText(tableName, constructionNumber, areaCode)
+			SetUpdateAreaCodeSQLParameter(Me.UpdateCommand, tableName, constructionNumber, areaCode)
 			Dim result As Integer = 0
 			Try
 				result = Me.UpdateData()
@@ -366,7 +366,7 @@ Namespace DataOperators
 		''' <summary> UpdateAreaCodeメソッドのコマンドテキストを取得 </summary>
 		''' <returns> SQL文 </returns>
 		''' <remarks> コマンドテキストは実行時にチェックをする </remarks>
-		Private Function GetUpdateAreaCodeCommandText(tableName As String, constructionNumner As String, areaCode As String) As String
+		Private Function GetUpdateAreaCodeCommandText(tableName As String, constructionNumber As String, areaCode As String) As String
 			Dim builder As New StringBuilder
 
 			' Every row in the table with this kouji_nbr gets the same tiku_code.
@@ -378,9 +378,9 @@ Namespace DataOperators
 		''' <summary> UpdateAreaCodeメソッドのクエリパラメータを設定する </summary>
 		''' <param name="command">クエリパラメータを設定するコマンド</param>
 		''' <remarks> パラメータを設定後にコマンドに適用する事 </remarks>
-		Private Sub SetUpdateAreaCodeSQLParameter(ByRef command As DatabaseCommand, tableName As String, constructionNumner As String, areaCode As String)
+		Private Sub SetUpdateAreaCodeSQLParameter(ByRef command As DatabaseCommand, tableName As String, constructionNumber As String, areaCode As String)
 			command.Parameters.Clear()
-			command.Parameters.Add(New DatabaseParameter("@ConstructionNumber", DbDataType.NvarChar) With {.Value = constructionNumner})
+			command.Parameters.Add(New DatabaseParameter("@ConstructionNumber", DbDataType.NvarChar) With {.Value = constructionNumber})
 			command.Parameters.Add(New DatabaseParameter("@AreaCode", DbDataType.NvarChar) With {.Value = areaCode})
 		End Sub
 
