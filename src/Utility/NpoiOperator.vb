@@ -123,11 +123,11 @@ Namespace Utility
         ''' <param name="rowIndex">行番号(1から)</param>
         ''' <param name="columnIndex">列番号(1から)</param>
         ''' <param name="isTrim">True:前後の空白(全角空白を含む)を除去する</param>
-        ''' <param name="flag2">True:数値・数式・論理値のセルをExcelの表示書式で文字列にする。
+        ''' <param name="isFormat">True:数値・数式・論理値のセルをExcelの表示書式で文字列にする。
         ''' False:書式を付けない値(数値は "1234.5" の形、日付は表示書式)。文字列セルはどちらも同じ。</param>
         ''' <returns>セルの文字列</returns>
-        Public Function GetCellString(rowIndex As Integer, columnIndex As Integer, Optional isTrim As Boolean = True, Optional flag2 As Boolean = False) As String
-            Return CellToString(GetCell(_sheet, rowIndex, columnIndex), isTrim, flag2)
+        Public Function GetCellString(rowIndex As Integer, columnIndex As Integer, Optional isTrim As Boolean = True, Optional isFormat As Boolean = False) As String
+            Return CellToString(GetCell(_sheet, rowIndex, columnIndex), isTrim, isFormat)
         End Function
 
         ''' <summary>
@@ -137,10 +137,10 @@ Namespace Utility
         ''' <param name="rowIndex">行番号(1から)</param>
         ''' <param name="columnIndex">列番号(1から)</param>
         ''' <param name="isTrim">True:前後の空白(全角空白を含む)を除去する</param>
-        ''' <param name="flag2">True:Excelの表示書式で文字列にする(GetCellString と同じ)</param>
+        ''' <param name="isFormat">True:Excelの表示書式で文字列にする(GetCellString と同じ)</param>
         ''' <returns>セルの文字列</returns>
-        Public Function GetCellString(sheetIndex As Integer, rowIndex As Integer, columnIndex As Integer, isTrim As Boolean, flag2 As Boolean) As String
-            Return CellToString(GetCell(GetSheet(sheetIndex), rowIndex, columnIndex), isTrim, flag2)
+        Public Function GetCellString(sheetIndex As Integer, rowIndex As Integer, columnIndex As Integer, isTrim As Boolean, isFormat As Boolean) As String
+            Return CellToString(GetCell(GetSheet(sheetIndex), rowIndex, columnIndex), isTrim, isFormat)
         End Function
 
         ''' <summary>
@@ -150,9 +150,9 @@ Namespace Utility
         ''' <param name="rowIndex">行番号(1から)</param>
         ''' <param name="columnIndex">列番号(1から)</param>
         ''' <param name="isTrim">数値のため影響しない</param>
-        ''' <param name="flag2">数値のため影響しない</param>
+        ''' <param name="isFormat">数値のため影響しない</param>
         ''' <returns>数値の文字列</returns>
-        Public Function GetCellNumString(rowIndex As Integer, columnIndex As Integer, isTrim As Boolean, flag2 As Boolean) As String
+        Public Function GetCellNumString(rowIndex As Integer, columnIndex As Integer, isTrim As Boolean, isFormat As Boolean) As String
             Dim cell As ICell = GetCell(_sheet, rowIndex, columnIndex)
             If cell Is Nothing OrElse GetValueType(cell) <> CellType.Numeric Then
                 Return String.Empty
@@ -205,7 +205,7 @@ Namespace Utility
         ''' <summary>
         ''' セルを文字列にする(Nothing は "")
         ''' </summary>
-        Private Function CellToString(cell As ICell, isTrim As Boolean, flag2 As Boolean) As String
+        Private Function CellToString(cell As ICell, isTrim As Boolean, isFormat As Boolean) As String
             Dim value As String = String.Empty
             If cell IsNot Nothing Then
                 Select Case GetValueType(cell)
@@ -217,7 +217,7 @@ Namespace Utility
                         Dim formatString As String = cell.CellStyle.GetDataFormatString()
                         ' 標準書式(General)は書式を付けない値と同じにする(DataFormatter は 0.3 を ".3" にするため)
                         Dim isGeneral As Boolean = formatIndex = 0 OrElse String.Equals(formatString, "General", StringComparison.OrdinalIgnoreCase)
-                        If Not isGeneral AndAlso (flag2 OrElse DateUtil.IsADateFormat(formatIndex, formatString)) Then
+                        If Not isGeneral AndAlso (isFormat OrElse DateUtil.IsADateFormat(formatIndex, formatString)) Then
                             value = _formatter.FormatRawCellContents(number, formatIndex, formatString)
                         Else
                             value = NumberToString(number)
