@@ -220,9 +220,7 @@ Namespace Utility
 
         Private Function GetConstrunctionNameAndPlace() As Integer
             Dim addition As Integer = 1 'シートインデックス加算値
-            Dim KoujiName As String = String.Empty
-            '共通関数インスタンス取得
-            Dim importCommon As New PdfImportCommon()
+            Dim kousyuName As String = String.Empty
             Try
                 ' Only rows 4 to 10 of column 1 on sheet 1 are scanned.
                 Dim IdxLV() As Integer = {4, 10}
@@ -230,8 +228,8 @@ Namespace Utility
                 Me._npo.SetWorksheet(addition)
                 For idxL = IdxLV(IdxMin) To IdxLV(IdxMax)
 
-                    Dim value2 = Me._npo.GetCellString(idxL, 1, False, True)
-                    Select Case Substring(value2, 0, 5)
+                    Dim cellValue = Me._npo.GetCellString(idxL, 1, False, True)
+                    Select Case Substring(cellValue, 0, 5)
                         Case "積算参考資"
                             ' The project name sits on the row above the 積算参考資 line. Each match
                             ' appends to KoujiName.
@@ -240,15 +238,15 @@ Namespace Utility
                         Case "【工種区分"
                             ' Drops the five-character prefix plus the separator after it, then
                             ' the closing character.
-                            KoujiName = Substring(value2, 6)
-                            KoujiName = Substring(KoujiName, 0, KoujiName.Length - 1)
-                            Hent.Kousyu = Me.GetKindOfConstructionCode(KoujiName)
+                            kousyuName = Substring(cellValue, 6)
+                            kousyuName = Substring(kousyuName, 0, kousyuName.Length - 1)
+                            Hent.Kousyu = Me.GetKindOfConstructionCode(kousyuName)
 
                         Case "【工種別："
                             ' Example: "【工種別：X】" leaves X.
-                            KoujiName = Substring(value2, 5)
-                            KoujiName = Substring(KoujiName, 0, KoujiName.Length - 1)
-                            Hent.Kousyu = Me.GetKindOfConstructionCode(KoujiName)
+                            kousyuName = Substring(cellValue, 5)
+                            kousyuName = Substring(kousyuName, 0, kousyuName.Length - 1)
+                            Hent.Kousyu = Me.GetKindOfConstructionCode(kousyuName)
 
                         Case "九州農政局"
                             ' A 九州農政局 line moves the breakdown one sheet later and stops the scan.
