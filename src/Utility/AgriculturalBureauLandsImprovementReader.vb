@@ -205,7 +205,7 @@ Namespace Utility
                 Dim additionStartIndex As Integer = Me.GetConstrunctionNameAndPlace()
                 '工事件名・場所、工事工期の開始シートインデックス
                 Dim headerSheetStart As Integer = additionStartIndex
-                '内訳データの開始行インデックス
+                '内訳データの開始シートインデックス
                 Dim detailSheetStart As Integer = additionStartIndex
 
                 Me.GetBasicInformation(headerSheetStart, detailSheetStart)
