@@ -193,7 +193,7 @@ Namespace Utility
                 Hent = New Entities.KoujiHEntity
                 Me._header.Add(Hent)
 
-                Hent.KoujiNumber = "00001"
+                Hent.KoujiNumber = Definition.PDFImportDefinition.ConstrunctionNumber
                 Hent.Sakusei = (System.DateTime.Now.ToString("yyyy/MM/dd"))
                 Hent.WorkKubun = Me._estimateDivision
                 Hent.TypeNumber = Me._estimateDivision
