@@ -422,7 +422,7 @@ Namespace Utility
                 Static detailRow As Entities.KoujiUchiwakeDEntity = Nothing
                 Static blockInfo(4) As Integer
                 Dim construction As String = String.Empty
-                Dim note_f As String = String.Empty
+                Dim character As String = String.Empty
                 Dim kindinfo As String
                 Dim len As Integer = 0
                 Dim quantity As String
@@ -446,9 +446,9 @@ Namespace Utility
                         ' "・・・掘削" gives len 2 and "・掘削" gives len 0. Only the first character is
                         ' widened, so a later half-width mark stops the count.
                         For i = 1 To construction.Length
-                            note_f = Substring(construction, i, 1)
-                            If note_f = "・" Or note_f = "－" Or note_f = "　" Then
-                                If note_f <> "　" Then
+                            character = Substring(construction, i, 1)
+                            If character = "・" Or character = "－" Or character = "　" Then
+                                If character <> "　" Then
                                     len += 1
                                 End If
                                 Continue For
@@ -637,7 +637,7 @@ Namespace Utility
                 Static detailRow As Entities.KoujiUchiwakeKEntity = Nothing
                 Static blockInfo(4) As Integer
                 Dim construction As String = String.Empty
-                Dim note_f As String = String.Empty
+                Dim character As String = String.Empty
                 Dim kindinfo As String
                 Dim len As Integer = 0
                 Dim quantity As String
@@ -656,9 +656,9 @@ Namespace Utility
                     kindinfo = StrConv(Substring(construction, 0, 1), VbStrConv.Wide)
                     If kindinfo.Equals("・") Or kindinfo.Equals("－") Then
                         For i = 1 To construction.Length
-                            note_f = Substring(construction, i, 1)
-                            If note_f = "・" Or note_f = "－" Or note_f = "　" Then
-                                If note_f <> "　" Then
+                            character = Substring(construction, i, 1)
+                            If character = "・" Or character = "－" Or character = "　" Then
+                                If character <> "　" Then
                                     len += 1
                                 End If
                                 Continue For
