@@ -424,7 +424,7 @@ Namespace Utility
                 Dim construction As String = String.Empty
                 Dim character As String = String.Empty
                 Dim kindinfo As String
-                Dim len As Integer = 0
+                Dim level As Integer = 0
                 Dim quantity As String
                 Static detailCount_f As Integer = 0
                 Dim importCommon As New PdfImportCommon
@@ -443,13 +443,13 @@ Namespace Utility
                     If kindinfo.Equals("・") Or kindinfo.Equals("－") Then
                         ' Index 0 is the mark already tested, so counting starts at the second
                         ' character, and full-width spaces are skipped without counting. Example:
-                        ' "・・・掘削" gives len 2 and "・掘削" gives len 0. Only the first character is
+                        ' "・・・掘削" gives level 2 and "・掘削" gives level 0. Only the first character is
                         ' widened, so a later half-width mark stops the count.
                         For i = 1 To construction.Length
                             character = Substring(construction, i, 1)
                             If character = "・" Or character = "－" Or character = "　" Then
                                 If character <> "　" Then
-                                    len += 1
+                                    level += 1
                                 End If
                                 Continue For
                             Else
@@ -460,7 +460,7 @@ Namespace Utility
                         ' A row with no leading mark is imported only when it is one of the
                         ' headings below; any other row leaves without storing. Of these headings
                         ' only 直接工事費 is stored, at level 0. The others switch to temporary mode.
-                        len = 4
+                        level = 4
                         If Substring(construction, 0, 5).Equals("直接工事費") _
                             Or Substring(construction, 0, 5).Equals("間接工事費") _
                             Or Substring(construction, 3).Equals("運搬費") _
@@ -472,7 +472,7 @@ Namespace Utility
                             Or Substring(construction, 0, 6).Equals("一括計上価格") _
                             Or Substring(construction, 0, 9).Equals("事業損失防止施設費") _
                             Or Substring(construction, 0, 11).Equals("無償貸与機械･支給品費") Then
-                            len = 0
+                            level = 0
                             If Substring(construction, 0, 5).Equals("直接工事費") Then
                             Else
                                 ' Returning True makes GetDetailDirect switch to temporary mode,
@@ -511,7 +511,7 @@ Namespace Utility
                     .Kikaku = Me._npo.GetCellString(sheet, row, columnIndex.Standard, True, False)
                     ' Levels 0 to 2 are summary rows stored as one 式. Only level 3 and deeper read
                     ' the unit and quantity cells. An empty or non-numeric quantity is stored as 0.
-                    If len < 3 Then
+                    If level < 3 Then
                         .TaniName = "式"
                         .Suryo1 = 1
                         .Suryo2 = 0
@@ -525,10 +525,10 @@ Namespace Utility
                 Me._directDetail.Add(detailRow)
 
 
-                ' Counting a level resets every deeper level. Example: after (1,2,1,0,0), a len 1
-                ' row gives (1,3,0,0,0) and a len 0 row gives (2,0,0,0,0). len 4 and above all
+                ' Counting a level resets every deeper level. Example: after (1,2,1,0,0), a level 1
+                ' row gives (1,3,0,0,0) and a level 0 row gives (2,0,0,0,0). level 4 and above all
                 ' count in the fifth level.
-                Select Case len
+                Select Case level
                     Case 0
                         blockInfo(0) += 1
                         blockInfo(1) = 0
@@ -559,7 +559,7 @@ Namespace Utility
                 detailRow.KousyuNumber = Me.GetKindOfConstructionNumber(blockInfo, detailCount_f)
 
                 ' The extra row lands on the same level as the first, as its next sibling, because
-                ' len is raised by one and the cases below are shifted by one too. Example: a len
+                ' level is raised by one and the cases below are shifted by one too. Example: a level
                 ' 1 row numbered (1,2,0,0,0) as 式 1 is followed by this row at (1,3,0,0,0) with
                 ' the sheet quantity. Its unit and quantity are read whatever the level.
                 If _SkipFlg Then
@@ -581,8 +581,8 @@ Namespace Utility
                     End With
                     Me._directDetail.Add(detailRow)
 
-                    len += 1
-                    Select Case len
+                    level += 1
+                    Select Case level
                         Case 1
                             blockInfo(0) += 1
                             blockInfo(1) = 0
@@ -639,7 +639,7 @@ Namespace Utility
                 Dim construction As String = String.Empty
                 Dim character As String = String.Empty
                 Dim kindinfo As String
-                Dim len As Integer = 0
+                Dim level As Integer = 0
                 Dim quantity As String
                 Static detailCount_f As Integer = 0
 
@@ -659,7 +659,7 @@ Namespace Utility
                             character = Substring(construction, i, 1)
                             If character = "・" Or character = "－" Or character = "　" Then
                                 If character <> "　" Then
-                                    len += 1
+                                    level += 1
                                 End If
                                 Continue For
                             Else
@@ -667,7 +667,7 @@ Namespace Utility
                             End If
                         Next
                     Else
-                        len = 4
+                        level = 4
                         If Substring(construction, 0, 5).Equals("直接工事費") _
                             Or Substring(construction, 0, 5).Equals("間接工事費") _
                             Or Substring(construction, 3).Equals("運搬費") _
@@ -679,7 +679,7 @@ Namespace Utility
                             Or Substring(construction, 0, 6).Equals("一括計上価格") _
                             Or Substring(construction, 0, 9).Equals("事業損失防止施設費") _
                             Or Substring(construction, 0, 11).Equals("無償貸与機械･支給品費") Then
-                            len = 0
+                            level = 0
                             If Substring(construction, 0, 5).Equals("直接工事費") Then
                             Else
                                 Exit Try
@@ -714,7 +714,7 @@ Namespace Utility
                 With detailRow
                     .Meisyo = Me._npo.GetCellString(sheet, row, columnIndex.Construction, True, False)
                     .Kikaku = Me._npo.GetCellString(sheet, row, columnIndex.Standard, True, False)
-                    If len < 3 Then
+                    If level < 3 Then
                         .TaniName = "式"
                         .Suryo1 = 1
                         .Suryo2 = 0
@@ -727,7 +727,7 @@ Namespace Utility
                 End With
                 Me._commonTemporary.Add(detailRow)
 
-                Select Case len
+                Select Case level
                     Case 0
                         blockInfo(0) += 1
                         blockInfo(1) = 0
@@ -776,8 +776,8 @@ Namespace Utility
                     End With
                     Me._commonTemporary.Add(detailRow)
 
-                    len += 1
-                    Select Case len
+                    level += 1
+                    Select Case level
                         Case 1
                             blockInfo(0) += 1
                             blockInfo(1) = 0
