@@ -1739,7 +1739,7 @@ Namespace Batch
             ' Returns the first sheet with a cell in rows 2 to 6, columns 1 to 4 that starts with
             ' 本工事費内訳, or -1. The sheets before it are the ones the judgement functions search. The
             ' operator is left on the found sheet or on the last sheet.
-            Dim strCodeJudgement As Integer = -1
+            Dim detailSheetIndex As Integer = -1
 
             Try
 
@@ -1753,23 +1753,23 @@ Namespace Batch
                         For intLoopCol As Integer = searchColumnRange(0) To searchColumnRange(1)
                             If CommonFunctions.Substring(npo.GetCellString(intLoopRow, intLoopCol, False, True), 0, _
                                                          "本工事費内訳".Length).Equals("本工事費内訳") Then
-                                strCodeJudgement = intCnt
+                                detailSheetIndex = intCnt
                                 Exit For
                             End If
                         Next
-                        If Not strCodeJudgement.Equals(-1) Then
+                        If Not detailSheetIndex.Equals(-1) Then
                             Exit For
                         End If
                     Next
 
-                    If Not strCodeJudgement.Equals(-1) Then
+                    If Not detailSheetIndex.Equals(-1) Then
                         Exit For
                     End If
                 Next
             Catch ex As Exception
                 Logger.WriteError(ex)
             End Try
-            Return strCodeJudgement
+            Return detailSheetIndex
         End Function
         ''' <summary>
         ''' 発注機関が、パラメータで指定された発注機関と一致するか判定
