@@ -1445,16 +1445,16 @@ Namespace Batch
                                 Case "工事年度"
 
                                     '日付見出し行番号(初期は２行 上水土木県判定）
-                                    Dim rowCnt As Integer = 0
+                                    Dim intAddNum As Integer = 0
                                     '日付見出し行の調整メソッド
-                                    For intLoopRowAdd As Integer = intLoopCol + 1 To intLoopCol + 10
+                                    For intTempCol As Integer = intLoopCol + 1 To intLoopCol + 10
 
-                                        ' rowCnt is the distance from the year label to the first
+                                        ' intAddNum is the distance from the year label to the first
                                         ' non-empty cell on its right, at most 10. It offsets the
                                         ' cells read next to 工種区分.
-                                        rowCnt = rowCnt + 1
+                                        intAddNum = intAddNum + 1
 
-                                        If Not npo.GetCellString(intLoopRow, intLoopRowAdd, True, True) _
+                                        If Not npo.GetCellString(intLoopRow, intTempCol, True, True) _
                                                            .Equals(String.Empty) Then
 
                                             Exit For
@@ -1475,7 +1475,7 @@ Namespace Batch
                                                 .Equals("工種区分") Then
 
                                                 '列数変数
-                                                Dim searchColumn As Integer() = New Integer() {intMainLoopCol + rowCnt, intMainLoopCol + rowCnt + 1}
+                                                Dim searchColumn As Integer() = New Integer() {intMainLoopCol + intAddNum, intMainLoopCol + intAddNum + 1}
                                                 'テキスト整形
                                                 strCodeJudgement = JudgementWaterAndSewageCore(npo,
                                                                                                    intMainLoopRow,
@@ -1529,7 +1529,7 @@ Namespace Batch
         ''' </summary>
         Private Function JudgementWaterAndSewageCore(ByVal npo As NpoiOperator, _
                                                       ByVal row As Integer, _
-                                                      ByVal effectiveDateColumnRange As Integer(), _
+                                                      ByVal workTypeColumnRange As Integer(), _
                                                       ByVal pattern As Integer) As String
 
             Dim strCodeJudgement As String = String.Empty
@@ -1539,12 +1539,12 @@ Namespace Batch
 
             Try
 
-                Dim strEffectiveDate As String = String.Empty
+                Dim strWorkType As String = String.Empty
 
                 'ループし、文字を連結する
-                For intRangeCol As Integer = effectiveDateColumnRange(0) To effectiveDateColumnRange(1)
+                For intRangeCol As Integer = workTypeColumnRange(0) To workTypeColumnRange(1)
 
-                    strEffectiveDate &= npo.GetCellString(row, intRangeCol, False, True)
+                    strWorkType &= npo.GetCellString(row, intRangeCol, False, True)
 
                 Next
 
@@ -1553,19 +1553,19 @@ Namespace Batch
 
                     ' Pattern 0 text loses its first two characters before
                     ' DeleteUnnecessaryCharacter runs.
-                    strEffectiveDate = importCommon.DeleteUnnecessaryCharacter(CommonFunctions.Substring(strEffectiveDate, 2),
+                    strWorkType = importCommon.DeleteUnnecessaryCharacter(CommonFunctions.Substring(strWorkType, 2),
                                                                                PdfImportCommon.DeleteCharacterPattern.One)
 
                 End If
 
                 ' Longer values are cut to four characters, so 構造物工事 is checked as 構造物工.
-                If strEffectiveDate.Length > 4 Then
+                If strWorkType.Length > 4 Then
 
-                    strEffectiveDate = strEffectiveDate.Substring(0, 4)
+                    strWorkType = strWorkType.Substring(0, 4)
 
                 End If
 
-                If CommonFunctions.MatchingValues(strEffectiveDate, New String() {"開削工事", "シールド", "構造物工"}) Then
+                If CommonFunctions.MatchingValues(strWorkType, New String() {"開削工事", "シールド", "構造物工"}) Then
 
                     If pattern = 0 Then
 
