@@ -996,27 +996,27 @@ Namespace Batch
                                         If flgHioki Then
                                             '以下、日置市専用の判定部分
 
-                                            Dim tempRowIndex1_a1_h14 As Integer() = New Integer() {5, 15}
-                                            Dim tempColumnIndex1_a1_h14 As Integer() = New Integer() {9, 15}
+                                            Dim hiokiRowRange As Integer() = New Integer() {5, 15}
+                                            Dim hiokiColumnRange As Integer() = New Integer() {9, 15}
 
                                             ' For 日置市 files the date label is searched in rows 5
                                             ' to 15, columns 9 to 15, and the three cells to its
                                             ' right decide the code.
-                                            For intLoopRowIndex_a1_h14 As Integer = tempRowIndex1_a1_h14(0) To tempRowIndex1_a1_h14(1)
-                                                For intLoopColIndex_a1_h14 As Integer = tempColumnIndex1_a1_h14(0) To tempColumnIndex1_a1_h14(1)
+                                            For intHiokiRow As Integer = hiokiRowRange(0) To hiokiRowRange(1)
+                                                For intHiokiCol As Integer = hiokiColumnRange(0) To hiokiColumnRange(1)
 
                                                     '基礎単価適用年月日を探す
-                                                    npo.GetCellString(intLoopRowIndex_a1_h14, intLoopColIndex_a1_h14, False, True)
-                                                    If npo.GetCellString(intLoopRowIndex_a1_h14, intLoopColIndex_a1_h14, False, True).Equals("基礎単価適用年月日") Then
+                                                    npo.GetCellString(intHiokiRow, intHiokiCol, False, True)
+                                                    If npo.GetCellString(intHiokiRow, intHiokiCol, False, True).Equals("基礎単価適用年月日") Then
 
                                                         '取得対象列
-                                                        Dim effectiveDateColumnRange_a1_h14 As Integer() = New Integer() _
-                                                        {intLoopColIndex_a1_h14 + 1, intLoopColIndex_a1_h14 + 3}
+                                                        Dim effectiveDateColumnRange As Integer() = New Integer() _
+                                                        {intHiokiCol + 1, intHiokiCol + 3}
 
                                                         'テキスト整形
                                                         strCodeJudgement = JudgementAgricultureForestryCore(npo,
-                                                                                                            intLoopRowIndex_a1_h14,
-                                                                                                            effectiveDateColumnRange_a1_h14)
+                                                                                                            intHiokiRow,
+                                                                                                            effectiveDateColumnRange)
 
                                                         Exit For
 
