@@ -157,7 +157,7 @@ Namespace Batch
                     Case "0", "5"
 
                         '県南部（鹿児島市外、宮崎）
-                        Dim reader As New PrefectureEngniaringWorksReader(_args(1), excelFileAddress, _KoujiName, _KoujiPlace)
+                        Dim reader As New PrefectureEngniaringWorksReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress, _KoujiName, _KoujiPlace)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -173,7 +173,7 @@ Namespace Batch
                     Case "1"
 
                         '県市部（鹿児島、姶良）
-                        Dim reader As New AgricultureAndForestryWorksReader(_args(1), excelFileAddress, _dobokuNorinFlg, _KoujiName, _KoujiPlace)
+                        Dim reader As New AgricultureAndForestryWorksReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress, _dobokuNorinFlg, _KoujiName, _KoujiPlace)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -190,7 +190,7 @@ Namespace Batch
                     Case "2"
 
                         '国土交通省
-                        Dim reader As New MinistryEngniaringWorksReader(_args(1), excelFileAddress)
+                        Dim reader As New MinistryEngniaringWorksReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -205,7 +205,7 @@ Namespace Batch
                         reader.Dispose()
 
                     Case "3"
-                        Dim reader As New PrefectureLandImprovementReader(_args(1), excelFileAddress)
+                        Dim reader As New PrefectureLandImprovementReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -220,7 +220,7 @@ Namespace Batch
                         reader.Dispose()
 
                     Case "4"
-                        Dim reader As New AgriculturalBureauLandsImprovementReader(_args(1), excelFileAddress)
+                        Dim reader As New AgriculturalBureauLandsImprovementReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -236,7 +236,7 @@ Namespace Batch
                     Case "6", "7"
 
                         '市部（枕崎、南さつま以外）
-                        Dim reader As New AgricultureAndForestryWorksReader(_args(1), excelFileAddress, _dobokuNorinFlg, _KoujiName, _KoujiPlace)
+                        Dim reader As New AgricultureAndForestryWorksReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress, _dobokuNorinFlg, _KoujiName, _KoujiPlace)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -418,7 +418,7 @@ Namespace Batch
                 End If
 
                 '単価特定用1（共通仮設費／純工事費）取込区分設定
-                If Integer.Parse(_args.GetValue(1)) = 3 Then
+                If Integer.Parse(_args.GetValue(PDFImportDefinition.ArgIndex.WorkKubun)) = 3 Then
 
                     '見積用
                     _unitPriceListKind = "A"
@@ -429,10 +429,10 @@ Namespace Batch
                 End If
 
                 '施工管理用仮処理
-                If _args.Count = 5 Then
+                If _args.Count = PDFImportDefinition.ArgIndex.MaximumNumber Then
 
                     '数量以外実行用
-                    _constructionNumber = _args(4)
+                    _constructionNumber = _args(PDFImportDefinition.ArgIndex.ConstructionNumber)
 
                 End If
 
@@ -462,7 +462,7 @@ Namespace Batch
             Dim contractingAgencyCode As Integer = 0        'パラメータチェック用：発注機関コード
 
             '第1パラメータ(発注機関区分)のチェック
-            If Integer.TryParse(_args(1), contractingAgencyKind) = False Then
+            If Integer.TryParse(_args(PDFImportDefinition.ArgIndex.WorkKubun), contractingAgencyKind) = False Then
 
                 Logger.WriteError(Messenger.GetMessage(3005, "積算区分"))
 
@@ -479,7 +479,7 @@ Namespace Batch
             End If
 
             '第2パラメータのチェック
-            If Integer.TryParse(_args(2), contractingAgencyCode) = False Then
+            If Integer.TryParse(_args(PDFImportDefinition.ArgIndex.ContractingAgencyCode), contractingAgencyCode) = False Then
 
                 Logger.WriteError(Messenger.GetMessage(3005, "発注機関コード"))
 
@@ -496,7 +496,7 @@ Namespace Batch
             End If
 
             ' ファイル存在チェック
-            If IO.File.Exists(_args(3)) = False Then
+            If IO.File.Exists(_args(PDFImportDefinition.ArgIndex.FileAdress)) = False Then
 
                 ' ファイルが存在しない場合
 
@@ -530,7 +530,7 @@ Namespace Batch
             Try
 
                 '引数の拡張子が.xlsならばcopyする。
-                Dim SourceFileInfo As IO.FileInfo = New IO.FileInfo(_args(3)) 'PDF
+                Dim SourceFileInfo As IO.FileInfo = New IO.FileInfo(_args(PDFImportDefinition.ArgIndex.FileAdress)) 'PDF
 
                 ' Only a .pdf extension, in any letter case, is converted; any other file is
                 ' handed on unchanged as the workbook. After a successful conversion the .xls path
@@ -539,7 +539,7 @@ Namespace Batch
                 If SourceFileInfo.Extension.ToLower = ".pdf" Then
 
                     '//# PDF -> Excel 出力 ( PDFAnalyze.dll 側で エラー時は msgbox を出しています )
-                    Dim analyzer As New PDFAnalyze.Analyze(_args(3), Environment.CurrentDirectory & "\Adobe-Japan1-UCS2") '//# PDFAnalyze.Analyzeクラスのインスタンスを生成
+                    Dim analyzer As New PDFAnalyze.Analyze(_args(PDFImportDefinition.ArgIndex.FileAdress), Environment.CurrentDirectory & "\Adobe-Japan1-UCS2") '//# PDFAnalyze.Analyzeクラスのインスタンスを生成
                     '                                                     //# 第1引数 : 変換したいPDFのファイル名
                     '                                                     //# 第2引数 : PDFに含まれるフォント情報格納先ディレクトリ (省略時は PDFAnalyze.dll と PDFAnalyzeEXE.exe のあるディレクトリ)
                     '                                                     //# 第3引数 : 出力するExcelのファイル名 (省略時は PDFの名前.xls で 第1引数の PDFと同じ階層に作成)
@@ -568,7 +568,7 @@ Namespace Batch
                 Else
 
                     'Excelファイル名の格納ディレクトリ+ファイル
-                    excelFileAddress = _args(3)
+                    excelFileAddress = _args(PDFImportDefinition.ArgIndex.FileAdress)
 
                 End If
 
@@ -1782,7 +1782,7 @@ Namespace Batch
             ' 1 and 12; kind 3 with code 3 and 13, or code 4 and 03; kind 4 with codes 5 or 7 and
             ' 11. The agency is compared as raw text, so leading zeros matter.
             Dim blnReturn As Boolean = False
-            Dim argAgencyKind As Integer = Integer.Parse(_args(1))
+            Dim argAgencyKind As Integer = Integer.Parse(_args(PDFImportDefinition.ArgIndex.WorkKubun))
 
             Select Case argAgencyKind
                 Case 1
@@ -1790,7 +1790,7 @@ Namespace Batch
                     Select Case fileAgencyCode
                         Case "0", "6", "2"
                             '"0"=一般土木県 , "6" =一般土木県,"2"=一般土木(国土交通省）
-                            If _args(2) = "11" Or _args(2) = "01" Then
+                            If _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "11" Or _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "01" Then
                                 '鹿屋市(日置市発注工事を同時取込)の場合
                                 blnReturn = True
                             End If
@@ -1802,7 +1802,7 @@ Namespace Batch
 
                         '"1"＝治山・林道:県の場合
                         Case "1"
-                            If _args(2) = "12" Then
+                            If _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "12" Then
 
                                 blnReturn = True
 
@@ -1817,7 +1817,7 @@ Namespace Batch
                     Select Case fileAgencyCode
 
                         Case "3"
-                            If _args(2) = "13" Then
+                            If _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "13" Then
 
                                 blnReturn = True
 
@@ -1825,7 +1825,7 @@ Namespace Batch
 
                             '局の場合
                         Case "4"
-                            If _args(2) = "03" Then
+                            If _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "03" Then
 
                                 blnReturn = True
 
@@ -1838,7 +1838,7 @@ Namespace Batch
 
                         '上水
                         Case "5", "7"
-                            If _args(2) = "11" Then
+                            If _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "11" Then
                                 blnReturn = True
 
                             End If
