@@ -91,7 +91,7 @@ Partial Friend Class MyApplication
                     If args IsNot Nothing Then
                         ' IsCommandLineParameterCount has already rejected Nothing and fewer than
                         ' 4 entries, so args(0) exists.
-                        checkResult = auth.BatchAuthenticate(args(0))
+                        checkResult = auth.BatchAuthenticate(args(ParameterNumbers.AccountId))
                     End If
                 End If
 
