@@ -16,7 +16,7 @@ Namespace Batch
             ' With no arguments, a single default construction number "00001" is stored.
             If constructionNumbers.Count = 0 Then
                 ReDim Preserve constructionNumbers(0)
-                constructionNumbers(0) = "00001"
+                constructionNumbers(0) = Definition.PDFImportDefinition.ConstrunctionNumber
             End If
             _constructioNumbers = constructionNumbers
         End Sub
