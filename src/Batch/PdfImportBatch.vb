@@ -556,9 +556,9 @@ Namespace Batch
                     Else
 
                         ' Any non-zero Analyze_Retuen counts as failure and is logged as returned.
-                        Dim converChar As String = String.Format("PDF->Excel変換エラーです。Returnコードは {0} です。", analyzer.Analyze_Retuen.ToString)
+                        Dim errorMessage As String = String.Format("PDF->Excel変換エラーです。Returnコードは {0} です。", analyzer.Analyze_Retuen.ToString)
 
-                        Logger.WriteError(converChar)
+                        Logger.WriteError(errorMessage)
 
                         'エラー終了
                         blnReturn = False
