@@ -548,7 +548,7 @@ Namespace Batch
                     If analyzer.Analyze_Retuen = 0 Then
 
                         '取り込み対象となるExcelファイル名（第1パラメータの拡張子をxlsに変更）
-                        Dim excelFileName As String = SourceFileInfo.Name.Replace(SourceFileInfo.Extension.ToString, String.Empty) & ".xls"
+                        Dim excelFileName As String = SourceFileInfo.Name.Replace(SourceFileInfo.Extension, String.Empty) & ".xls"
 
                         'Excelファイルの格納ディレクトリ+ファイル名
                         excelFileAddress = SourceFileInfo.DirectoryName & "\" & excelFileName
