@@ -157,7 +157,7 @@ Namespace Batch
                     Case "0", "5"
 
                         '県南部（鹿児島市外、宮崎）
-                        Dim reader As New PrefectureEngniaringWorksReader(_args(1), excelFileAddress, _KoujiName, _KoujiPlace)
+                        Dim reader As New PrefectureEngniaringWorksReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress, _KoujiName, _KoujiPlace)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -173,7 +173,7 @@ Namespace Batch
                     Case "1"
 
                         '県市部（鹿児島、姶良）
-                        Dim reader As New AgricultureAndForestryWorksReader(_args(1), excelFileAddress, _dobokuNorinFlg, _KoujiName, _KoujiPlace)
+                        Dim reader As New AgricultureAndForestryWorksReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress, _dobokuNorinFlg, _KoujiName, _KoujiPlace)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -190,7 +190,7 @@ Namespace Batch
                     Case "2"
 
                         '国土交通省
-                        Dim reader As New MinistryEngniaringWorksReader(_args(1), excelFileAddress)
+                        Dim reader As New MinistryEngniaringWorksReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -205,7 +205,7 @@ Namespace Batch
                         reader.Dispose()
 
                     Case "3"
-                        Dim reader As New PrefectureLandImprovementReader(_args(1), excelFileAddress)
+                        Dim reader As New PrefectureLandImprovementReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -220,7 +220,7 @@ Namespace Batch
                         reader.Dispose()
 
                     Case "4"
-                        Dim reader As New AgriculturalBureauLandsImprovementReader(_args(1), excelFileAddress)
+                        Dim reader As New AgriculturalBureauLandsImprovementReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -236,7 +236,7 @@ Namespace Batch
                     Case "6", "7"
 
                         '市部（枕崎、南さつま以外）
-                        Dim reader As New AgricultureAndForestryWorksReader(_args(1), excelFileAddress, _dobokuNorinFlg, _KoujiName, _KoujiPlace)
+                        Dim reader As New AgricultureAndForestryWorksReader(_args(PDFImportDefinition.ArgIndex.WorkKubun), excelFileAddress, _dobokuNorinFlg, _KoujiName, _KoujiPlace)
                         reader.Read()
 
                         'Readerクラスで取り込んだデータの格納
@@ -418,7 +418,7 @@ Namespace Batch
                 End If
 
                 '単価特定用1（共通仮設費／純工事費）取込区分設定
-                If Integer.Parse(_args.GetValue(1)) = 3 Then
+                If Integer.Parse(_args.GetValue(PDFImportDefinition.ArgIndex.WorkKubun)) = 3 Then
 
                     '見積用
                     _unitPriceListKind = "A"
@@ -429,10 +429,10 @@ Namespace Batch
                 End If
 
                 '施工管理用仮処理
-                If _args.Count = 5 Then
+                If _args.Count = PDFImportDefinition.ArgIndex.MaximumNumber Then
 
                     '数量以外実行用
-                    _constructionNumber = _args(4)
+                    _constructionNumber = _args(PDFImportDefinition.ArgIndex.ConstructionNumber)
 
                 End If
 
@@ -462,7 +462,7 @@ Namespace Batch
             Dim contractingAgencyCode As Integer = 0        'パラメータチェック用：発注機関コード
 
             '第1パラメータ(発注機関区分)のチェック
-            If Integer.TryParse(_args(1), contractingAgencyKind) = False Then
+            If Integer.TryParse(_args(PDFImportDefinition.ArgIndex.WorkKubun), contractingAgencyKind) = False Then
 
                 Logger.WriteError(Messenger.GetMessage(3005, "積算区分"))
 
@@ -479,7 +479,7 @@ Namespace Batch
             End If
 
             '第2パラメータのチェック
-            If Integer.TryParse(_args(2), contractingAgencyCode) = False Then
+            If Integer.TryParse(_args(PDFImportDefinition.ArgIndex.ContractingAgencyCode), contractingAgencyCode) = False Then
 
                 Logger.WriteError(Messenger.GetMessage(3005, "発注機関コード"))
 
@@ -496,7 +496,7 @@ Namespace Batch
             End If
 
             ' ファイル存在チェック
-            If IO.File.Exists(_args(3)) = False Then
+            If IO.File.Exists(_args(PDFImportDefinition.ArgIndex.FileAdress)) = False Then
 
                 ' ファイルが存在しない場合
 
@@ -530,7 +530,7 @@ Namespace Batch
             Try
 
                 '引数の拡張子が.xlsならばcopyする。
-                Dim SourceFileInfo As IO.FileInfo = New IO.FileInfo(_args(3)) 'PDF
+                Dim SourceFileInfo As IO.FileInfo = New IO.FileInfo(_args(PDFImportDefinition.ArgIndex.FileAdress)) 'PDF
 
                 ' Only a .pdf extension, in any letter case, is converted; any other file is
                 ' handed on unchanged as the workbook. After a successful conversion the .xls path
@@ -539,7 +539,7 @@ Namespace Batch
                 If SourceFileInfo.Extension.ToLower = ".pdf" Then
 
                     '//# PDF -> Excel 出力 ( PDFAnalyze.dll 側で エラー時は msgbox を出しています )
-                    Dim analyzer As New PDFAnalyze.Analyze(_args(3), Environment.CurrentDirectory & "\Adobe-Japan1-UCS2") '//# PDFAnalyze.Analyzeクラスのインスタンスを生成
+                    Dim analyzer As New PDFAnalyze.Analyze(_args(PDFImportDefinition.ArgIndex.FileAdress), Environment.CurrentDirectory & "\Adobe-Japan1-UCS2") '//# PDFAnalyze.Analyzeクラスのインスタンスを生成
                     '                                                     //# 第1引数 : 変換したいPDFのファイル名
                     '                                                     //# 第2引数 : PDFに含まれるフォント情報格納先ディレクトリ (省略時は PDFAnalyze.dll と PDFAnalyzeEXE.exe のあるディレクトリ)
                     '                                                     //# 第3引数 : 出力するExcelのファイル名 (省略時は PDFの名前.xls で 第1引数の PDFと同じ階層に作成)
@@ -548,7 +548,7 @@ Namespace Batch
                     If analyzer.Analyze_Retuen = 0 Then
 
                         '取り込み対象となるExcelファイル名（第1パラメータの拡張子をxlsに変更）
-                        Dim excelFileName As String = SourceFileInfo.Name.Replace(SourceFileInfo.Extension.ToString, String.Empty) & ".xls"
+                        Dim excelFileName As String = SourceFileInfo.Name.Replace(SourceFileInfo.Extension, String.Empty) & ".xls"
 
                         'Excelファイルの格納ディレクトリ+ファイル名
                         excelFileAddress = SourceFileInfo.DirectoryName & "\" & excelFileName
@@ -556,9 +556,9 @@ Namespace Batch
                     Else
 
                         ' Any non-zero Analyze_Retuen counts as failure and is logged as returned.
-                        Dim converChar As String = String.Format("PDF->Excel変換エラーです。Returnコードは {0} です。", analyzer.Analyze_Retuen.ToString)
+                        Dim errorMessage As String = String.Format("PDF->Excel変換エラーです。Returnコードは {0} です。", analyzer.Analyze_Retuen.ToString)
 
-                        Logger.WriteError(converChar)
+                        Logger.WriteError(errorMessage)
 
                         'エラー終了
                         blnReturn = False
@@ -568,7 +568,7 @@ Namespace Batch
                 Else
 
                     'Excelファイル名の格納ディレクトリ+ファイル
-                    excelFileAddress = _args(3)
+                    excelFileAddress = _args(PDFImportDefinition.ArgIndex.FileAdress)
 
                 End If
 
@@ -996,27 +996,27 @@ Namespace Batch
                                         If flgHioki Then
                                             '以下、日置市専用の判定部分
 
-                                            Dim tempRowIndex1_a1_h14 As Integer() = New Integer() {5, 15}
-                                            Dim tempColumnIndex1_a1_h14 As Integer() = New Integer() {9, 15}
+                                            Dim hiokiRowRange As Integer() = New Integer() {5, 15}
+                                            Dim hiokiColumnRange As Integer() = New Integer() {9, 15}
 
                                             ' For 日置市 files the date label is searched in rows 5
                                             ' to 15, columns 9 to 15, and the three cells to its
                                             ' right decide the code.
-                                            For intLoopRowIndex_a1_h14 As Integer = tempRowIndex1_a1_h14(0) To tempRowIndex1_a1_h14(1)
-                                                For intLoopColIndex_a1_h14 As Integer = tempColumnIndex1_a1_h14(0) To tempColumnIndex1_a1_h14(1)
+                                            For intHiokiRow As Integer = hiokiRowRange(0) To hiokiRowRange(1)
+                                                For intHiokiCol As Integer = hiokiColumnRange(0) To hiokiColumnRange(1)
 
                                                     '基礎単価適用年月日を探す
-                                                    npo.GetCellString(intLoopRowIndex_a1_h14, intLoopColIndex_a1_h14, False, True)
-                                                    If npo.GetCellString(intLoopRowIndex_a1_h14, intLoopColIndex_a1_h14, False, True).Equals("基礎単価適用年月日") Then
+                                                    npo.GetCellString(intHiokiRow, intHiokiCol, False, True)
+                                                    If npo.GetCellString(intHiokiRow, intHiokiCol, False, True).Equals("基礎単価適用年月日") Then
 
                                                         '取得対象列
-                                                        Dim effectiveDateColumnRange_a1_h14 As Integer() = New Integer() _
-                                                        {intLoopColIndex_a1_h14 + 1, intLoopColIndex_a1_h14 + 3}
+                                                        Dim effectiveDateColumnRange As Integer() = New Integer() _
+                                                        {intHiokiCol + 1, intHiokiCol + 3}
 
                                                         'テキスト整形
                                                         strCodeJudgement = JudgementAgricultureForestryCore(npo,
-                                                                                                            intLoopRowIndex_a1_h14,
-                                                                                                            effectiveDateColumnRange_a1_h14)
+                                                                                                            intHiokiRow,
+                                                                                                            effectiveDateColumnRange)
 
                                                         Exit For
 
@@ -1445,16 +1445,16 @@ Namespace Batch
                                 Case "工事年度"
 
                                     '日付見出し行番号(初期は２行 上水土木県判定）
-                                    Dim rowCnt As Integer = 0
+                                    Dim intAddNum As Integer = 0
                                     '日付見出し行の調整メソッド
-                                    For intLoopRowAdd As Integer = intLoopCol + 1 To intLoopCol + 10
+                                    For intTempCol As Integer = intLoopCol + 1 To intLoopCol + 10
 
-                                        ' rowCnt is the distance from the year label to the first
+                                        ' intAddNum is the distance from the year label to the first
                                         ' non-empty cell on its right, at most 10. It offsets the
                                         ' cells read next to 工種区分.
-                                        rowCnt = rowCnt + 1
+                                        intAddNum = intAddNum + 1
 
-                                        If Not npo.GetCellString(intLoopRow, intLoopRowAdd, True, True) _
+                                        If Not npo.GetCellString(intLoopRow, intTempCol, True, True) _
                                                            .Equals(String.Empty) Then
 
                                             Exit For
@@ -1475,7 +1475,7 @@ Namespace Batch
                                                 .Equals("工種区分") Then
 
                                                 '列数変数
-                                                Dim searchColumn As Integer() = New Integer() {intMainLoopCol + rowCnt, intMainLoopCol + rowCnt + 1}
+                                                Dim searchColumn As Integer() = New Integer() {intMainLoopCol + intAddNum, intMainLoopCol + intAddNum + 1}
                                                 'テキスト整形
                                                 strCodeJudgement = JudgementWaterAndSewageCore(npo,
                                                                                                    intMainLoopRow,
@@ -1529,7 +1529,7 @@ Namespace Batch
         ''' </summary>
         Private Function JudgementWaterAndSewageCore(ByVal npo As NpoiOperator, _
                                                       ByVal row As Integer, _
-                                                      ByVal effectiveDateColumnRange As Integer(), _
+                                                      ByVal workTypeColumnRange As Integer(), _
                                                       ByVal pattern As Integer) As String
 
             Dim strCodeJudgement As String = String.Empty
@@ -1539,12 +1539,12 @@ Namespace Batch
 
             Try
 
-                Dim strEffectiveDate As String = String.Empty
+                Dim strWorkType As String = String.Empty
 
                 'ループし、文字を連結する
-                For intRangeCol As Integer = effectiveDateColumnRange(0) To effectiveDateColumnRange(1)
+                For intRangeCol As Integer = workTypeColumnRange(0) To workTypeColumnRange(1)
 
-                    strEffectiveDate &= npo.GetCellString(row, intRangeCol, False, True)
+                    strWorkType &= npo.GetCellString(row, intRangeCol, False, True)
 
                 Next
 
@@ -1553,19 +1553,19 @@ Namespace Batch
 
                     ' Pattern 0 text loses its first two characters before
                     ' DeleteUnnecessaryCharacter runs.
-                    strEffectiveDate = importCommon.DeleteUnnecessaryCharacter(CommonFunctions.Substring(strEffectiveDate, 2),
+                    strWorkType = importCommon.DeleteUnnecessaryCharacter(CommonFunctions.Substring(strWorkType, 2),
                                                                                PdfImportCommon.DeleteCharacterPattern.One)
 
                 End If
 
                 ' Longer values are cut to four characters, so 構造物工事 is checked as 構造物工.
-                If strEffectiveDate.Length > 4 Then
+                If strWorkType.Length > 4 Then
 
-                    strEffectiveDate = strEffectiveDate.Substring(0, 4)
+                    strWorkType = strWorkType.Substring(0, 4)
 
                 End If
 
-                If CommonFunctions.MatchingValues(strEffectiveDate, New String() {"開削工事", "シールド", "構造物工"}) Then
+                If CommonFunctions.MatchingValues(strWorkType, New String() {"開削工事", "シールド", "構造物工"}) Then
 
                     If pattern = 0 Then
 
@@ -1739,7 +1739,7 @@ Namespace Batch
             ' Returns the first sheet with a cell in rows 2 to 6, columns 1 to 4 that starts with
             ' 本工事費内訳, or -1. The sheets before it are the ones the judgement functions search. The
             ' operator is left on the found sheet or on the last sheet.
-            Dim strCodeJudgement As Integer = -1
+            Dim detailSheetIndex As Integer = -1
 
             Try
 
@@ -1753,23 +1753,23 @@ Namespace Batch
                         For intLoopCol As Integer = searchColumnRange(0) To searchColumnRange(1)
                             If CommonFunctions.Substring(npo.GetCellString(intLoopRow, intLoopCol, False, True), 0, _
                                                          "本工事費内訳".Length).Equals("本工事費内訳") Then
-                                strCodeJudgement = intCnt
+                                detailSheetIndex = intCnt
                                 Exit For
                             End If
                         Next
-                        If Not strCodeJudgement.Equals(-1) Then
+                        If Not detailSheetIndex.Equals(-1) Then
                             Exit For
                         End If
                     Next
 
-                    If Not strCodeJudgement.Equals(-1) Then
+                    If Not detailSheetIndex.Equals(-1) Then
                         Exit For
                     End If
                 Next
             Catch ex As Exception
                 Logger.WriteError(ex)
             End Try
-            Return strCodeJudgement
+            Return detailSheetIndex
         End Function
         ''' <summary>
         ''' 発注機関が、パラメータで指定された発注機関と一致するか判定
@@ -1782,7 +1782,7 @@ Namespace Batch
             ' 1 and 12; kind 3 with code 3 and 13, or code 4 and 03; kind 4 with codes 5 or 7 and
             ' 11. The agency is compared as raw text, so leading zeros matter.
             Dim blnReturn As Boolean = False
-            Dim argAgencyKind As Integer = Integer.Parse(_args(1))
+            Dim argAgencyKind As Integer = Integer.Parse(_args(PDFImportDefinition.ArgIndex.WorkKubun))
 
             Select Case argAgencyKind
                 Case 1
@@ -1790,7 +1790,7 @@ Namespace Batch
                     Select Case fileAgencyCode
                         Case "0", "6", "2"
                             '"0"=一般土木県 , "6" =一般土木県,"2"=一般土木(国土交通省）
-                            If _args(2) = "11" Or _args(2) = "01" Then
+                            If _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "11" Or _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "01" Then
                                 '鹿屋市(日置市発注工事を同時取込)の場合
                                 blnReturn = True
                             End If
@@ -1802,7 +1802,7 @@ Namespace Batch
 
                         '"1"＝治山・林道:県の場合
                         Case "1"
-                            If _args(2) = "12" Then
+                            If _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "12" Then
 
                                 blnReturn = True
 
@@ -1817,7 +1817,7 @@ Namespace Batch
                     Select Case fileAgencyCode
 
                         Case "3"
-                            If _args(2) = "13" Then
+                            If _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "13" Then
 
                                 blnReturn = True
 
@@ -1825,7 +1825,7 @@ Namespace Batch
 
                             '局の場合
                         Case "4"
-                            If _args(2) = "03" Then
+                            If _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "03" Then
 
                                 blnReturn = True
 
@@ -1838,7 +1838,7 @@ Namespace Batch
 
                         '上水
                         Case "5", "7"
-                            If _args(2) = "11" Then
+                            If _args(PDFImportDefinition.ArgIndex.ContractingAgencyCode) = "11" Then
                                 blnReturn = True
 
                             End If
