@@ -1,13 +1,9 @@
 Imports Tortalix.Standard
 Imports Tortalix.Standard.Logging
 Imports System.Globalization
-Imports Robin.Common.Masters
 Imports Robin.Common.DataOperators
-Imports Robin.Common.Utility
-Imports Robin.PDFImporter.DataExporter
 Imports Robin.PDFImporter.DataOperators
 Imports Robin.PDFImporter.Entities
-Imports Robin.PDFImporter.Masters
 
 Namespace Utility
     Partial Public Class AgricultureAndForestryWorksReader

@@ -1,9 +1,7 @@
 Imports Tortalix.Standard
 Imports Tortalix.Standard.Logging
 Imports Robin.Common
-Imports Robin.Common.Dao
 Imports Robin.Common.Entities
-Imports Robin.PDFImporter.Dao
 Imports Robin.PDFImporter.Entities
 Imports Robin.PDFImporter.Forms
 Namespace Utility

@@ -1,6 +1,5 @@
 Imports Tortalix.Standard
 Imports Tortalix.Standard.Data
-Imports Tortalix.Standard.Entity
 Imports Tortalix.Standard.Logging
 Imports Tortalix.Standard.Utilities
 Imports Robin.Common

@@ -1,11 +1,9 @@
 Imports Tortalix.Standard.Data
-Imports Tortalix.Standard.Data.Entity
 Imports NPOI.SS.UserModel
 Imports NPOI.SS.Converter
 Imports Tortalix.Standard.Logging
 Imports Tortalix.Standard
 Imports Robin.PDFImporter.Entities
-Imports Robin.PDFImporter.Common.Publics
 Imports Robin.Common.Entities
 Imports NPOI.SS.Formula.Functions
 

@@ -3,9 +3,7 @@ Option Strict Off
 Imports Tortalix.Standard
 Imports Tortalix.Standard.Logging
 Imports Robin.Common
-Imports Robin.Common.Utility
 Imports Robin.PDFImporter.Entities
-Imports Robin.PDFImporter.Utility.CommonModule
 Imports System.Runtime.InteropServices
 
 Namespace Utility

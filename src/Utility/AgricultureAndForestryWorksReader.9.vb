@@ -2,10 +2,7 @@ Imports System.Data.SqlClient
 Imports Tortalix.Standard
 Imports Tortalix.Standard.Data
 Imports Tortalix.Standard.Logging
-Imports Robin.PDFImporter.DataBase
 Imports Robin.PDFImporter.Entities
-Imports Robin.PDFImporter.Enums
-Imports Robin.PDFImporter.Mappers
 
 Namespace Utility
 	Partial Public Class AgricultureAndForestryWorksReader
