@@ -13,8 +13,6 @@ Namespace Utility
     Partial Public Class AgricultureAndForestryWorksReader
         Implements IDisposable
 
-        Private u As Integer()
-
         '''<Summary>
         '''① 基本情報取得　パターン2
         '''</Summary>

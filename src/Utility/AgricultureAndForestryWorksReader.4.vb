@@ -383,7 +383,7 @@ Namespace Utility
                         Rowcnt += 1
 
                         ' Construction-kind text is taken from columns before Quantity.
-                        columnIndex.KindOfConstructionMax = CInt(columnIndex.Quantity - 1)
+                        columnIndex.KindOfConstructionMax = columnIndex.Quantity - 1
 
                     End If
 

@@ -22,7 +22,6 @@ Namespace Utility
                 ' the current level, and _KouhouAis is the indent of the last heading row.
                 Static Hs As KoujiUchiwakeDEntity = Nothing
                 Static Unp(4) As Integer
-                Static Km As Integer = 0
                 Static Kn As Integer = 0
                 Static _Space(6) As Integer
                 Static _KatanOuNum As Integer = 0
