@@ -190,16 +190,16 @@ Namespace Utility
                     End If
 
                     '工事名取得
-                    Dim DetailS As Integer
-                    DetailS = GetConstrunctionNameAndPlace(konoFig)
+                    Dim NameSheet As Integer
+                    NameSheet = GetConstrunctionNameAndPlace(konoFig)
 
                     ' Daicho is 0 when GetConstruction found no summary sheet. The loop then
                     ' stops, leaving only the header already added.
                     If Daicho <> 0 Then
                         ' A name sheet equal to the current summary sheet is replaced by sheet 1
                         ' before being passed on.
-                        If Daicho = DetailS Then
-                            DetailS = 1
+                        If Daicho = NameSheet Then
+                            NameSheet = 1
                         End If
                         ''明細シートがある場合の処理
                         Dim ItemSheet As Integer
@@ -226,7 +226,7 @@ Namespace Utility
                         End If
 
 
-                        GetBasicInformation(DetailS, Daicho, VFlg1)
+                        GetBasicInformation(NameSheet, Daicho, VFlg1)
 
 
                         ' Once this flag is set, either here or by a 工事設計書 title in
@@ -621,7 +621,7 @@ Namespace Utility
         ''' <returns></returns>
         ''' 
         Private Function FindConstSheetStartIndex() As Integer
-            Dim flg As Integer = 0
+            Dim csIdx As Integer = 0
             Try
                 ''総括表シートを読込
                 Dim JRange As Integer() = {1, _npo.NumberOfSheets}
@@ -639,30 +639,30 @@ Namespace Utility
                             ''「単価表」「代価表」を捜す
                             If InStr(cellString, "単価表", CompareMethod.Binary) > 0 Or
                                 InStr(cellString, "代価表", CompareMethod.Binary) > 0 Then
-                                flg = J
+                                csIdx = J
                                 _TitleRow = I
                                 Exit For
                             End If
 
                         Next
-                        If flg > 0 Then
+                        If csIdx > 0 Then
                             Exit For
                         End If
                     Next
-                    If flg > 0 Then
+                    If csIdx > 0 Then
                         Exit For
 
                     End If
                 Next
 
-                If flg = 0 Then
+                If csIdx = 0 Then
                     Throw New Exception("施工単価表シートが見つかりません。")
                 End If
             Catch ex As Exception
                 Logger.WriteError(ex)
             End Try
 
-            Return flg
+            Return csIdx
         End Function
 
         ''' <summary>
@@ -671,7 +671,7 @@ Namespace Utility
         ''' returns 0 without logging.
         ''' </summary>
         Private Function FindUnitSheetStartIndex() As Integer
-            Dim flg As Integer = 0
+            Dim usIdx As Integer = 0
             Try
                 ''総括表シートを読込
                 Dim JRange As Integer() = {1, _npo.NumberOfSheets}
@@ -690,17 +690,17 @@ Namespace Utility
                             If cellString.Equals("ローカルマスタ一覧表") Then
                                 _UnitPriceRow = I
                                 _UnitPriceCol = K
-                                flg = J
+                                usIdx = J
                                 Exit For
                             End If
 
                         Next
-                        If flg > 0 Then
+                        If usIdx > 0 Then
                             Exit For
 
                         End If
                     Next
-                    If flg > 0 Then
+                    If usIdx > 0 Then
                         Exit For
                     End If
                 Next
@@ -709,7 +709,7 @@ Namespace Utility
                 Logger.WriteError(ex)
             End Try
 
-            Return flg
+            Return usIdx
         End Function
 
     End Class
