@@ -17,15 +17,15 @@ Partial Public Class AgricultureAndForestryWorksReader
 
         Try
 
-            Dim RowColumns = New Integer() {2, 6}
-            Dim RowColumns2 = New Integer() {2, 4}
+            Dim RowRange = New Integer() {2, 6}
+            Dim ColumnRange = New Integer() {2, 4}
             Dim wkEndFlg As Boolean
 
             wkEndFlg = False
             While sheetStart < detailSheetStart
                 _npo.SetWorksheet(sheetStart)
-                For i = RowColumns(0) To RowColumns(1)
-                    For j = RowColumns2(0) To RowColumns2(1)
+                For i = RowRange(0) To RowRange(1)
+                    For j = ColumnRange(0) To ColumnRange(1)
                         Dim temp = _npo.GetCellString(i, j, False, True)
                         Select Case temp
                             Case "設計書データ一覧表", "設計書データ一覧"
@@ -116,12 +116,12 @@ Partial Public Class AgricultureAndForestryWorksReader
         Try
 
             Dim wkdetail As String = String.Empty
-            Dim RowColumns As Integer() = {2, _npo.LastRowNum}
-            Dim RowColumns2 As Integer() = {1, 4}
+            Dim RowRange As Integer() = {2, _npo.LastRowNum}
+            Dim ColumnRange As Integer() = {1, 4}
             Dim wkCodeDataEntity As New CodeDataEntity, pic As New PdfImportCommon
 
-            For i = RowColumns(0) To RowColumns(1)
-                For j = RowColumns2(0) To RowColumns2(1)
+            For i = RowRange(0) To RowRange(1)
+                For j = ColumnRange(0) To ColumnRange(1)
                     Dim tt = _npo.GetCellString(i, j, False, True)
                     Select Case tt
                         Case "工事名称"
