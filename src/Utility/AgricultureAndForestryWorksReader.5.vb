@@ -18,18 +18,18 @@ Namespace Utility
 
                 ' These Static locals are kept per reader instance across calls, so one sheet's
                 ' rows share state. Unp(0..4) counts blocks at levels 1 to 5, Kn counts detail
-                ' rows at level 6, _Space(n) holds the last indent seen at level n, _KatanOuNum is
-                ' the current level, and _KouhouAis is the indent of the last heading row.
+                ' rows at level 6, _Space(n) holds the last indent seen at level n, _Level is the
+                ' current level, and _BeforeSpace is the indent of the last heading row.
                 Static Hs As KoujiUchiwakeDEntity = Nothing
                 Static Unp(4) As Integer
                 Static Kn As Integer = 0
                 Static _Space(6) As Integer
-                Static _KatanOuNum As Integer = 0
-                Static _KouhouAis As Integer = 0
+                Static _Level As Integer = 0
+                Static _BeforeSpace As Integer = 0
                 Dim Ky As String = String.Empty
                 Dim Kk As String = String.Empty
                 Dim Ts As String = String.Empty
-                Dim Sr_str As String = String.Empty
+                Dim unit As String = String.Empty
                 Dim Ty As String = String.Empty
                 Dim Kt As String = String.Empty
                 Dim Sr As Decimal = 0
@@ -101,15 +101,15 @@ Namespace Utility
                     Case Else
                         If _AiraFlg = 0 Then
 
-                            Sr_str = _npo.GetCellString(row, columnIndex.Unit, True, False)
-                            If Not Sr_str.Equals(String.Empty) Then
+                            unit = _npo.GetCellString(row, columnIndex.Unit, True, False)
+                            If Not unit.Equals(String.Empty) Then
 
                                 NextStep1 = 0
 
                                 ' When the unit is on the name row, the code is taken from the row
                                 ' above, replacing the value read from this row.
                                 Ty = _npo.GetCellString(row - 1, columnIndex.ItemPrice, True, False)
-                                Sr_str = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
+                                unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
                                 Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
                                 Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
 
@@ -143,14 +143,14 @@ Namespace Utility
                                 End If
 
                                 Kk = _npo.GetCellString(row + NextStep1, columnIndex.Construction, True, False)
-                                Sr_str = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
+                                unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
                                 Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
 
-                                If Sr_str.Equals(String.Empty) Then
+                                If unit.Equals(String.Empty) Then
 
                                     NextStep1 = 2
 
-                                    Sr_str = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
+                                    unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
                                     If Kk.Equals(String.Empty) Then
                                         Kk = _npo.GetCellString(row + NextStep1, columnIndex.Construction, True, False)
                                     End If
@@ -162,7 +162,7 @@ Namespace Utility
 
                                     Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
 
-                                    If Not Sr_str.Equals(String.Empty) Then
+                                    If Not unit.Equals(String.Empty) Then
                                         If Tn.Equals(String.Empty) Then
                                             If IsNumeric(Ts) Then
                                                 '直上が備考行の場合
@@ -204,17 +204,17 @@ Namespace Utility
 
                                 ' From the third row on, Ts and Kt are replaced by that row's
                                 ' values, not merged with them.
-                                If Sr_str.Equals(String.Empty) Then
+                                If unit.Equals(String.Empty) Then
                                     NextStep1 = 3
-                                    Sr_str = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
+                                    unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
                                     Ts = _npo.GetCellString(row + NextStep1, columnIndex.Construction, True, False)
                                     Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
                                     Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
                                 End If
 
-                                If Sr_str.Equals(String.Empty) Then
+                                If unit.Equals(String.Empty) Then
                                     NextStep1 = 4
-                                    Sr_str = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
+                                    unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
                                     Ts = _npo.GetCellString(row + NextStep1, columnIndex.Construction, True, False)
                                     Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
                                     Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
@@ -298,21 +298,21 @@ Namespace Utility
 
                             ' Up to three following rows are probed for the unit. Kt keeps the
                             ' first non-empty remark.
-                            Sr_str = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
+                            unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
                             Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
 
-                            If Sr_str.Equals(String.Empty) Then
+                            If unit.Equals(String.Empty) Then
                                 NextStep1 = 2
-                                Sr_str = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
+                                unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
                                 Ts = _npo.GetCellString(row + NextStep1, columnIndex.Construction, True, False)
 
                                 If Kt.Equals(String.Empty) Then
                                     Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
                                 End If
 
-                                If Sr_str.Equals(String.Empty) Then
+                                If unit.Equals(String.Empty) Then
                                     NextStep1 = 3
-                                    Sr_str = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
+                                    unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
                                     If Kt.Equals(String.Empty) Then
                                         Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
                                     End If
@@ -391,7 +391,7 @@ Namespace Utility
 
                     _SkipFlg = False
 
-                    _KatanOuNum = 1
+                    _Level = 1
 
                     'WKにレイアウト位置をセット
                     If Not wStr.Equals("本工事費") Then
@@ -450,11 +450,11 @@ Namespace Utility
                     ' After the total, a list item indented deeper than the last heading becomes a
                     ' sub-level. Any other item resets to level 1 and returns True, without a
                     ' record and without advancing row.
-                    If Sn > _KouhouAis Then
-                        _KatanOuNum = _KatanOuNum + 1
+                    If Sn > _BeforeSpace Then
+                        _Level = _Level + 1
                         '一般管理以降がある場合
                     Else
-                        _KatanOuNum = 1
+                        _Level = 1
 
                         GetDetailDirectData = True
                         Exit Function
@@ -489,13 +489,13 @@ Namespace Utility
                     ' first level whose recorded indent is at least Sn is taken. For example, with
                     ' _Space(1..3) = 0, 2, 4, Sn = 2 gives level 2. If no level matches, the level
                     ' stays unchanged.
-                    If Sn > _KouhouAis Then
+                    If Sn > _BeforeSpace Then
                         '２行目の場合
-                        _KatanOuNum = _KatanOuNum + 1
-                    ElseIf Sn <= _KouhouAis Then
+                        _Level = _Level + 1
+                    ElseIf Sn <= _BeforeSpace Then
                         For sni = 1 To 6
                             If Sn <= _Space(sni) Then
-                                _KatanOuNum = sni
+                                _Level = sni
                                 Exit For
                             End If
                         Next
@@ -508,7 +508,7 @@ Namespace Utility
 
                 ElseIf Ty.Substring(0, 1).Equals("K") Then
 
-                    _KatanOuNum = 1
+                    _Level = 1
                     _SkipFlg = False
                     row = row + NextStep1
 
@@ -555,10 +555,10 @@ Namespace Utility
                         tyariTy1 = "E" OrElse _
                             tyariTy1 = "T" Then
 
-                        _KatanOuNum = 6
+                        _Level = 6
 
                     ElseIf tyariTy1 = "U" Then
-                        _KatanOuNum = 2
+                        _Level = 2
                         _VFlg = 3
 
                     ElseIf tyariTy1 = "V" Then
@@ -566,18 +566,18 @@ Namespace Utility
                         ' tyariTy3 was cleared above when Kk is empty, so a V code without a Kk
                         ' value goes to level 3 and one with a Kk value goes to level 2.
                         If tyariTy3 = "" Then
-                            _KatanOuNum = 3
+                            _Level = 3
                         Else
-                            _KatanOuNum = 2
+                            _Level = 2
                         End If
                         _VFlg = 1
 
                     ElseIf tyariTy1 = "W" Then
 
                         If tyariTy2 = "WT" Then
-                            _KatanOuNum = 3
+                            _Level = 3
                         Else
-                            _KatanOuNum = 3 + _VFlg
+                            _Level = 3 + _VFlg
                         End If
 
                     ElseIf tyariTy1 = "X" Then
@@ -585,28 +585,28 @@ Namespace Utility
                         If tyariTy2 = "XT" Then
                             ' _DirectFlg is 1 only after the direct cost total row. For example,
                             ' an XT row after that total and after a V row gets 3 - 1 + 1 = 3.
-                            _KatanOuNum = 3 - _DirectFlg + _VFlg
+                            _Level = 3 - _DirectFlg + _VFlg
                         Else
-                            _KatanOuNum = 2 + _VFlg
+                            _Level = 2 + _VFlg
                         End If
 
                     ElseIf tyariTy1 = "Y" Then
-                        _KatanOuNum = 3 + _VFlg
+                        _Level = 3 + _VFlg
                     Else
                         If Kt.Equals(String.Empty) Then
-                            If Sn > _KouhouAis Then
+                            If Sn > _BeforeSpace Then
                                 ' After a U row (_VFlg = 3), an indented row without a code or
                                 ' remark is fixed at level 4 instead of the next level down.
                                 If _VFlg = 3 Then
-                                    _KatanOuNum = _VFlg + 1
+                                    _Level = _VFlg + 1
                                 Else
-                                    _KatanOuNum = _KatanOuNum + 1
+                                    _Level = _Level + 1
                                 End If
 
-                            ElseIf Sn <= _KouhouAis Then
+                            ElseIf Sn <= _BeforeSpace Then
                                 For sni = 1 To 6
                                     If Sn <= _Space(sni) Then
-                                        _KatanOuNum = sni
+                                        _Level = sni
                                         Exit For
                                     End If
                                 Next
@@ -616,24 +616,24 @@ Namespace Utility
                        Kt.Substring(0, 1) = "Ａ" OrElse Kt.Substring(0, 1) = "Ｂ" OrElse Kt.Substring(0, 1) = "Ｃ" Then
                             'P999999　単999999 施第1-99-999
 
-                            _KatanOuNum = 6
+                            _Level = 6
 
-                        ElseIf Sn > _KouhouAis Then
+                        ElseIf Sn > _BeforeSpace Then
 
-                            _KatanOuNum = _KatanOuNum + 1
+                            _Level = _Level + 1
 
                             ' When a row points to a detail sheet (明), the level is capped at 5 so
                             ' that the sheet is followed instead of being treated as a detail
                             ' line.
-                            If Kt.Substring(0, 1) = "明" AndAlso _KatanOuNum >= 6 Then
+                            If Kt.Substring(0, 1) = "明" AndAlso _Level >= 6 Then
                                 '明細書がある場合5段目
-                                _KatanOuNum = 5
+                                _Level = 5
                             End If
 
-                        ElseIf Sn <= _KouhouAis Then
+                        ElseIf Sn <= _BeforeSpace Then
                             For sni = 1 To 6
                                 If Sn <= _Space(sni) Then
-                                    _KatanOuNum = sni
+                                    _Level = sni
                                     Exit For
                                 End If
                             Next
@@ -644,17 +644,17 @@ Namespace Utility
                 End If
 
                 ' A row one level below a detail line (6) is a detail line too.
-                If _KatanOuNum > 6 Then _KatanOuNum = 6
+                If _Level > 6 Then _Level = 6
 
                 ' This remembers the indent for the level just chosen, so the lookups below can
                 ' map a later indent back to this level.
-                _Space(_KatanOuNum) = Sn
+                _Space(_Level) = Sn
 
                 ' A heading at level n increments Unp(n-1), zeroes every deeper counter and Kn,
                 ' and becomes the new reference indent. Level 6 only increments Kn, so detail rows
-                ' never move _KouhouAis. For example, levels 1, 2, 6, 6, 2 leave Unp(1) = 2 and Kn
+                ' never move _BeforeSpace. For example, levels 1, 2, 6, 6, 2 leave Unp(1) = 2 and Kn
                 ' = 0.
-                Select Case _KatanOuNum
+                Select Case _Level
                     Case 1
                         Unp(0) = Unp(0) + 1
                         Unp(1) = 0
@@ -662,7 +662,7 @@ Namespace Utility
                         Unp(3) = 0
                         Unp(4) = 0
                         Kn = 0
-                        _KouhouAis = Sn
+                        _BeforeSpace = Sn
 
                     Case 2
                         Unp(1) = Unp(1) + 1
@@ -670,25 +670,25 @@ Namespace Utility
                         Unp(3) = 0
                         Unp(4) = 0
                         Kn = 0
-                        _KouhouAis = Sn
+                        _BeforeSpace = Sn
 
                     Case 3
                         Unp(2) = Unp(2) + 1
                         Unp(3) = 0
                         Unp(4) = 0
                         Kn = 0
-                        _KouhouAis = Sn
+                        _BeforeSpace = Sn
 
                     Case 4
                         Unp(3) = Unp(3) + 1
                         Unp(4) = 0
                         Kn = 0
-                        _KouhouAis = Sn
+                        _BeforeSpace = Sn
 
                     Case 5
                         Unp(4) = Unp(4) + 1
                         Kn = 0
-                        _KouhouAis = Sn
+                        _BeforeSpace = Sn
 
                     Case 6
                         Kn = Kn + 1
@@ -734,7 +734,7 @@ Namespace Utility
                     End If
 
                     Hs.Suryo1 = Sr
-                    Hs.TaniName = Sr_str
+                    Hs.TaniName = unit
                     Hs.TikuCode = Hent.TikuCode
 
                     ' Bikou1 holds the code only when it differs from the remark, so the same text
@@ -771,15 +771,15 @@ Namespace Utility
                         'A0のアルファベットを全角数字に変換してくれるStrsConv関数が、AutoShop事前見積ではじかれる為
                     ElseIf CommonFunctions.MatchingValues(Kt.Substring(0, 1), {"Ａ", "Ｂ", "Ｃ"}) Then
 
-                        Dim HANKAKU_STR As String = Kt.Substring(0, 1)
+                        Dim ZENKAKU_STR As String = Kt.Substring(0, 1)
                         Dim workStr As String = String.Empty
                         ' Every occurrence of the full-width letter becomes 第, and the narrow
                         ' letter is appended, e.g. "Ａ 5" gives "第5A代価表".
-                        workStr = Replace(Kt, HANKAKU_STR, "第")
+                        workStr = Replace(Kt, ZENKAKU_STR, "第")
                         workStr = Replace(workStr, "　", "")
                         workStr = Replace(workStr, " ", "")
 
-                        Hs.Bikou2 = workStr + StrConv(HANKAKU_STR, vbNarrow) + "代価表"
+                        Hs.Bikou2 = workStr + StrConv(ZENKAKU_STR, vbNarrow) + "代価表"
 
                     Else
                         Hs.Bikou2 = Kt
@@ -812,9 +812,9 @@ Namespace Utility
                                     work_bikou = String.Concat(work_bikou, "明細書")
                                 End If
 
-                                If _KatanOuNum < 6 Then
+                                If _Level < 6 Then
                                     '下層の明細処理を実施
-                                    If GetWorkClassItem(itemPriceSheetStart, work_bikou, Unp, number, _KatanOuNum, Kn) Then
+                                    If GetWorkClassItem(itemPriceSheetStart, work_bikou, Unp, number, _Level, Kn) Then
                                         ' GetWorkClassItem reads other sheets through _npo. This
                                         ' sheet must be selected again before the caller reads the
                                         ' next row, and it is reselected only when that call
