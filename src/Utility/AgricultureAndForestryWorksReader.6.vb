@@ -21,7 +21,7 @@ Namespace Utility
 
             ' Stays False for every row except the rate-based and grand-total rows, including
             ' empty rows and rows that raise an error.
-            Dim _skipKikaku As Boolean = False
+            Dim endFlg As Boolean = False
 
             ' Any exception is logged and swallowed. The caller still receives the flag as it
             ' stood.
@@ -42,11 +42,11 @@ Namespace Utility
                 Static meisai As Integer = 0           '第５階層明細数
                 ' Indexed by level 1 to 6. Each slot holds the indent of the last row placed at
                 ' that level.
-                Static myouatsuFlg(6) As Integer       '階層ごとの工種スペース数
-                Static aFlg As Integer = 0             '階層
+                Static levelSpace(6) As Integer       '階層ごとの工種スペース数
+                Static lvl As Integer = 0             '階層
                 ' Indent of the last row that set a level from 1 to 5. A deeper indent than this
                 ' moves one level down.
-                Static gyou2 As Integer = 0            '第５階層明細行保持
+                Static beforeSpace As Integer = 0
 
                 ' **************************************
                 ' 　工事内訳Ｋに書き込むデータを取得します
@@ -98,11 +98,11 @@ Namespace Utility
                     Case "現場環境改善経費率分", "現場環境改善費率分", "共通仮設費（率化）", "共通仮設費(率化)", "共通仮設費率分", "一般管理費等", "工事価格", "消費税等相当額"
                         _DirectFlg = 1
                         _SkipFlg = True
-                        _skipKikaku = True
+                        endFlg = True
                     Case "合計"
                         _DirectFlg = 1
                         _SkipFlg = True
-                        _skipKikaku = True
+                        endFlg = True
 
                     Case Else
                         ' The specification is printed on the row below the name. The one-row
@@ -286,7 +286,7 @@ Namespace Utility
                     ' A section header restarts numbering at level 1 and turns recording back on
                     ' after skipped total rows.
                     _SkipFlg = False
-                    aFlg = 1
+                    lvl = 1
                     constructionNameOriginal = _npo.GetCellString(row, columnIndex.Construction, False)
 
                     ' Counts leading blanks in half-width units: a half-width space counts 1 and a
@@ -306,7 +306,7 @@ Namespace Utility
                     row += w
                 ElseIf (_NourinFlg) AndAlso (CommonFunctions.MatchingValues(kindOfConstructionTemp, "運搬費", "準備費", "安全費", "仮設費", "役務費", "営繕費", "技術管理費", "事業損失防止施設費") AndAlso (itemPrice1 = "")) Then
                     ' gyou stays 0 on this path, so level 1 is stored with indent 0.
-                    aFlg = 1
+                    lvl = 1
                     _SkipFlg = False
                 ElseIf ((_DirectFlg = 1) AndAlso (CommonFunctions.MatchingValues(kindOfConstructionTemp, "運搬費", "準備費", "安全費", "仮設費", "役務費", "営繕費", "技術管理費", "事業損失防止施設費"))) _
             OrElse ((InStr(kindOfConstructionTemp, "一括計上価格") > 0 OrElse InStr(kindOfConstructionTemp, "無償貸与機械･支給品費") > 0)) Then
@@ -324,25 +324,25 @@ Namespace Utility
 
                     ' Under a total row, these items nest one level below the previous heading
                     ' when indented deeper. Otherwise they restart at level 1.
-                    If gyou > gyou2 Then
-                        aFlg += 1
+                    If gyou > beforeSpace Then
+                        lvl += 1
                     Else
-                        aFlg = 1
+                        lvl = 1
                     End If
                     _SkipFlg = False
                     row += w
                 ElseIf (CommonFunctions.Substring(itemPrice1, 0, 1).Equals("K")) Then
-                    aFlg = 1
+                    lvl = 1
                     _SkipFlg = False
                     row += w
                 ElseIf (_NourinFlg) AndAlso (itemPrice1 = "") AndAlso Not _SkipFlg Then
                     ' Level 6 is a detail line. It only adds one to meisai. A row without a code
                     ' while _SkipFlg is set, such as a total row, stores nothing.
-                    aFlg = 6
+                    lvl = 6
                     _SkipFlg = False
                     row += w
                 ElseIf (CommonFunctions.Substring(itemPrice1, 0, 1).Equals("施")) Then
-                    aFlg = 6
+                    lvl = 6
                     _SkipFlg = False
                     row += w
                 Else
@@ -386,33 +386,33 @@ Namespace Utility
 
                         If (KIND1 = "S" OrElse KIND1 = "L" OrElse KIND1 = "E" OrElse KIND1 = "T") _
                            OrElse (KIND1 = "M" AndAlso _NourinFlg) Then
-                            aFlg = 6
+                            lvl = 6
                         ElseIf KIND1 = "X" Then
                             If KIND2 = "XT" Then
                                 ' An XT code gives level 4, or level 3 once a total row has set
                                 ' _DirectFlg to 1.
-                                aFlg = 4 - _DirectFlg
+                                lvl = 4 - _DirectFlg
                             Else
-                                aFlg = 2
+                                lvl = 2
                             End If
                         ElseIf KIND1 = "Y" Then
-                            aFlg = 3
+                            lvl = 3
                         ElseIf KIND2 = "WT" Then
                             ' A WT code gives level 3, or level 2 once _DirectFlg is 1.
-                            aFlg = 3 - _DirectFlg
+                            lvl = 3 - _DirectFlg
                         Else
                             ' With no unit-price reference, the level comes from the indent. A
                             ' deeper indent than the last heading goes one level down. Otherwise
                             ' the first level whose stored indent is at least gyou is used. For
                             ' example, stored indents 0,2,4 and gyou 2 give level 2. If no level
-                            ' qualifies, aFlg keeps its previous value.
+                            ' qualifies, lvl keeps its previous value.
                             If itemPrice.Equals(String.Empty) Then
-                                If gyou > gyou2 Then
-                                    aFlg += 1
-                                ElseIf gyou <= gyou2 Then
+                                If gyou > beforeSpace Then
+                                    lvl += 1
+                                ElseIf gyou <= beforeSpace Then
                                     For i As Integer = 1 To 6
-                                        If gyou <= myouatsuFlg(i) Then
-                                            aFlg = i                            '明細頁数と性格を設定
+                                        If gyou <= levelSpace(i) Then
+                                            lvl = i                            '明細頁数と性格を設定
                                             Exit For
                                         End If
                                     Next
@@ -428,14 +428,14 @@ Namespace Utility
                                 ' A price cell starting with one of these markers refers to a
                                 ' unit-price or cost sheet. The row is therefore a detail line,
                                 ' not a heading.
-                                aFlg = 6
+                                lvl = 6
                             Else
-                                If gyou > gyou2 Then
-                                    aFlg += 1
-                                ElseIf gyou <= gyou2 Then
+                                If gyou > beforeSpace Then
+                                    lvl += 1
+                                ElseIf gyou <= beforeSpace Then
                                     For i As Integer = 1 To 6
-                                        If gyou <= myouatsuFlg(i) Then
-                                            aFlg = i                            '明細頁数と性格を設定
+                                        If gyou <= levelSpace(i) Then
+                                            lvl = i                            '明細頁数と性格を設定
                                             Exit For
                                         End If
                                     Next
@@ -449,18 +449,18 @@ Namespace Utility
                 End If
 
                 ' A row one level below a detail line (6) is a detail line too.
-                If aFlg > 6 Then aFlg = 6
+                If lvl > 6 Then lvl = 6
 
                 ' Records this row's indent against its level, so a later row with less indent can
-                ' find its level in the search below. The index is the level just chosen, so aFlg
+                ' find its level in the search below. The index is the level just chosen, so lvl
                 ' has to be within 0 to 6 here.
-                myouatsuFlg(aFlg) = gyou
+                levelSpace(lvl) = gyou
 
                 ' Each heading level adds one to its own counter and clears every deeper counter
-                ' and the detail count. It also keeps the indent in gyou2. For example, counters
+                ' and the detail count. It also keeps the indent in beforeSpace. For example, counters
                 ' 1,2,1,0,0 followed by a level-2 row become 1,3,0,0,0. Level 6 only counts detail
                 ' lines under the current heading.
-                Select Case aFlg
+                Select Case lvl
                     Case 1
                         blockNumbers(0) += 1                                                  '第1階層ブレイク連番加算
                         blockNumbers(1) = 0                                                   '第2階層ブレイク連番加算
@@ -468,29 +468,29 @@ Namespace Utility
                         blockNumbers(3) = 0                                                   '第4階層ブレイク連番加算
                         blockNumbers(4) = 0                                                   '第5階層ブレイク連番加算
                         meisai = 0                                                            '明細連番加算
-                        gyou2 = gyou                                                          '第５階層明細行保持
+                        beforeSpace = gyou
                     Case 2
                         blockNumbers(1) += 1                                                  '第2階層ブレイク連番加算
                         blockNumbers(2) = 0                                                   '第3階層ブレイク連番加算
                         blockNumbers(3) = 0                                                   '第4階層ブレイク連番加算
                         blockNumbers(4) = 0                                                   '第5階層ブレイク連番加算
                         meisai = 0                                                            '明細連番加算
-                        gyou2 = gyou                                                          '第５階層明細行保持
+                        beforeSpace = gyou
                     Case 3
                         blockNumbers(2) += 1                                                  '第3階層ブレイク連番加算
                         blockNumbers(3) = 0                                                   '第4階層ブレイク連番加算
                         blockNumbers(4) = 0                                                   '第5階層ブレイク連番加算
                         meisai = 0                                                            '明細連番加算
-                        gyou2 = gyou                                                          '第５階層明細行保持
+                        beforeSpace = gyou
                     Case 4
                         blockNumbers(3) += 1                                                  '第4階層ブレイク連番加算
                         blockNumbers(4) = 0                                                   '第5階層ブレイク連番加算
                         meisai = 0                                                            '明細連番加算
-                        gyou2 = gyou                                                          '第５階層明細行保持
+                        beforeSpace = gyou
                     Case 5
                         blockNumbers(4) += 1                                                  '第5階層ブレイク連番加算
                         meisai = 0                                                            '明細連番加算
-                        gyou2 = gyou                                                          '第５階層明細行保持
+                        beforeSpace = gyou
                     Case 6
                         ' 工種の処理は終わり ' *******************************
                         '       数量の処理をする 
@@ -636,9 +636,9 @@ Namespace Utility
                                 ' Heading rows read the referenced sheet as work-class items,
                                 ' using the current hierarchy, counter and level. Detail rows read
                                 ' it as a construction breakdown instead.
-                                If aFlg < 6 Then
+                                If lvl < 6 Then
 
-                                    If GetWorkClassItem(itemPriceSheetStart, str, blockNumbers, number, aFlg, meisai) = True Then
+                                    If GetWorkClassItem(itemPriceSheetStart, str, blockNumbers, number, lvl, meisai) = True Then
 
                                         ' The nested read selects another worksheet. This makes
                                         ' the current sheet active again before the caller reads
@@ -676,7 +676,7 @@ Namespace Utility
                 Logger.WriteError(ex)
             End Try
 
-            Return _skipKikaku
+            Return endFlg
         End Function
 
     End Class
