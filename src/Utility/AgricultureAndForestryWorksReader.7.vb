@@ -62,17 +62,17 @@ Namespace Utility
                 ''単価データが存在する場合
                 If Result Then
 
-                    ' kubun is the row cursor; 4 also means a new sheet, so column positions are
-                    ' found again before its rows are read.
-                    Dim kubun As Integer = 4
+                    ' A row of 4 also means a new sheet, so column positions are found again
+                    ' before its rows are read.
+                    Dim row As Integer = 4
 
                     While True
 
-                        If kubun = 4 Then
+                        If row = 4 Then
                             '初期化
                             workTableColumn = New ItemColumnIndex(wkSheetNumber)
                             ''工種明細の開始列位置を取得
-                            If Not Me.GetItemListColumnIndex(kubun, workTableColumn) Then
+                            If Not Me.GetItemListColumnIndex(row, workTableColumn) Then
                                 ' An unrecognized header ends the table quietly once any row has
                                 ' been numbered. Before that it is an error, which the Catch below
                                 ' logs and turns into False.
@@ -84,23 +84,23 @@ Namespace Utility
                                 End If
                             End If
 
-                            kubun += 1
+                            row += 1
                         End If
 
                         ''工種明細の行データを取得
                         If (Not _temporaryFlg AndAlso _
-                            GetItemListData(Number, wkSheetNumber, kubun, workTableColumn, Level, blockInfo, lastDetailNumber, wkFlgW)) OrElse
+                            GetItemListData(Number, wkSheetNumber, row, workTableColumn, Level, blockInfo, lastDetailNumber, wkFlgW)) OrElse
                        (_temporaryFlg AndAlso
-                        GetTempListData(Number, wkSheetNumber, kubun, workTableColumn, Level, blockInfo, lastDetailNumber, wkFlgW)) Then
+                        GetTempListData(Number, wkSheetNumber, row, workTableColumn, Level, blockInfo, lastDetailNumber, wkFlgW)) Then
                             ' True from the row reader means an end marker was reached.
                             Exit While
                         End If
 
-                        kubun += 1
+                        row += 1
 
                         ' Tables may continue on the next sheet; reading resumes there with header
                         ' detection.
-                        If kubun >= _npo.LastRowNum Then
+                        If row >= _npo.LastRowNum Then
 
                             wkSheetNumber += 1
 
@@ -110,7 +110,7 @@ Namespace Utility
 
                             _npo.SetWorksheet(wkSheetNumber)
 
-                            kubun = 4
+                            row = 4
                         End If
 
                     End While
@@ -140,11 +140,11 @@ Namespace Utility
             ' These Static values survive between calls, including nested calls for referenced
             ' tables, so the indent recorded for each level and the last heading's indent carry
             ' over from row to row.
-            Static wkFlgXYSkip(6) As Integer
+            Static levelSpace(6) As Integer
             Static beforeSpace As Integer = 0
             Try
                 Dim Kikaku As String = String.Empty
-                Dim Tanka As String = String.Empty
+                Dim SuryoStr As String = String.Empty
                 Dim tmpTanka As String = String.Empty
                 Dim YosanW As String = String.Empty
                 Dim Suryo As Decimal = 0
@@ -182,7 +182,7 @@ Namespace Utility
                 End If
 
                 Dim gy As Integer
-                Dim tankNo As String = String.Empty
+                Dim constructionText As String = String.Empty
 
                 gy = 1
                 Tisuu = _npo.GetCellString(row, columnIndex.Unit, True, False)
@@ -227,7 +227,7 @@ Namespace Utility
 
                     Tisuu = _npo.GetCellString(row + gy, columnIndex.Unit, True, False)
                     tmpTanka = _npo.GetCellString(row + gy, columnIndex.ItemPrice, True, False)
-                    Tanka = _npo.GetCellString(row + gy, columnIndex.Quantity, True, False)
+                    SuryoStr = _npo.GetCellString(row + gy, columnIndex.Quantity, True, False)
 
                     If Kikaku.Equals("計") Then
                         Return True
@@ -253,7 +253,7 @@ Namespace Utility
                         Tisuu = _npo.GetCellString(row + gy, columnIndex.Unit, True, False)
                         YosanW = _npo.GetCellString(row + gy, columnIndex.Construction, True, False)
                         tmpTanka = _npo.GetCellString(row + gy, columnIndex.ItemPrice, True, False)
-                        Tanka = _npo.GetCellString(row + gy, columnIndex.Quantity, True, False)
+                        SuryoStr = _npo.GetCellString(row + gy, columnIndex.Quantity, True, False)
 
                         ''記号番号が空欄
                         If _npo.GetCellString(row + gy, columnIndex.ItemPrice, True, False).Equals(String.Empty) Then
@@ -273,7 +273,7 @@ Namespace Utility
 
                             Tisuu = _npo.GetCellString(row + gy, columnIndex.Unit, True, False)
                             tmpTanka = _npo.GetCellString(row + gy, columnIndex.ItemPrice, True, False)
-                            Tanka = _npo.GetCellString(row + gy, columnIndex.Quantity, True, False)
+                            SuryoStr = _npo.GetCellString(row + gy, columnIndex.Quantity, True, False)
 
                             ''記号番号が空欄
                             If _npo.GetCellString(row + gy, columnIndex.ItemPrice, True, False).Equals(String.Empty) Then
@@ -299,19 +299,19 @@ Namespace Utility
                     ' over two cells whose text is joined before conversion, e.g. "12" and ".5"
                     ' give 12.5. Joined text that is not numeric is read as below.
                     If (columnIndex.Unit - columnIndex.Quantity) = 2 Then
-                        Tanka = Tanka + _npo.GetCellString(row + gy, (columnIndex.Quantity + 1), True, False)
+                        SuryoStr = SuryoStr + _npo.GetCellString(row + gy, (columnIndex.Quantity + 1), True, False)
                     End If
 
                     ''数量が文字の場合
-                    If IsNumeric(Tanka) Then
-                        Suryo = Tanka
+                    If IsNumeric(SuryoStr) Then
+                        Suryo = SuryoStr
                     Else
                         ' Non-numeric quantities use the first numeric tail, read from the second
                         ' character on: "約12.5" gives 12.5. With no numeric tail the quantity
                         ' stays 0.
-                        For fs = 1 To Tanka.Length
-                            If IsNumeric(Tanka.Substring(fs, Tanka.Length - fs)) Then
-                                Suryo = Tanka.Substring(fs, Tanka.Length - fs)
+                        For fs = 1 To SuryoStr.Length
+                            If IsNumeric(SuryoStr.Substring(fs, SuryoStr.Length - fs)) Then
+                                Suryo = SuryoStr.Substring(fs, SuryoStr.Length - fs)
                                 Exit For
                             End If
                         Next
@@ -339,12 +339,12 @@ jump:
                 End If
 
                 ''文字数を検索
-                tankNo = _npo.GetCellString(row, columnIndex.Construction, False, False)
+                constructionText = _npo.GetCellString(row, columnIndex.Construction, False, False)
 
                 ' Indent width: a half-width space counts 1 and a full-width space 2, stopping at
                 ' the first other character.
-                For fl = 1 To tankNo.Length
-                    Dim oneChar As String = Mid(tankNo, fl, 1)
+                For fl = 1 To constructionText.Length
+                    Dim oneChar As String = Mid(constructionText, fl, 1)
 
                     ''スペースだったら
                     If Not oneChar = " " AndAlso Not oneChar = "　" Then
@@ -440,7 +440,7 @@ jump:
                                 ' indent is at least this one, so the row returns to the heading
                                 ' it lines up with.
                                 For fl = 1 To 6
-                                    If space <= wkFlgXYSkip(fl) Then
+                                    If space <= levelSpace(fl) Then
                                         lvl = fl
                                         Exit For
                                     End If
@@ -471,7 +471,7 @@ Jump2:
                 If lvl > 6 Then lvl = 6
                 ' Record this row's indent for its level; later shallower rows are matched against
                 ' these values.
-                wkFlgXYSkip(lvl) = space
+                levelSpace(lvl) = space
                 '登録用テーブル追加
                 Select Case lvl
                     ' A heading at level n bumps block n and zeroes all deeper blocks and the
