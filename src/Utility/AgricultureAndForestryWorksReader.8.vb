@@ -36,10 +36,10 @@ Namespace Utility
             ' of the latest heading. Where a row is placed therefore depends on every row read
             ' before it.
             Static kubunBfr As KoujiUchiwakeKEntity = Nothing
-            Static lvBfr(6) As Integer
+            Static levelSpace(6) As Integer
             Static colLvScnd As Integer = 0
             Try
-                Dim kubun As String = String.Empty
+                Dim constructionText As String = String.Empty
                 Dim kikaku As String = String.Empty
                 Dim tekiyo1 As String = String.Empty
                 Dim unit As String = String.Empty
@@ -149,9 +149,9 @@ Namespace Utility
                     wk明細No = String.Empty
                 End If
 
-                kubun = _npo.GetCellString(row, columnIndex.Construction, False, False)
-                For i As Integer = 1 To kubun.Length
-                    Dim val = Mid(kubun, i, 1)
+                constructionText = _npo.GetCellString(row, columnIndex.Construction, False, False)
+                For i As Integer = 1 To constructionText.Length
+                    Dim val = Mid(constructionText, i, 1)
                     If val <> " " AndAlso val <> "　" Then
                         Exit For
                     End If
@@ -218,7 +218,7 @@ Namespace Utility
                             lv = lv + 1
                         ElseIf colLv <= colLvScnd Then
                             For i As Integer = 1 To 6
-                                If colLv <= lvBfr(i) Then
+                                If colLv <= levelSpace(i) Then
                                     lv = i
                                     Exit For
                                 End If
@@ -228,7 +228,7 @@ Namespace Utility
                         ' Any other first character marks a detail row at level 6.
                         lv = 6
                 End Select
-                lvBfr(lv) = colLv
+                levelSpace(lv) = colLv
                 ' Entering level n adds one block at n and zeroes the deeper block counters and
                 ' the detail number. For example, {2,3,1,0,0} and a level-2 row give {2,4,0,0,0}.
                 ' Level 6 only adds to the detail number. Headings also set the indentation that
@@ -320,12 +320,12 @@ Namespace Utility
                     wk備考2 = Replace(wk備考2, " ", "")
                     kubunBfr.Bikou2 = wk備考2 & "単価表"
                 ElseIf MatchingValues(unitPrice.Substring(0, 1), "Ａ", "Ｂ", "Ｃ") Then
-                    Dim wk備考2 As String = unitPrice.Substring(0, 1)
+                    Dim wk記号 As String = unitPrice.Substring(0, 1)
                     Dim wk備考3 As String = String.Empty
-                    wk備考3 = Replace(unitPrice, wk備考2, "第")
+                    wk備考3 = Replace(unitPrice, wk記号, "第")
                     wk備考3 = Replace(wk備考3, "　", "")
                     wk備考3 = Replace(wk備考3, " ", "")
-                    kubunBfr.Bikou2 = wk備考3 & StrConv(wk備考2, VbStrConv.Narrow) & "代価表"
+                    kubunBfr.Bikou2 = wk備考3 & StrConv(wk記号, VbStrConv.Narrow) & "代価表"
                 Else
                     kubunBfr.Bikou2 = unitPrice
                 End If
