@@ -521,11 +521,11 @@ Namespace Utility
 							ItemPriceF = Replace(ItemPriceF, "　", "")
 							ItemPriceF = Replace(ItemPriceF, Space(1), "") & "単価表"
 						ElseIf MatchingValues(ItemPriceF.Substring(0, 1), {"Ａ", "Ｂ", "Ｃ"}) Then
-							Dim Katakana = ItemPriceF.Substring(0, 1)
-							ItemPriceF = Replace(ItemPriceF, Katakana, "第")
+							Dim Letter = ItemPriceF.Substring(0, 1)
+							ItemPriceF = Replace(ItemPriceF, Letter, "第")
 							ItemPriceF = Replace(ItemPriceF, "　", "")
 							ItemPriceF = Replace(ItemPriceF, Space(1), "")
-							ItemPriceF = ItemPriceF & StrConv(Katakana, VbStrConv.Narrow) & "代価表(" & BikoU1 & ")"
+							ItemPriceF = ItemPriceF & StrConv(Letter, VbStrConv.Narrow) & "代価表(" & BikoU1 & ")"
 						End If
 					End If
 
