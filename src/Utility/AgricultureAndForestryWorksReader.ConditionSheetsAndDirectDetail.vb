@@ -1,11 +1,9 @@
 Imports Tortalix.Standard.Data
-Imports Tortalix.Standard.Data.Entity
 Imports NPOI.SS.UserModel
 Imports NPOI.SS.Converter
 Imports Tortalix.Standard.Logging
 Imports Tortalix.Standard
 Imports Robin.PDFImporter.Entities
-Imports Robin.PDFImporter.Common.Publics
 Imports Robin.Common.Entities
 Imports NPOI.SS.Formula.Functions
 
@@ -385,7 +383,7 @@ Namespace Utility
                         Rowcnt += 1
 
                         ' Construction-kind text is taken from columns before Quantity.
-                        columnIndex.KindOfConstructionMax = CInt(columnIndex.Quantity - 1)
+                        columnIndex.KindOfConstructionMax = columnIndex.Quantity - 1
 
                     End If
 

@@ -2,10 +2,7 @@ Imports System.Data.SqlClient
 Imports Tortalix.Standard
 Imports Tortalix.Standard.Data
 Imports Tortalix.Standard.Logging
-Imports Robin.PDFImporter.DataBase
 Imports Robin.PDFImporter.Entities
-Imports Robin.PDFImporter.Enums
-Imports Robin.PDFImporter.Mappers
 
 Namespace Utility
 	Partial Public Class AgricultureAndForestryWorksReader
@@ -524,11 +521,11 @@ Namespace Utility
 							ItemPriceF = Replace(ItemPriceF, "　", "")
 							ItemPriceF = Replace(ItemPriceF, Space(1), "") & "単価表"
 						ElseIf MatchingValues(ItemPriceF.Substring(0, 1), {"Ａ", "Ｂ", "Ｃ"}) Then
-							Dim Katakana = ItemPriceF.Substring(0, 1)
-							ItemPriceF = Replace(ItemPriceF, Katakana, "第")
+							Dim Letter = ItemPriceF.Substring(0, 1)
+							ItemPriceF = Replace(ItemPriceF, Letter, "第")
 							ItemPriceF = Replace(ItemPriceF, "　", "")
 							ItemPriceF = Replace(ItemPriceF, Space(1), "")
-							ItemPriceF = ItemPriceF & StrConv(Katakana, VbStrConv.Narrow) & "代価表(" & BikoU1 & ")"
+							ItemPriceF = ItemPriceF & StrConv(Letter, VbStrConv.Narrow) & "代価表(" & BikoU1 & ")"
 						End If
 					End If
 

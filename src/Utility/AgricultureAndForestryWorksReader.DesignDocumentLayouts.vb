@@ -1,6 +1,5 @@
 Imports Tortalix.Standard
 Imports Tortalix.Standard.Data
-Imports Tortalix.Standard.Entity
 Imports Tortalix.Standard.Logging
 Imports Tortalix.Standard.Utilities
 Imports Robin.Common
@@ -13,8 +12,6 @@ Namespace Utility
 
     Partial Public Class AgricultureAndForestryWorksReader
         Implements IDisposable
-
-        Private u As Integer()
 
         '''<Summary>
         '''① 基本情報取得　パターン2
