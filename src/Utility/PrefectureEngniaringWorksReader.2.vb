@@ -1,6 +1,4 @@
 Imports Robin.Common.Entities
-Imports Robin.PDFImporter.Enums
-Imports Robin.PDFImporter.Models
 Imports Robin.PDFImporter.Entities
 
 Imports Tortalix.Standard.Logging

@@ -2,12 +2,8 @@ Option Explicit On
 
 Imports Tortalix.Standard
 Imports Tortalix.Standard.Logging
-Imports Robin.Common.Constants
 Imports Robin.Common.Entities
-Imports Robin.Common.Repositorys
 Imports Robin.PDFImporter.Entities
-Imports Robin.PDFImporter.Enums
-Imports Robin.PDFImporter.Repositorys
 Namespace Utility
 Partial Public Class PrefectureEngniaringWorksReader
     Implements IDisposable

@@ -1,5 +1,4 @@
 Imports Tortalix.Standard
-Imports Robin.PDFImporter.Data
 
 Namespace Utility
     Partial Public Class PrefectureEngniaringWorksReader

@@ -1,6 +1,5 @@
 Imports Tortalix.Standard
 Imports Tortalix.Standard.BaseClass
-Imports Tortalix.Standard.Config
 Imports Tortalix.Standard.Data
 Imports Tortalix.Standard.Logging
 Imports NPOI.SS.UserModel

@@ -1,4 +1,3 @@
-Imports Robin.PDFImporter.PDFTabula
 Imports Robin.PDFImporter.Entities
 Imports Tortalix.Standard
 Imports Tortalix.Standard.Logging

@@ -2,10 +2,7 @@ Imports Tortalix.Standard
 Imports Tortalix.Standard.Logging
 Imports PDFAnalyze
 Imports Robin.Common
-Imports Robin.Common.ColumnName
-Imports Robin.Common.CommonClass
 Imports Robin.PDFImporter.Entities
-Imports Tortalix.Standard.ControlsExtension
 
 Namespace Utility
 
