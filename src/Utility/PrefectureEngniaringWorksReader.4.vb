@@ -7,27 +7,27 @@ Namespace Utility
 #Region "工事内訳書"
 
         ''' <summary>
-        ''' rowIndex holds the worksheet index and colIndex the row. Reading stops past EndSheet, at
-        ''' a sheet of another kind, or once the temporary list is complete.
+        ''' Reading stops past EndSheet, at a sheet of another kind, or once the temporary list is
+        ''' complete.
         ''' </summary>
         Private Sub GetDetailDirect(detailSheetStart As Integer, EndSheet As Integer)
             Try
                 ' Element 0 is the row where each sheet's header search starts. Element 1 is that
                 ' sheet's last row.
                 Dim detailRowIndex() As Integer = {2, 0}
-                Dim rowIndex As Integer = detailSheetStart
-                Dim colIndex As Integer = detailRowIndex(0)
+                Dim sheet As Integer = detailSheetStart
+                Dim row As Integer = detailRowIndex(0)
                 Dim number As Integer = _DetailNumber
                 Dim columnIndex As DetailColumnIndex
-                _npo.SetWorksheet(rowIndex)
+                _npo.SetWorksheet(sheet)
                 _temporaryFlg = False
                 Do
                     ' Only a row of 2 marks a fresh sheet, so the header is located once per
                     ' sheet.
-                    If colIndex = 2 Then
+                    If row = 2 Then
                         detailRowIndex(1) = _npo.LastRowNum
-                        columnIndex = New DetailColumnIndex(rowIndex)	'工事内訳書項目用
-                        If Not GetSheetColumnIndex(colIndex, columnIndex) Then  '項目行検索
+                        columnIndex = New DetailColumnIndex(sheet)	'工事内訳書項目用
+                        If Not GetSheetColumnIndex(row, columnIndex) Then  '項目行検索
                             ' A missing header ends the import if rows were already taken.
                             ' Otherwise it is an error, which the Catch below only logs.
                             If number > 0 Then  'データ取込が済んでいれば、posterもしくは、最初のシートの場合有り得る
@@ -35,13 +35,13 @@ Namespace Utility
                             End If
                             Throw New Exception("工事内訳書データではありません！")
                         End If
-                        colIndex += 1									'項目の次の行にポジションを設定する 
+                        row += 1									'項目の次の行にポジションを設定する 
                         ' Columns left of the quantity column hold the construction-kind levels.
                         columnIndex.KindOfConstructionMax = columnIndex.Quantity - 1
                     End If
                     If Not _temporaryFlg Then
                         '#15 _temporaryFlgフラグにより複数行小計機能の混乱を防ぐ
-                        If GetDetailDirectData(number, rowIndex, colIndex, columnIndex) Then
+                        If GetDetailDirectData(number, sheet, row, columnIndex) Then
                             ' Numbering switches to _CommonNumber, and the detail counter is saved
                             ' first so it is not lost.
                             _temporaryFlg = True									'複数行小計リストの取込開始
@@ -49,35 +49,35 @@ Namespace Utility
                             number = _CommonNumber
                         End If
                         If _HimokuTekiFlg And _KagoFlg = 0 Then
-                            colIndex += 2
+                            row += 2
                         End If
                     End If
                     '一時複数行小計リスト取込
                     '科目・工種・種目・細目リスト取込
                     If _temporaryFlg Then
-                        If GetDetailTemporaryData(number, rowIndex, colIndex, columnIndex) Then
+                        If GetDetailTemporaryData(number, sheet, row, columnIndex) Then
                             _CommonNumber = number
                             Exit Do
                         End If
                     End If
-                    colIndex += 1
-                    If colIndex > detailRowIndex(1) Then				'内訳シートの最終行を超えた場合
-                        rowIndex += 1
-                        If rowIndex > _npo.NumberOfSheets Then				'最終シートを超えた
+                    row += 1
+                    If row > detailRowIndex(1) Then				'内訳シートの最終行を超えた場合
+                        sheet += 1
+                        If sheet > _npo.NumberOfSheets Then				'最終シートを超えた
                             Exit Do
                         Else
-                            _npo.SetWorksheet(rowIndex)
+                            _npo.SetWorksheet(sheet)
                             ' These titles mark a design or basic-info sheet, not a breakdown
                             ' sheet.
                             If CommonFunctions.MatchingValues(_npo.GetCellString(3, 2, True, True),
                                                              {"工事設計書", "工事等設計書", "設計基本情報"}) OrElse
                                 (_npo.GetCellString(2, 1, True, True).Equals("設計基本情報")) OrElse
-                                    (rowIndex > EndSheet) Then		'工事内訳書シートではない
+                                    (sheet > EndSheet) Then		'工事内訳書シートではない
                                 Exit Do
                             Else
                                 ' Resetting the row to 2 makes the header search run again on the
                                 ' new sheet.
-                                colIndex = detailRowIndex(0)
+                                row = detailRowIndex(0)
                             End If
                         End If
                     End If
