@@ -254,7 +254,7 @@ Namespace Utility
                 Dim GyosakigenMeii As String = ""
                 Dim Gensakimido As String = ""
                 Dim _bettuGeneHyo As Boolean = False
-                Dim _GeneHyoSheet As Integer = 2
+                Dim titleRow As Integer = 2
 
                 _npo.SetWorksheet(DetailSheet)
                 _rows(1) = _npo.LastRowNum
@@ -269,14 +269,14 @@ p10:
                   OrElse _npo.GetCellString(3, 3, False, True).Equals("施工内訳表") _
                   OrElse _npo.GetCellString(3, 4, False, True).Equals("施工内訳表") _
                   OrElse _npo.GetCellString(3, 5, False, True).Equals("施工内訳表") Then
-                    ' _GeneHyoSheet is passed here as a row number, not a sheet. It is 2 on the
-                    ' first pass, rises by one on each fall-through to p10 and returns to 2 after
-                    ' a totals row or at a sheet that starts another breakdown. The start row and
-                    ' column layout are re-read only when the title sits on that row.
-                    If _npo.GetCellString(_GeneHyoSheet, 3, False, True).Equals("施工内訳表") _
-                      OrElse _npo.GetCellString(_GeneHyoSheet, 4, False, True).Equals("施工内訳表") _
-                      OrElse _npo.GetCellString(_GeneHyoSheet, 5, False, True).Equals("施工内訳表") Then
-                        If _GeneHyoSheet = 2 Then
+                    ' titleRow is 2 on the first pass, rises by one on each fall-through to p10
+                    ' and returns to 2 after a totals row or at a sheet that starts another
+                    ' breakdown. The start row and column layout are re-read only when the title
+                    ' sits on that row.
+                    If _npo.GetCellString(titleRow, 3, False, True).Equals("施工内訳表") _
+                      OrElse _npo.GetCellString(titleRow, 4, False, True).Equals("施工内訳表") _
+                      OrElse _npo.GetCellString(titleRow, 5, False, True).Equals("施工内訳表") Then
+                        If titleRow = 2 Then
                             _rows = {2, 0}
                         Else
                             _rows = {3, 0}
@@ -368,7 +368,7 @@ p10:
                         Else
                             _npo.SetWorksheet(DetailSheet)
                             If Not GetConstHeadersabunn(DetailSheet, DetailStartRow, _ConstIndex, GyosakigenMeii, _bettuGeneHyo) Then
-                                _GeneHyoSheet = 2
+                                titleRow = 2
                                 _rows(1) = _npo.LastRowNum
                                 DetailStartRow = _rows(0)
                                 _nowTIfg = True
@@ -408,7 +408,7 @@ p10:
                       OrElse _npo.GetCellString(DetailStartRow, 2, False, True).Equals("＊＊＊単位当り計＊＊＊") Then
                         GetUnitPriceIdentification(DetailStartRow + 1, _npo.LastRowNum, False)
                         _Meisaigyou = 1
-                        _GeneHyoSheet = 2
+                        titleRow = 2
                         DetailSheet = DetailSheet + 1
                         If DetailSheet > _npo.NumberOfSheets Then
                             ' 無事に抜けられた
@@ -460,7 +460,7 @@ p10:
                 End If
 
                 ' Reached only when no branch above has jumped or exited.
-                _GeneHyoSheet = _GeneHyoSheet + 1
+                titleRow = titleRow + 1
 
                 GoTo p10
 
