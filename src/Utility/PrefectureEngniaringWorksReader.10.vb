@@ -18,10 +18,10 @@ Partial Public Class PrefectureEngniaringWorksReader
         Dim result As Boolean = True
         Dim sechEntity As KoujiSekoUchiwakeEntity
         Dim wnumber As String = String.Empty
-        Dim wmeisyo As String = String.Empty
-        Dim wtekiyo As String = String.Empty
+        Dim tekiyo As String = String.Empty
+        Dim tani As String = String.Empty
         Dim skikaku As String = String.Empty
-        Dim stekiyo As String = String.Empty
+        Dim suryo As String = String.Empty
         ' Ten fields taken from the specification text, split on runs of two or more spaces. Its
         ' fixed size means the text can hold at most ten such fields.
         Dim bafffer() As String = {String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty}
@@ -67,19 +67,19 @@ Partial Public Class PrefectureEngniaringWorksReader
 
 
                     skikaku = _npo.GetCellString(4, 1, True, False)
-                    wmeisyo = _npo.GetCellString(4, 5, True, False)    'row5
-                    stekiyo = _npo.GetCellString(4, 7, True, False)
+                    tekiyo = _npo.GetCellString(4, 5, True, False)    'row5
+                    suryo = _npo.GetCellString(4, 7, True, False)
                     ' "当り" is stripped so the quantity text can pass IsNumeric.
-                    If Not stekiyo.Equals(String.Empty) Then
-                        stekiyo = Replace(_npo.GetCellString(4, 7, True, False), "当り", "")
+                    If Not suryo.Equals(String.Empty) Then
+                        suryo = Replace(_npo.GetCellString(4, 7, True, False), "当り", "")
                     End If
                     ' When column 5 has text but the quantity cell is empty, column 5 is treated
                     ' as more of the specification. Both raw cells are joined and full-width
-                    ' spaces become half-width so the split below sees them. Clearing wmeisyo then
+                    ' spaces become half-width so the split below sees them. Clearing tekiyo then
                     ' sends the code down the split-field path.
-                    If Not wmeisyo.Equals(String.Empty) And stekiyo.Equals(String.Empty) Then
+                    If Not tekiyo.Equals(String.Empty) And suryo.Equals(String.Empty) Then
                         skikaku = Replace(Trim(_npo.GetCellString(4, 1, False, False) + _npo.GetCellString(4, 5, False, False)), "　", " ")
-                        wmeisyo = String.Empty
+                        tekiyo = String.Empty
                     End If
 
 
@@ -100,9 +100,9 @@ Partial Public Class PrefectureEngniaringWorksReader
                         End If
                     Next
 
-                    If wmeisyo.Equals(String.Empty) Then
+                    If tekiyo.Equals(String.Empty) Then
                         sechEntity.Kikaku = bafffer(0)
-                        If stekiyo.Equals(String.Empty) Then
+                        If suryo.Equals(String.Empty) Then
                             ' The last three fields are held back for quantity and unit (see
                             ' below). With fields "規格","摘要","10","m","当り", bufferscount is 4, so
                             ' Tekiyo gets only field 1.
@@ -116,56 +116,56 @@ Partial Public Class PrefectureEngniaringWorksReader
                         End If
                     Else
                         sechEntity.Kikaku = skikaku
-                        sechEntity.Tekiyo = wmeisyo
+                        sechEntity.Tekiyo = tekiyo
                     End If
 
                     ' With no separate quantity cell, the quantity and unit are taken from the
                     ' tail of the split specification.
-                    If stekiyo.Equals(String.Empty) Then
+                    If suryo.Equals(String.Empty) Then
                         ' At least four fields are needed. For the five-field example above, the
                         ' quantity is "10" and the unit is "m" plus "当り" with "当り" removed, giving
                         ' "m".
                         If bufferscount > 2 Then
-                            stekiyo = bafffer(bufferscount - 2)
-                            wtekiyo = Replace(bafffer(bufferscount - 1) + bafffer(bufferscount), "当り", "")
+                            suryo = bafffer(bufferscount - 2)
+                            tani = Replace(bafffer(bufferscount - 1) + bafffer(bufferscount), "当り", "")
                         Else
                             ' Every row is scanned with no early exit, so the last "単位当り計" row on
                             ' the sheet supplies the quantity.
                             For i As Integer = 1 To _npo.LastRowNum
                                 If InStr(_npo.GetCellString(i, 2, True, False), "単位当り計") > 0 Then
-                                    stekiyo = _npo.GetCellString(i, 3, True, False)
-                                    wtekiyo = String.Empty
+                                    suryo = _npo.GetCellString(i, 3, True, False)
+                                    tani = String.Empty
                                 End If
                             Next
                         End If
                         ' "＊" stands in for an empty unit.
-                        If wtekiyo.Equals(String.Empty) Then wtekiyo = "＊"
+                        If tani.Equals(String.Empty) Then tani = "＊"
                         ' A quantity that is not numeric is recorded as 1.
-                        If IsNumeric(stekiyo) Then
-                            sechEntity.Suryo = CDbl(stekiyo)
-                            sechEntity.TaniName = wtekiyo
+                        If IsNumeric(suryo) Then
+                            sechEntity.Suryo = CDbl(suryo)
+                            sechEntity.TaniName = tani
                         Else
                             sechEntity.Suryo = 1
-                            sechEntity.TaniName = wtekiyo
+                            sechEntity.TaniName = tani
                         End If
 
                     Else
-                        If IsNumeric(stekiyo) Then
-                            sechEntity.Suryo = CDbl(stekiyo)
+                        If IsNumeric(suryo) Then
+                            sechEntity.Suryo = CDbl(suryo)
                             sechEntity.TaniName = "＊"
                         Else
                             ' The cell is read as "quantity unit" split at the first space. InStr
                             ' is 1-based, so spos - 1 is the zero-based position of the space. For
                             ' "10 m3", spos is 3, giving "10" and " m3", which is trimmed to "m3".
                             ' Text without a space is all quantity part, e.g. "m3" gives 1 and "m3".
-                            Dim spos As Integer = InStr(stekiyo, " ")
-                            If spos = 0 Then spos = stekiyo.Length + 1
-                            Dim strnum As String = stekiyo.Substring(0, spos - 1)
-                            wtekiyo = stekiyo.Substring(spos - 1, stekiyo.Length - spos + 1)
-                            If wtekiyo.Equals(String.Empty) Then wtekiyo = "＊"
+                            Dim spos As Integer = InStr(suryo, " ")
+                            If spos = 0 Then spos = suryo.Length + 1
+                            Dim strnum As String = suryo.Substring(0, spos - 1)
+                            tani = suryo.Substring(spos - 1, suryo.Length - spos + 1)
+                            If tani.Equals(String.Empty) Then tani = "＊"
                             If IsNumeric(strnum) Then
                                 sechEntity.Suryo = CDbl(strnum)
-                                sechEntity.TaniName = Trim(wtekiyo)
+                                sechEntity.TaniName = Trim(tani)
                             Else
                                 sechEntity.Suryo = 1
                                 sechEntity.TaniName = Trim(strnum)
@@ -176,9 +176,9 @@ Partial Public Class PrefectureEngniaringWorksReader
 
                     ' A valid total row found by GetQuantity overrides the quantity and unit
                     ' worked out above.
-                    If GetQuantity(sheet, columnindex, stekiyo, wtekiyo) Then
-                        sechEntity.Suryo = CDbl(stekiyo)
-                        sechEntity.TaniName = Trim(wtekiyo)
+                    If GetQuantity(sheet, columnindex, suryo, tani) Then
+                        sechEntity.Suryo = CDbl(suryo)
+                        sechEntity.TaniName = Trim(tani)
                     End If
 
                     ' GetQuantity may leave the cursor on a later sheet; this restores the sheet
@@ -215,15 +215,15 @@ Partial Public Class PrefectureEngniaringWorksReader
                         End If
                     Next
 
-                    wmeisyo = _npo.GetCellString(4, 5, True, False)
+                    tekiyo = _npo.GetCellString(4, 5, True, False)
                     ' For this layout the quantity and unit have their own cells, so GetQuantity
                     ' is not consulted.
-                    stekiyo = _npo.GetCellString(4, 6, True, False)
-                    wtekiyo = Replace(_npo.GetCellString(4, 7, True, False), "当り", "")
+                    suryo = _npo.GetCellString(4, 6, True, False)
+                    tani = Replace(_npo.GetCellString(4, 7, True, False), "当り", "")
 
-                    If wmeisyo.Equals(String.Empty) Then
+                    If tekiyo.Equals(String.Empty) Then
                         sechEntity.Kikaku = bafffer(0)
-                        If stekiyo.Equals(String.Empty) Then
+                        If suryo.Equals(String.Empty) Then
                             ' Only two trailing fields are held back here, one fewer than in types
                             ' 1 and 3.
                             For i As Integer = 1 To bufferscount - 2
@@ -236,16 +236,16 @@ Partial Public Class PrefectureEngniaringWorksReader
                         End If
                     Else
                         sechEntity.Kikaku = skikaku
-                        sechEntity.Tekiyo = wmeisyo
+                        sechEntity.Tekiyo = tekiyo
                     End If
 
-                    If IsNumeric(stekiyo) Then
-                        sechEntity.Suryo = CDbl(stekiyo)
+                    If IsNumeric(suryo) Then
+                        sechEntity.Suryo = CDbl(suryo)
                     Else
                         sechEntity.Suryo = 1
                     End If
-                    If wtekiyo.Equals(String.Empty) Then wtekiyo = "＊"
-                    sechEntity.TaniName = wtekiyo
+                    If tani.Equals(String.Empty) Then tani = "＊"
+                    sechEntity.TaniName = tani
                 ' Same reading as type 1, one row lower.
                 Case 3
                     wnumber = _npo.GetCellString(4, 6, True, False)
@@ -262,14 +262,14 @@ Partial Public Class PrefectureEngniaringWorksReader
                         packflg = True
                     End If
                     skikaku = _npo.GetCellString(5, 1, True, False)     'row6
-                    wmeisyo = _npo.GetCellString(5, 5, True, False)
-                    stekiyo = _npo.GetCellString(5, 7, True, False)
-                    If Not stekiyo.Equals(String.Empty) Then
-                        stekiyo = Replace(_npo.GetCellString(5, 7, True, False), "当り", "")
+                    tekiyo = _npo.GetCellString(5, 5, True, False)
+                    suryo = _npo.GetCellString(5, 7, True, False)
+                    If Not suryo.Equals(String.Empty) Then
+                        suryo = Replace(_npo.GetCellString(5, 7, True, False), "当り", "")
                     End If
-                    If Not wmeisyo.Equals(String.Empty) And stekiyo.Equals(String.Empty) Then
+                    If Not tekiyo.Equals(String.Empty) And suryo.Equals(String.Empty) Then
                         skikaku = Replace(Trim(_npo.GetCellString(5, 1, False, False) + _npo.GetCellString(5, 5, False, False)), "　", " ")
-                        wmeisyo = String.Empty
+                        tekiyo = String.Empty
                     End If
 
                     For j As Integer = 0 To skikaku.Length - 1
@@ -286,9 +286,9 @@ Partial Public Class PrefectureEngniaringWorksReader
                         End If
                     Next
 
-                    If wmeisyo.Equals(String.Empty) Then
+                    If tekiyo.Equals(String.Empty) Then
                         sechEntity.Kikaku = bafffer(0)
-                        If stekiyo.Equals(String.Empty) Then
+                        If suryo.Equals(String.Empty) Then
                             For i As Integer = 1 To bufferscount - 3
                                 sechEntity.Tekiyo = sechEntity.Tekiyo + bafffer(i)
                             Next
@@ -299,43 +299,43 @@ Partial Public Class PrefectureEngniaringWorksReader
                         End If
                     Else
                         sechEntity.Kikaku = skikaku
-                        sechEntity.Tekiyo = wmeisyo
+                        sechEntity.Tekiyo = tekiyo
                     End If
 
-                    If stekiyo.Equals(String.Empty) Then
+                    If suryo.Equals(String.Empty) Then
                         If bufferscount > 2 Then
-                            stekiyo = bafffer(bufferscount - 2)
-                            wtekiyo = Replace(bafffer(bufferscount - 1) + bafffer(bufferscount), "当り", "")
+                            suryo = bafffer(bufferscount - 2)
+                            tani = Replace(bafffer(bufferscount - 1) + bafffer(bufferscount), "当り", "")
                         Else
                             For i As Integer = 1 To _npo.LastRowNum
                                 If InStr(_npo.GetCellString(i, 2, True, False), "単位当り計") > 0 Then
-                                    stekiyo = _npo.GetCellString(i, 3, True, False)
-                                    wtekiyo = String.Empty
+                                    suryo = _npo.GetCellString(i, 3, True, False)
+                                    tani = String.Empty
                                 End If
                             Next
                         End If
-                        If wtekiyo.Equals(String.Empty) Then wtekiyo = "＊"
+                        If tani.Equals(String.Empty) Then tani = "＊"
 
-                        If IsNumeric(stekiyo) Then
-                            sechEntity.Suryo = CDbl(stekiyo)
-                            sechEntity.TaniName = wtekiyo
+                        If IsNumeric(suryo) Then
+                            sechEntity.Suryo = CDbl(suryo)
+                            sechEntity.TaniName = tani
                         Else
                             sechEntity.Suryo = 1
-                            sechEntity.TaniName = wtekiyo
+                            sechEntity.TaniName = tani
                         End If
                     Else
-                        If IsNumeric(stekiyo) Then
-                            sechEntity.Suryo = CDbl(stekiyo)
+                        If IsNumeric(suryo) Then
+                            sechEntity.Suryo = CDbl(suryo)
                             sechEntity.TaniName = "＊"
                         Else
-                            Dim spos As Integer = InStr(stekiyo, " ")
-                            If spos = 0 Then spos = stekiyo.Length + 1
-                            Dim strnum As String = stekiyo.Substring(0, spos - 1)
-                            wtekiyo = stekiyo.Substring(spos - 1, stekiyo.Length - spos + 1)
-                            If wtekiyo.Equals(String.Empty) Then wtekiyo = "＊"
+                            Dim spos As Integer = InStr(suryo, " ")
+                            If spos = 0 Then spos = suryo.Length + 1
+                            Dim strnum As String = suryo.Substring(0, spos - 1)
+                            tani = suryo.Substring(spos - 1, suryo.Length - spos + 1)
+                            If tani.Equals(String.Empty) Then tani = "＊"
                             If IsNumeric(strnum) Then
                                 sechEntity.Suryo = CDbl(strnum)
-                                sechEntity.TaniName = Trim(wtekiyo)
+                                sechEntity.TaniName = Trim(tani)
                             Else
                                 sechEntity.Suryo = 1
                                 sechEntity.TaniName = Trim(strnum)
@@ -343,9 +343,9 @@ Partial Public Class PrefectureEngniaringWorksReader
                         End If
                     End If
 
-                    If GetQuantity(sheet, columnindex, stekiyo, wtekiyo) Then
-                        sechEntity.Suryo = CDbl(stekiyo)
-                        sechEntity.TaniName = Trim(wtekiyo)
+                    If GetQuantity(sheet, columnindex, suryo, tani) Then
+                        sechEntity.Suryo = CDbl(suryo)
+                        sechEntity.TaniName = Trim(tani)
                     End If
 
                     _npo.SetWorksheet(sheet)
@@ -379,13 +379,13 @@ Partial Public Class PrefectureEngniaringWorksReader
                         End If
                     Next
 
-                    wmeisyo = _npo.GetCellString(5, 5, True, False)
-                    stekiyo = _npo.GetCellString(5, 6, True, False)
-                    wtekiyo = Replace(_npo.GetCellString(5, 7, True, False), "当り", "")
+                    tekiyo = _npo.GetCellString(5, 5, True, False)
+                    suryo = _npo.GetCellString(5, 6, True, False)
+                    tani = Replace(_npo.GetCellString(5, 7, True, False), "当り", "")
 
-                    If wmeisyo.Equals(String.Empty) Then
+                    If tekiyo.Equals(String.Empty) Then
                         sechEntity.Kikaku = bafffer(0)
-                        If stekiyo.Equals(String.Empty) Then
+                        If suryo.Equals(String.Empty) Then
                             For i As Integer = 1 To bufferscount - 2
                                 sechEntity.Tekiyo = sechEntity.Tekiyo + bafffer(i)
                             Next
@@ -396,15 +396,15 @@ Partial Public Class PrefectureEngniaringWorksReader
                         End If
                     Else
                         sechEntity.Kikaku = skikaku
-                        sechEntity.Tekiyo = wmeisyo
+                        sechEntity.Tekiyo = tekiyo
                     End If
-                    If IsNumeric(stekiyo) Then
-                        sechEntity.Suryo = CDbl(stekiyo)
+                    If IsNumeric(suryo) Then
+                        sechEntity.Suryo = CDbl(suryo)
                     Else
                         sechEntity.Suryo = 1
                     End If
-                    If wtekiyo.Equals(String.Empty) Then wtekiyo = "＊"
-                    sechEntity.TaniName = wtekiyo
+                    If tani.Equals(String.Empty) Then tani = "＊"
+                    sechEntity.TaniName = tani
 
             End Select
 
