@@ -43,7 +43,7 @@ Partial Public Class PrefectureEngniaringWorksReader
             _constHeader.Add(sechEntity)
 
             Select Case columnindex.ConstructionType
-                Case 1
+                Case ConstructinColumnIndex.WorkTypeKbn.Nomal
                     wnumber = _npo.GetCellString(3, 6, True, False)
                     ' The number is cut from the end of the cell: the first six of its last eight
                     ' characters are kept, hyphens are dropped and the result is wrapped. For
@@ -184,7 +184,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                     ' GetQuantity may leave the cursor on a later sheet; this restores the sheet
                     ' being read.
                     _npo.SetWorksheet(sheet)
-                Case 2
+                Case ConstructinColumnIndex.WorkTypeKbn.NomalGensyu
                     wnumber = _npo.GetCellString(3, 5, True, False)
                     wnumber = CommonFunctions.Substring(wnumber, wnumber.Length - 8)
                     wnumber = CommonFunctions.Substring(wnumber, 0, 6).Replace("-", String.Empty)
@@ -247,7 +247,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                     If tani.Equals(String.Empty) Then tani = "＊"
                     sechEntity.TaniName = tani
                 ' Same reading as type 1, one row lower.
-                Case 3
+                Case ConstructinColumnIndex.WorkTypeKbn.Shutyu
                     wnumber = _npo.GetCellString(4, 6, True, False)
                     wnumber = CommonFunctions.Substring(wnumber, wnumber.Length - 8)
                     wnumber = CommonFunctions.Substring(wnumber, 0, 6).Replace("-", String.Empty)
@@ -350,7 +350,7 @@ Partial Public Class PrefectureEngniaringWorksReader
 
                     _npo.SetWorksheet(sheet)
                 ' Same reading as type 2, one row lower.
-                Case 4
+                Case ConstructinColumnIndex.WorkTypeKbn.ShutyuGensyu
                     wnumber = _npo.GetCellString(4, 5, True, False)
                     wnumber = CommonFunctions.Substring(wnumber, wnumber.Length - 8)
                     wnumber = CommonFunctions.Substring(wnumber, 0, 6).Replace("-", String.Empty)
@@ -433,7 +433,7 @@ Partial Public Class PrefectureEngniaringWorksReader
         packflg = False
         Try
             Select Case columnindex.ConstructionType
-                Case 1
+                Case ConstructinColumnIndex.WorkTypeKbn.Nomal
                     wnumber = _npo.GetCellString(3, 6, True, False)
                     wnumber = CommonFunctions.Substring(wnumber, wnumber.Length - 8)
                     wnumber = CommonFunctions.Substring(wnumber, 0, 6).Replace("-", String.Empty)
@@ -442,7 +442,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                     wnumber = _npo.GetCellString(3, 3, True, False)
                     wpacktext = wnumber
 
-                Case 2
+                Case ConstructinColumnIndex.WorkTypeKbn.NomalGensyu
                     wnumber = _npo.GetCellString(3, 5, True, False)
                     wnumber = CommonFunctions.Substring(wnumber, wnumber.Length - 8)
                     wnumber = CommonFunctions.Substring(wnumber, 0, 6).Replace("-", String.Empty)
@@ -451,7 +451,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                     wnumber = _npo.GetCellString(3, 3, True, False)
                     wpacktext = wnumber
 
-                Case 3
+                Case ConstructinColumnIndex.WorkTypeKbn.Shutyu
                     wnumber = _npo.GetCellString(4, 6, True, False)
                     wnumber = CommonFunctions.Substring(wnumber, wnumber.Length - 8)
                     wnumber = CommonFunctions.Substring(wnumber, 0, 6).Replace("-", String.Empty)
@@ -462,7 +462,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                     wpacktext = wnumber
 
 
-                Case 4
+                Case ConstructinColumnIndex.WorkTypeKbn.ShutyuGensyu
                     wnumber = _npo.GetCellString(4, 5, True, False)
                     wnumber = CommonFunctions.Substring(wnumber, wnumber.Length - 8)
                     wnumber = CommonFunctions.Substring(wnumber, 0, 6).Replace("-", String.Empty)
@@ -566,7 +566,7 @@ Partial Public Class PrefectureEngniaringWorksReader
             ' row in the list and returns False.
             _constDetail.Add(detEntity)
             Select Case columnindex.ConstructionType
-                Case 1, 3
+                Case ConstructinColumnIndex.WorkTypeKbn.Nomal, ConstructinColumnIndex.WorkTypeKbn.Shutyu
 
                     detEntity.Meisyo = standard
                     ' The row below the name holds the specification, quantity and unit.
@@ -674,7 +674,7 @@ Partial Public Class PrefectureEngniaringWorksReader
 
                 ' Fixed three-row layout; the Tokyo columns repeat the name, specification and
                 ' summary for the parallel price.
-                Case 2, 4
+                Case ConstructinColumnIndex.WorkTypeKbn.NomalGensyu, ConstructinColumnIndex.WorkTypeKbn.ShutyuGensyu
                     detEntity.Meisyo = standard
                     standard = _npo.GetCellString(row + 1, columnindex.Standard, True, False)
                     detEntity.Kikaku = standard
