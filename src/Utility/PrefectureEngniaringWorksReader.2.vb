@@ -228,7 +228,7 @@ Namespace Utility
             Try
 
                 Dim strTemp As String = String.Empty
-                Dim locationCode As Integer = 0
+                Dim position As Integer = 0
                 Dim rowIndex = New Integer() {7, _npo.LastRowNum}
                 Dim cdata As New CodeDataEntity
                 Dim pic As New PdfImportCommon
@@ -315,8 +315,8 @@ Namespace Utility
                                 ' When _ChangeFlg is 1, the value is cut after the first 日. If
                                 ' there is no 日, InStr returns 0, the value becomes empty, and the
                                 ' Substring calls below throw.
-                                locationCode = InStr(strTemp, "日")
-                                strTemp = strTemp.Substring(0, locationCode)
+                                position = InStr(strTemp, "日")
+                                strTemp = strTemp.Substring(0, position)
                             End If
 
                             ' The narrowed text loses its first character. The index checks below
@@ -352,11 +352,11 @@ Namespace Utility
                                 ' it becomes empty and Maebarai is 0, so a value written only with
                                 ' a half-width % reads as 0. Narrowing and removing % turns "４０％"
                                 ' into 40. A non-integer such as 40.5 makes Integer.Parse throw.
-                                locationCode = InStr(strTemp, "％")
-                                strTemp = strTemp.Substring(0, locationCode)
+                                position = InStr(strTemp, "％")
+                                strTemp = strTemp.Substring(0, position)
                             Else
-                                locationCode = InStr(strTemp, "％")
-                                strTemp = strTemp.Substring(0, locationCode)
+                                position = InStr(strTemp, "％")
+                                strTemp = strTemp.Substring(0, position)
                             End If
 
                             If Not strTemp.Equals(String.Empty) Then
@@ -376,39 +376,39 @@ Namespace Utility
                             ' rows below use the same shape.
                             chikuHosei1(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 2 + jJ, True, False), 1, 1), VbStrConv.Narrow, 0)
                             strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
-                            locationCode = InStr(strTemp, " ")
-                            chikuHosei1(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, locationCode - 2), VbStrConv.Narrow, 0)
+                            position = InStr(strTemp, " ")
+                            chikuHosei1(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2), VbStrConv.Narrow, 0)
                         Case "地域補正区分"
                             ' This row reads column 3 directly, not column 2 + jJ. It and the
                             ' 290714以前施工地域 row both fill chikuHosei3, so whichever comes later
                             ' wins.
                             chikuHosei3(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 3, True, False), 1, 1), VbStrConv.Narrow, 0)
                             strTemp = Replace(_npo.GetCellString(lJ, 3, False, False), "　", String.Empty)
-                            locationCode = InStr(strTemp, " ")
-                            chikuHosei3(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, locationCode - 2), VbStrConv.Narrow, 0)
+                            position = InStr(strTemp, " ")
+                            chikuHosei3(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2), VbStrConv.Narrow, 0)
                         Case "施工地域"
                             ' 施工地域 and 施工地域区分 both fill chikuHosei2, so the later row wins.
                             chikuHosei2(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 2 + jJ, True, False), 1, 1), VbStrConv.Narrow, 0)
                             strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
-                            locationCode = InStr(strTemp, " ")
-                            chikuHosei2(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, locationCode - 2), VbStrConv.Narrow, 0)
+                            position = InStr(strTemp, " ")
+                            chikuHosei2(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2), VbStrConv.Narrow, 0)
                         Case "施工地域区分"
                             chikuHosei2(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 2 + jJ, True, False), 1, 1), VbStrConv.Narrow, 0)
                             strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
-                            locationCode = InStr(strTemp, " ")
-                            chikuHosei2(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, locationCode - 2), VbStrConv.Narrow, 0)
+                            position = InStr(strTemp, " ")
+                            chikuHosei2(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2), VbStrConv.Narrow, 0)
                         Case "290714以前施工地域"
                             chikuHosei3(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 2 + jJ, True, False), 1, 1), VbStrConv.Narrow, 0)
                             strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
-                            locationCode = InStr(strTemp, " ")
-                            chikuHosei3(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, locationCode - 2), VbStrConv.Narrow, 0)
+                            position = InStr(strTemp, " ")
+                            chikuHosei3(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2), VbStrConv.Narrow, 0)
                         Case "現場環境改善費", "現場環境改善・ｲﾒｰｼﾞｱｯﾌﾟ", "イメージアップ", "現場環境改善ｲﾒｰｼﾞｱｯﾌﾟ" '機能拡張対応、ブロックメニュー追加 2020/06/12
                             strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
-                            locationCode = InStr(strTemp & " ", " ")
+                            position = InStr(strTemp & " ", " ")
                             ' This tests the text from index 2 up to the first half-width space, or
                             ' to the end when there is none. For example, "X1計上あり 注" and
                             ' "X1計上あり" both give "計上あり".
-                            strTemp = Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, locationCode - 2)
+                            strTemp = Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2)
                             If strTemp.Contains("計上あり") Then
                                 ' For a plain 計上あり or 計上有り entry, the result depends on
                                 ' chikuHosei3(0). That value reflects the region row only if that

@@ -15,7 +15,7 @@ Partial Public Class PrefectureEngniaringWorksReader
     Private Sub GetBasicInformationPartten2(ByRef chikuHosei1 As String(), ByRef chikuHosei2 As String(), ByRef chikuHosei3 As String())
         Try
             Dim text As String = String.Empty
-            Dim flg As Integer = 0
+            Dim position As Integer = 0
 
             Dim iCRange As Integer() = {8, _npo.LastRowNum}
             Dim dataCodeEntity As New CodeDataEntity
@@ -43,12 +43,12 @@ Partial Public Class PrefectureEngniaringWorksReader
                         End If
                     Case "単価適用日"
                         text = _npo.GetCellString(row, 2, False, True)
-                        ' InStr is 1-based, so Substring(0, flg) keeps the text up to and
-                        ' including the first 日. With no 日 the result is empty and the date steps
-                        ' below throw.
+                        ' InStr is 1-based, so Substring(0, position) keeps the text up to and
+                        ' including the first 日. With no 日 the result is empty and the date
+                        ' steps below throw.
                         If _ChangeFlg = 1 Then
-                            flg = InStr(text, "日")
-                            text = text.Substring(0, flg)
+                            position = InStr(text, "日")
+                            text = text.Substring(0, position)
                         End If
                         ' Full-width digits become half-width before the fixed-position checks
                         ' below, and the first character is dropped so the year starts at index 2.
@@ -84,13 +84,13 @@ Partial Public Class PrefectureEngniaringWorksReader
                         Else
                             If _ChangeFlg = 1 Then
                                 ' This keeps the text through the first ％, so "４０％" narrows to
-                                ' "40%" and parses as 40. With no ％, flg is 0, the text is empty
-                                ' and Maebarai becomes 0.
-                                flg = InStr(text, "％")
-                                text = text.Substring(0, flg)
+                                ' "40%" and parses as 40. With no ％, position is 0, the text is
+                                ' empty and Maebarai becomes 0.
+                                position = InStr(text, "％")
+                                text = text.Substring(0, position)
                             Else
-                                flg = InStr(text, "％")
-                                text = text.Substring(0, flg)
+                                position = InStr(text, "％")
+                                text = text.Substring(0, position)
                             End If
                             If Not (text.Equals(String.Empty)) Then
                                 Hent.Maebarai = Integer.Parse(StrConv(text, VbStrConv.Narrow).Replace("%", String.Empty))
@@ -105,27 +105,27 @@ Partial Public Class PrefectureEngniaringWorksReader
                     Case "一般交通等影響"
                         chikuHosei1(0) = StrConv(CommonFunctions.Substring(_npo.GetCellString(row, 2, True, False), 1, 1), VbStrConv.Narrow)
                         text = Replace((_npo.GetCellString(row, 3, False, False)), "　", String.Empty)
-                        flg = InStr(text, " ")
-                        ' InStr is 1-based, so a length of flg - 2 from index 2 ends just before
-                        ' the first half-width space. Full-width spaces were removed first, so
-                        ' they cannot end the value.
-                        chikuHosei1(1) = StrConv(CommonFunctions.Substring(text, 2, flg - 2), VbStrConv.Narrow)
+                        position = InStr(text, " ")
+                        ' InStr is 1-based, so a length of position - 2 from index 2 ends just
+                        ' before the first half-width space. Full-width spaces were removed first,
+                        ' so they cannot end the value.
+                        chikuHosei1(1) = StrConv(CommonFunctions.Substring(text, 2, position - 2), VbStrConv.Narrow)
                     Case "地域補正区分"
                         chikuHosei3(0) = StrConv(CommonFunctions.Substring(_npo.GetCellString(row, 2, True, False), 1, 1), VbStrConv.Narrow)
                         text = Replace((_npo.GetCellString(row, 3, False, False)), "　", String.Empty)
-                        flg = InStr(text, " ")
-                        chikuHosei3(1) = StrConv(CommonFunctions.Substring(text, 2, flg - 2), VbStrConv.Narrow)
+                        position = InStr(text, " ")
+                        chikuHosei3(1) = StrConv(CommonFunctions.Substring(text, 2, position - 2), VbStrConv.Narrow)
                     Case "施工地域"
                         chikuHosei2(0) = StrConv(CommonFunctions.Substring(_npo.GetCellString(row, 2, True, False), 1, 1), VbStrConv.Narrow)
                         text = Replace((_npo.GetCellString(row, 3, False, False)), "　", String.Empty)
-                        flg = InStr(text, " ")
-                        chikuHosei2(1) = StrConv(CommonFunctions.Substring(text, 2, flg - 2), VbStrConv.Narrow)
+                        position = InStr(text, " ")
+                        chikuHosei2(1) = StrConv(CommonFunctions.Substring(text, 2, position - 2), VbStrConv.Narrow)
                     Case "現場環境改善費", "現場環境改善・ｲﾒｰｼﾞｱｯﾌﾟ", "イメージアップ", "現場環境改善ｲﾒｰｼﾞｱｯﾌﾟ"
                         text = Replace((_npo.GetCellString(row, 2, False, False)), "　", String.Empty)
                         ' The same cut, except that a cell with no half-width space keeps the rest
                         ' of its text.
-                        flg = InStr(text & " ", " ")
-                        text = CommonFunctions.Substring(text, 2, flg - 2)
+                        position = InStr(text & " ", " ")
+                        text = CommonFunctions.Substring(text, 2, position - 2)
                         ' chikuHosei3(0) is set only by the 地域補正区分 row, so it decides between "1"
                         ' and "2" only when that row lies above this one.
                         If text.Contains("計上あり") Then
