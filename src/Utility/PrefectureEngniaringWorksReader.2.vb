@@ -447,9 +447,9 @@ Namespace Utility
                                     If temp = 3 Then
                                         temp = 9
                                     End If
-                                    Hent.Hosyou = temp.ToString()
+                                    Hent.Hosyou = temp
                                 Else
-                                    Hent.Hosyou = "1"
+                                    Hent.Hosyou = 1
                                 End If
                             End If
                         Case "港漁海上輸送補正"

@@ -161,9 +161,9 @@ Partial Public Class PrefectureEngniaringWorksReader
                                 If inumber = 3 Then
                                     inumber = 9
                                 End If
-                                Hent.Hosyou = CInt(inumber.ToString())
+                                Hent.Hosyou = inumber
                             Else
-                                Hent.Hosyou = CInt("1")
+                                Hent.Hosyou = 1
                             End If
                         End If
                     Case "港漁海上輸送補正"
@@ -327,19 +327,19 @@ Partial Public Class PrefectureEngniaringWorksReader
                             ' characters whatever width the cell used.
                             text = StrConv(text, VbStrConv.Wide)
                             If (text.Equals("補正無し")) Then
-                                Hent.Maebarai = CInt("40")
+                                Hent.Maebarai = 40
                             Else
                                 Select Case CommonFunctions.Substring(text, 0, 1)
                                     Case "３"
-                                        Hent.Maebarai = CInt("40")
+                                        Hent.Maebarai = 40
                                     Case "２"
-                                        Hent.Maebarai = CInt("30")
+                                        Hent.Maebarai = 30
                                     Case "１"
-                                        Hent.Maebarai = CInt("20")
+                                        Hent.Maebarai = 20
                                     Case "５"
-                                        Hent.Maebarai = CInt("10")
+                                        Hent.Maebarai = 10
                                     Case Else
-                                        Hent.Maebarai = CInt("00")
+                                        Hent.Maebarai = 0
                                 End Select
                             End If
                         Case "契約保証費の別途計上"
@@ -348,9 +348,9 @@ Partial Public Class PrefectureEngniaringWorksReader
 
                             ' The default is 9, and it becomes 1 only when the text ends with 要す.
                             ' Exit For ends the second pass here, so rows below are not read.
-                            Hent.Hosyou = CInt("9")
+                            Hent.Hosyou = 9
                             If text.Length >= 2 AndAlso text.Substring(text.Length - 2).Equals("要す") Then
-                                Hent.Hosyou = CInt("1")
+                                Hent.Hosyou = 1
                             End If
                             Exit For
                     End Select
