@@ -41,7 +41,7 @@ Namespace Utility
             Static kindOfConstructionNumber As String = "10000000"
             Static detailFlg As Integer = 0
             Static meisaiNumber As Integer = 0
-            Static workCost As Double = 0.0#
+            Static pendingQuantity As Double = 0.0#
             ' A row that fails gives back the block counters, expense category and detail counter
             ' it changed, so the rows after it do not follow a record that was dropped.
             Dim lastBlockNumbers() As Integer = CType(blockNumbers.Clone(), Integer())
@@ -363,7 +363,7 @@ Namespace Utility
                         koujiUchiwakeDEntity.KeihiKubun = kindOfConstructionNumber
                         ' A quantity carried from a unitless continuation row belongs only to the
                         ' detail row it follows, so it is cleared for each new detail row.
-                        workCost = 0.0#
+                        pendingQuantity = 0.0#
                         detailFlg = 1
                     Case "#"
                         wkStr = Substring(_npo.GetCellString(row, columnIndex.Note, True, False), 1)
@@ -493,22 +493,22 @@ Namespace Utility
                             ' m then gives Suryo1 2.5, Suryo2 10 and unit ｍ. Without a pending
                             ' value above zero, Suryo1 is the quantity and Suryo2 is 0.
                             If wkStr.Equals(String.Empty) = False And workUnit.Equals(String.Empty) = False Then
-                                If workCost > 0.0# Then
-                                    koujiUchiwakeDEntity.Suryo1 = workCost
+                                If pendingQuantity > 0.0# Then
+                                    koujiUchiwakeDEntity.Suryo1 = pendingQuantity
                                     koujiUchiwakeDEntity.Suryo2 = workQuantity
                                 Else
                                     koujiUchiwakeDEntity.Suryo1 = workQuantity
-                                    koujiUchiwakeDEntity.Suryo2 = workCost
+                                    koujiUchiwakeDEntity.Suryo2 = pendingQuantity
                                 End If
                                 koujiUchiwakeDEntity.TaniName = StrConv(workUnit, VbStrConv.Wide)
                             ElseIf (wkStr.Equals(String.Empty) = False And workUnit.Equals(String.Empty)) Then
-                                workCost = workQuantity
-                                If workCost > 0.0# Then
-                                    koujiUchiwakeDEntity.Suryo1 = workCost
+                                pendingQuantity = workQuantity
+                                If pendingQuantity > 0.0# Then
+                                    koujiUchiwakeDEntity.Suryo1 = pendingQuantity
                                     koujiUchiwakeDEntity.Suryo2 = workQuantity
                                 Else
                                     koujiUchiwakeDEntity.Suryo1 = workQuantity
-                                    koujiUchiwakeDEntity.Suryo2 = workCost
+                                    koujiUchiwakeDEntity.Suryo2 = pendingQuantity
                                 End If
                                 koujiUchiwakeDEntity.TaniName = "＊"
                             ElseIf (workUnit.Equals(String.Empty) = False) AndAlso (wkStr.Equals(String.Empty)) Then
@@ -520,12 +520,12 @@ Namespace Utility
                                 ' left of the quantity column, and the unit is stored as read, not
                                 ' widened.
                                 workQuantity = pdfimporter.NullValueToDouble(wkStr)
-                                If workCost > 0.0# Then
-                                    koujiUchiwakeDEntity.Suryo1 = workCost
+                                If pendingQuantity > 0.0# Then
+                                    koujiUchiwakeDEntity.Suryo1 = pendingQuantity
                                     koujiUchiwakeDEntity.Suryo2 = workQuantity
                                 Else
                                     koujiUchiwakeDEntity.Suryo1 = workQuantity
-                                    koujiUchiwakeDEntity.Suryo2 = workCost
+                                    koujiUchiwakeDEntity.Suryo2 = pendingQuantity
                                 End If
                                 koujiUchiwakeDEntity.TaniName = workUnit
                             End If

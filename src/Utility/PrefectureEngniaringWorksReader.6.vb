@@ -32,7 +32,7 @@ Partial Public Class PrefectureEngniaringWorksReader
         Static KousyuNumber As Integer = 0
         '項目ブロックであることを確認
         Static blankBlock As Integer = 0
-        Static kajyoRitu As Double = 0
+        Static pendingQuantity As Double = 0
         Static renshoFlag As Boolean = False
         ' A row that fails gives back the block counters, expense code and detail counter it
         ' changed, so the rows after it do not follow a record that was dropped.
@@ -239,7 +239,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                         keihiKubun = "10110000"
                     End If
                     KoujiUchiwakeK0.KeihiKubun = keihiKubun
-                    kajyoRitu = 0
+                    pendingQuantity = 0
 
                     '工種行
                 Case "F", "M", "R", "S", "T", "V", "W"
@@ -390,23 +390,24 @@ Partial Public Class PrefectureEngniaringWorksReader
                         Dim Quantity As Decimal = pc.NullValueToDouble(ws)
                         Dim Unit As String = _npo.GetCellString(row, columnIndex.Unit, True, False)
                         If Quantity > 0 AndAlso Not Unit.Equals(String.Empty) Then
-                            ' Without a held quantity, Suryo2 takes kajyoRitu, which is 0 here.
-                            If kajyoRitu > 0 Then
-                                KoujiUchiwakeK0.Suryo1 = kajyoRitu
+                            ' Without a held quantity, Suryo2 takes pendingQuantity, which is 0
+                            ' here.
+                            If pendingQuantity > 0 Then
+                                KoujiUchiwakeK0.Suryo1 = pendingQuantity
                                 KoujiUchiwakeK0.Suryo2 = Quantity
                             Else
                                 KoujiUchiwakeK0.Suryo1 = Quantity   '数量１
-                                KoujiUchiwakeK0.Suryo2 = kajyoRitu
+                                KoujiUchiwakeK0.Suryo2 = pendingQuantity
                             End If
 
                             KoujiUchiwakeK0.TaniName = StrConv(Unit, VbStrConv.Wide)
                         Else
-                            ' A positive quantity with no unit is held in kajyoRitu and becomes
-                            ' Suryo1 of the next row that has both quantity and unit. For example,
-                            ' a row "2.5" followed by a row "10 m" gives Suryo1 2.5, Suryo2 10 and
-                            ' unit "ｍ". Only a Y row resets it to 0.
+                            ' A positive quantity with no unit is held in pendingQuantity and
+                            ' becomes Suryo1 of the next row that has both quantity and unit. For
+                            ' example, a row "2.5" followed by a row "10 m" gives Suryo1 2.5, Suryo2
+                            ' 10 and unit "ｍ". Only a Y row resets it to 0.
                             If Quantity > 0 AndAlso Unit.Equals(String.Empty) Then
-                                kajyoRitu = Quantity
+                                pendingQuantity = Quantity
                             End If
                         End If
                     ElseIf item.Equals("Y") Then
