@@ -250,20 +250,20 @@ Partial Public Class PrefectureEngniaringWorksReader
                     ' with "=" and the sub-table reference ending in 号表.
                     If MatchingValues(wkSymbol1, {"S", "V"}) Then
                         '明細内訳は、全体工種の差損値を摘要毎に分けて表示します。
-                        Dim Engineerng As String = Substring(wkNote, 0, 6).Trim
+                        Dim bikouCode As String = Substring(wkNote, 0, 6).Trim
                         Dim symbol As String = String.Empty
                         Dim symbolNote As String = String.Empty
 
                         Dim EquString As Boolean = False
                         Dim ri As Integer = row
-                        Dim MatchLength As Integer = 0
+                        Dim matchIndex As Integer = 0
                         Do
                             Dim symbolNoteBand As String = _npo.GetCellString(ri, columnIndex.Note, False, True)
                             ' If anything follows 号表, one trailing character is dropped so the
                             ' line can end with 号表.
-                            MatchLength = symbolNoteBand.IndexOf("号表")
-                            If MatchLength > 0 Then
-                                If Len(symbolNoteBand) - MatchLength > 2 Then
+                            matchIndex = symbolNoteBand.IndexOf("号表")
+                            If matchIndex > 0 Then
+                                If Len(symbolNoteBand) - matchIndex > 2 Then
                                     symbolNoteBand = Substring(symbolNoteBand, 0, Len(symbolNoteBand) - 1)
                                 End If
                             End If
@@ -291,7 +291,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                             ri += 1
                         Loop While ri <= _npo.LastRowNum
 
-                        de.Bikou1 = Engineerng
+                        de.Bikou1 = bikouCode
                         If Not symbol.Equals(String.Empty) Then
                             de.Bikou2 = String.Format("施工{0}号", symbol)
                         End If

@@ -105,8 +105,8 @@ Namespace Utility
                                 End If
 
                                 ' 数量、単位チェック
-                                Dim qua As String = _npo.GetCellString(i, columnIndex.Unit, True, False)
-                                If qua.Equals(String.Empty) Then
+                                Dim unit As String = _npo.GetCellString(i, columnIndex.Unit, True, False)
+                                If unit.Equals(String.Empty) Then
 
                                 Else
 
