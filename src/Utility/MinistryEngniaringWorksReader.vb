@@ -292,7 +292,7 @@ Namespace Utility
                 ' GetDetailDirect moves _StartSheet to the sheet after each block's closing row.
                 _StartSheet = 2
 
-                Dim blockStartSheet As Integer = 0
+                Dim jyokenSheetStart As Integer = 0
                 While _NewFlg
 
                     _NewFlg = False
@@ -333,21 +333,21 @@ Namespace Utility
                     If ConstCnt = 1 Then
                         ' The conditions sheet is located once, and GetBasicInformation derives
                         ' the sheet for each later construction from this index.
-                        blockStartSheet = FindJyokenSheetStartIndex()
+                        jyokenSheetStart = FindJyokenSheetStartIndex()
                     End If
 
                     ' Order matters here. FindDetailSheetStartIndex sets _TitleRow and _TitleCol,
                     ' GetDetailDirect uses them to test later sheets, and FindUnitSheetStartIndex
                     ' overwrites them afterwards. A result of 0 ends the loop.
-                    Dim iRet As Integer = FindDetailSheetStartIndex()
-                    If iRet = 0 Then
+                    Dim detailSheetStart As Integer = FindDetailSheetStartIndex()
+                    If detailSheetStart = 0 Then
                         Exit While
                     End If
 
-                    GetBasicInformation(ConstCnt, blockStartSheet, iRet)
+                    GetBasicInformation(ConstCnt, jyokenSheetStart, detailSheetStart)
 
                     '明細書入力用直接工事データ・共通仮設データの取得
-                    GetDetailDirect(iRet)
+                    GetDetailDirect(detailSheetStart)
 
                     '登録単価一覧表開始シートの検索
                     FindUnitSheetStartIndex()
