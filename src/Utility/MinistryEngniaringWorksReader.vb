@@ -381,12 +381,10 @@ Namespace Utility
             '----------------------------------------------------------------------------------------------------------------------------
             Dim intReturn As Integer = 1
             Try
-                Dim iLoop As Integer = intReturn
-                Dim iRow() As Integer = {2, 6}
-                Dim iCol() As Integer = {1, 4}
+                Dim sheetIndex As Integer = intReturn
 
                 ' 工事名取得
-                _npo.SetWorksheet(iLoop)
+                _npo.SetWorksheet(sheetIndex)
                 Dim constructsName As String = _npo.GetCellString(3, 2, False, True)
 
                 ' A cell that starts with 工事名 and is longer than 4 characters keeps everything
@@ -544,11 +542,6 @@ Namespace Utility
             Dim wkData As String = String.Empty
             Dim CellPos() As Integer = {3, 32}
             Dim ShowPos() As Integer = {1, 36}
-
-            Dim tentry As New Common.Entities.CodeDataEntity
-            Dim pic As New PdfImportCommon
-
-            Dim CellStr As String = String.Empty
 
             Dim ShowStr As String = String.Empty
             Dim sheetIndex As Integer = jyokenSheetStart
