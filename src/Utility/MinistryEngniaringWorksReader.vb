@@ -540,13 +540,13 @@ Namespace Utility
             Dim step1 As Integer
             '工事ヘッダーデータの取得
             Dim wkData As String = String.Empty
-            Dim CellPos() As Integer = {3, 32}
-            Dim ShowPos() As Integer = {1, 36}
+            Dim iRow() As Integer = {3, 32}
+            Dim iCol() As Integer = {1, 36}
 
             Dim ShowStr As String = String.Empty
             Dim sheetIndex As Integer = jyokenSheetStart
 
-            Dim setttei As Integer = 0
+            Dim detailSheetOffset As Integer = 0
 
             Try
                 '年号を取得するための文化圏設定
@@ -590,15 +590,15 @@ Namespace Utility
 
                     'シートの再セット
                     sheetIndex = jyokenSheetStart
-                    ' setttei is local and computed only for the first construction, so later
+                    ' detailSheetOffset is local and computed only for the first construction, so later
                     ' constructions always read jyokenSheetStart + ConstCnt. With conditions on
                     ' sheet 3 and details on sheet 4, construction 1 reads sheet 3 and
                     ' construction 2 reads sheet 5. If details start two or more sheets after the
                     ' conditions sheet, construction 1 reads sheet 4.
                     If ConstCnt = 1 Then
-                        setttei = detailSheetStart - jyokenSheetStart
+                        detailSheetOffset = detailSheetStart - jyokenSheetStart
                     End If
-                    If setttei = 1 Then
+                    If detailSheetOffset = 1 Then
                         sheetIndex = jyokenSheetStart
                     Else
                         sheetIndex = jyokenSheetStart + ConstCnt
@@ -607,8 +607,8 @@ Namespace Utility
                     _npo.SetWorksheet(sheetIndex)
 
                     '見積示資料（条件）シートから取得する情報
-                    For iYLoop As Integer = CellPos(IdxMin) To CellPos(IdxMax)
-                        For iXLoop As Integer = ShowPos(IdxMin) To ShowPos(IdxMax)
+                    For iYLoop As Integer = iRow(IdxMin) To iRow(IdxMax)
+                        For iXLoop As Integer = iCol(IdxMin) To iCol(IdxMax)
                             ShowStr = _npo.GetCellString(iYLoop, iXLoop, False, True)
                             Select Case ShowStr
                                 Case "工事名"
@@ -813,7 +813,7 @@ Namespace Utility
                                     End If
                                     ' その他 is the last block read; jumping to the last row ends
                                     ' both loops after it.
-                                    iYLoop = CellPos(IdxMax)
+                                    iYLoop = iRow(IdxMax)
                                     Exit For  'ＩＣＴ施工補正行がなくても補正が取得できるように
                             End Select
                         Next
