@@ -15,8 +15,7 @@ Namespace Utility
         Implements IDisposable
 
         ''' <summary>
-        ''' Indexes into two-element {first, last} range arrays; also used as 0 and 1 in the block
-        ''' arrays.
+        ''' Indexes into two-element {first, last} range arrays.
         ''' </summary>
         Private Const IdxMin = 0
         Private Const IdxMax = 1
@@ -889,7 +888,7 @@ Namespace Utility
                         If Not _temporaryFlg AndAlso GetDetailDirectData(wkPtr, wkSheet, wkRow, colIdx, wkBlock, intSheetMaxRows) Then
                             '共通仮設データへ
                             _temporaryFlg = True
-                            wkBlock(IdxMin) = -1
+                            wkBlock(0) = -1
                             wkBlock(1) = -1
                             wkBlock(2) = -1
                             wkBlock(3) = -1
@@ -899,7 +898,7 @@ Namespace Utility
                         If _temporaryFlg AndAlso GetDetailTemporaryData(wkPtr, wkSheet, wkRow, colIdx, wkBlock, intSheetMaxRows) Then
 
                             _NewFlg = True
-                            wkBlock(IdxMin) = -1
+                            wkBlock(0) = -1
                             wkBlock(1) = -1
                             wkBlock(2) = -1
                             wkBlock(3) = -1
@@ -1183,15 +1182,15 @@ Namespace Utility
                     ' forced to width 6 at level 4 and counted as a consecutive detail through
                     ' sekouNumber. A deeper line without one, while level 3 is unset, becomes
                     ' level 3 with width 4.
-                    If wkBlock(IdxMin) < 0 Then
-                        wkBlock(IdxMin) = sekou
-                        wkBlockNumber(IdxMin) = 0
+                    If wkBlock(0) < 0 Then
+                        wkBlock(0) = sekou
+                        wkBlockNumber(0) = 0
                         sekouNumber = 0
-                    ElseIf (sekou > wkBlock(IdxMin)) AndAlso
-                        (wkBlock(IdxMax) < 0) Then
-                        wkBlock(IdxMax) = sekou
+                    ElseIf (sekou > wkBlock(0)) AndAlso
+                        (wkBlock(1) < 0) Then
+                        wkBlock(1) = sekou
                         sekouNumber = 0
-                    ElseIf (sekou > wkBlock(IdxMax)) AndAlso (wkBlock(2) < 0) Then
+                    ElseIf (sekou > wkBlock(1)) AndAlso (wkBlock(2) < 0) Then
 
 
                         If (Not String.IsNullOrEmpty(_meisyo)) Then
@@ -1221,14 +1220,14 @@ Namespace Utility
                     ' an unmatched width counts at level 5. With widths {0, 2, 4, 6} and counters
                     ' {1, 3, 2, 0, 0}, a line indented 2 gives {1, 4, 0, 0, 0}.
                     Select Case sekou
-                        Case wkBlock(IdxMin)
-                            wkBlockNumber(IdxMin) += 1
-                            wkBlockNumber(IdxMax) = 0
+                        Case wkBlock(0)
+                            wkBlockNumber(0) += 1
+                            wkBlockNumber(1) = 0
                             wkBlockNumber(2) = 0
                             wkBlockNumber(3) = 0
                             wkBlockNumber(4) = 0
-                        Case wkBlock(IdxMax)
-                            wkBlockNumber(IdxMax) += 1
+                        Case wkBlock(1)
+                            wkBlockNumber(1) += 1
                             wkBlockNumber(2) = 0
                             wkBlockNumber(3) = 0
                             wkBlockNumber(4) = 0
@@ -1243,8 +1242,8 @@ Namespace Utility
                             wkBlockNumber(4) += 1
                     End Select
 
-                    wkData.BlockNumber1 = wkBlockNumber(IdxMin)
-                    wkData.BlockNumber2 = wkBlockNumber(IdxMax)
+                    wkData.BlockNumber1 = wkBlockNumber(0)
+                    wkData.BlockNumber2 = wkBlockNumber(1)
                     wkData.BlockNumber3 = wkBlockNumber(2)
                     wkData.BlockNumber4 = wkBlockNumber(3)
                     wkData.BlockNumber5 = wkBlockNumber(4)
@@ -1393,21 +1392,21 @@ EXIT_HANDLER:
                     ' This differs from the direct path. While level 2 is still unset, a line with
                     ' a 名称 entry is forced to width 6 and stored as level 3, and only a line
                     ' without one fixes the level 2 width.
-                    If wkBlock(IdxMin) < 0 Then
-                        wkBlock(IdxMin) = sekou
-                        wkBlockNumber(IdxMin) = 0
+                    If wkBlock(0) < 0 Then
+                        wkBlock(0) = sekou
+                        wkBlockNumber(0) = 0
                         sekouNumber = 0
-                    ElseIf (sekou > wkBlock(IdxMin)) AndAlso
-                                (wkBlock(IdxMax) < 0) Then
+                    ElseIf (sekou > wkBlock(0)) AndAlso
+                                (wkBlock(1) < 0) Then
                         If (Not String.IsNullOrEmpty(_meisyo)) Then
                             sekou = 6
                             wkBlock(2) = sekou
                             sekouNumber += 1
                         Else
-                            wkBlock(IdxMax) = sekou
+                            wkBlock(1) = sekou
                             sekouNumber = 0
                         End If
-                    ElseIf (sekou > wkBlock(IdxMax)) AndAlso
+                    ElseIf (sekou > wkBlock(1)) AndAlso
                                 (wkBlock(2) < 0) Then
                         If (Not String.IsNullOrEmpty(_meisyo)) Then
                             sekou = 6
@@ -1429,14 +1428,14 @@ EXIT_HANDLER:
                     End If
 
                     Select Case sekou
-                        Case wkBlock(IdxMin)
-                            wkBlockNumber(IdxMin) += 1
-                            wkBlockNumber(IdxMax) = 0
+                        Case wkBlock(0)
+                            wkBlockNumber(0) += 1
+                            wkBlockNumber(1) = 0
                             wkBlockNumber(2) = 0
                             wkBlockNumber(3) = 0
                             wkBlockNumber(4) = 0
-                        Case wkBlock(IdxMax)
-                            wkBlockNumber(IdxMax) += 1
+                        Case wkBlock(1)
+                            wkBlockNumber(1) += 1
                             wkBlockNumber(2) = 0
                             wkBlockNumber(3) = 0
                             wkBlockNumber(4) = 0
@@ -1451,8 +1450,8 @@ EXIT_HANDLER:
                             wkBlockNumber(4) += 1
                     End Select
 
-                    wkData.BlockNumber1 = wkBlockNumber(IdxMin)
-                    wkData.BlockNumber2 = wkBlockNumber(IdxMax)
+                    wkData.BlockNumber1 = wkBlockNumber(0)
+                    wkData.BlockNumber2 = wkBlockNumber(1)
                     wkData.BlockNumber3 = wkBlockNumber(2)
                     wkData.BlockNumber4 = wkBlockNumber(3)
                     wkData.BlockNumber5 = wkBlockNumber(4)
