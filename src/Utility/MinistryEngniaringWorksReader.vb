@@ -1026,7 +1026,6 @@ Namespace Utility
             ' the last header needed; columns to its right on that row are not read. Returns False
             ' if row 13 is passed without finding it. row is ByRef and ends on the 数量 row.
             Dim iRet As Boolean = True
-            Dim iRow() As Integer = {row, 8}
             Dim iCol() As Integer = {1, 60}
 
             Try
@@ -2350,7 +2349,7 @@ EXIT_HANDLER:
                     Next
 
                 Else
-                    rtn = 6 + 0
+                    rtn = 6
                 End If
             Catch ex As Exception
                 Logger.WriteError(ex)
