@@ -1538,20 +1538,20 @@ EXIT_HANDLER:
                         row = row + 1
                     End If
 
-                    Dim wkkoshunumber As String = String.Empty
+                    Dim wkText As String = String.Empty
                     Dim pic As New PdfImportCommon
                     Dim wkkikaku As String = String.Empty
                     Dim wktanni As String = String.Empty
                     Dim wksuryo1 As String = String.Empty
                     Dim wksuryo2 As String = String.Empty
-                    Dim wkkikakuValue As String = String.Empty
+                    Dim wksuryoValue As String = String.Empty
 
                     ' One logical line may span several rows. The construction text, the raw
                     ' indented text and the standard are concatenated until a row carries a unit
                     ' in the Unit1 column, which ends the line. _Value keeps the leading spaces
                     ' for the indent measurement, while _koshu has them removed.
-                    wkkoshunumber = _npo.GetCellString(sheet, row, columnIndex.Construction, True, False)
-                    _koshu &= pic.DeleteUnnecessaryCharacter(wkkoshunumber, PdfImportCommon.DeleteCharacterPattern.Three)
+                    wkText = _npo.GetCellString(sheet, row, columnIndex.Construction, True, False)
+                    _koshu &= pic.DeleteUnnecessaryCharacter(wkText, PdfImportCommon.DeleteCharacterPattern.Three)
                     _Value &= _npo.GetCellString(sheet, row, columnIndex.Construction, False, False)
                     _kikaku &= _npo.GetCellString(sheet, row, columnIndex.standard, True, False)
                     _tekiyo = _kikaku
@@ -1583,10 +1583,10 @@ EXIT_HANDLER:
                         End If
                     End If
 
-                    wkkoshunumber = _npo.GetCellString(sheet, row, columnIndex.Name, False, False)
-                    wkkikakuValue = _npo.GetCellString(sheet, row, columnIndex.Quantity2, True, False)
+                    wkText = _npo.GetCellString(sheet, row, columnIndex.Name, False, False)
+                    wksuryoValue = _npo.GetCellString(sheet, row, columnIndex.Quantity2, True, False)
 
-                    If Not wkkoshunumber.Equals(String.Empty) Then
+                    If Not wkText.Equals(String.Empty) Then
                         Dim sekoSet(1) As String
                         sekoSet = {String.Empty, String.Empty}
 
@@ -1594,18 +1594,18 @@ EXIT_HANDLER:
                         ' and 当り are removed and the rest is split at the first half-width space,
                         ' so "＜100 ｍ3当り＞" becomes quantity "100" and unit "ｍ3". Further half-width
                         ' spaces are dropped, not used as separators.
-                        If Substring(wkkoshunumber, 0, 1) = "＜" Then
+                        If Substring(wkText, 0, 1) = "＜" Then
 
-                            wkkoshunumber = wkkoshunumber.Replace("＜", String.Empty)
-                            wkkoshunumber = wkkoshunumber.Replace("＞", String.Empty)
-                            wkkoshunumber = wkkoshunumber.Replace("当り", String.Empty)
-                            wkkoshunumber = Trim(wkkoshunumber)
+                            wkText = wkText.Replace("＜", String.Empty)
+                            wkText = wkText.Replace("＞", String.Empty)
+                            wkText = wkText.Replace("当り", String.Empty)
+                            wkText = Trim(wkText)
 
                             Dim iNextPtr As Integer = 0
 
-                            For iLoop As Integer = 0 To wkkoshunumber.Length - 1 Step 1
+                            For iLoop As Integer = 0 To wkText.Length - 1 Step 1
 
-                                Dim wkstr As String = Substring(wkkoshunumber, iLoop, 1)
+                                Dim wkstr As String = Substring(wkText, iLoop, 1)
                                 If wkstr = " " And iNextPtr = 0 Then
                                     iNextPtr += 1
                                 ElseIf wkstr <> " " Then
@@ -1617,12 +1617,12 @@ EXIT_HANDLER:
                             _SekoTani = sekoSet(1)
 
 
-                        ElseIf Substring(wkkoshunumber, 0, 1) <> " " AndAlso Substring(wkkoshunumber, 0, 1) <> "　" Then
+                        ElseIf Substring(wkText, 0, 1) <> " " AndAlso Substring(wkText, 0, 1) <> "　" Then
                             ' An unindented 名称 starts a work name. With an empty 数量 cell it
                             ' replaces the pending name; otherwise it is appended, and later text
                             ' may continue the pending row.
                             wkSubCheck = True
-                            If wkkikakuValue.Equals(String.Empty) Then
+                            If wksuryoValue.Equals(String.Empty) Then
 
                                 tmpWorkName = _npo.GetCellString(sheet, row, columnIndex.Name, True, False)
                                 deline = False
@@ -1635,7 +1635,7 @@ EXIT_HANDLER:
                         Else
                             ' An indented 名称 with an empty 数量 cell is specification text for the
                             ' next numeric row. With a 数量 entry it is appended to the name.
-                            If wkkikakuValue.Equals(String.Empty) Then
+                            If wksuryoValue.Equals(String.Empty) Then
                                 wkSubCheck = False
                                 wkkikaku = _npo.GetCellString(sheet, row, columnIndex.Name, True, False)
                             Else
@@ -1647,7 +1647,7 @@ EXIT_HANDLER:
                         ' A numeric 数量 commits the previous pending row and opens a new one; each
                         ' becomes a breakdown row. Non-numeric text extends the pending row only
                         ' after an unindented name with a 数量 entry.
-                        If IsNumeric(wkkikakuValue) Then
+                        If IsNumeric(wksuryoValue) Then
 
                             If wkFirstCheck Then
                                 dt.Rows.Add(row1)
