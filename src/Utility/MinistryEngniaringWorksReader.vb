@@ -1901,7 +1901,7 @@ EXIT_HANDLER:
             Dim rtn As Boolean = True
 
             Dim wkData As Entities.KoujiSekouUchiwakeDEntity
-            Dim Testcnt As Integer = 0
+            Dim gyoNumber As Integer = 0
             Dim Bikou As String
             Try
                 '施工番号をセットする
@@ -1910,8 +1910,8 @@ EXIT_HANDLER:
                     wkData.WorkKubun = Hent.WorkKubun      '工事区分（固定値?）
                     wkData.TypeNumber = Hent.TypeNumber     '工事番号
                     wkData.KoujiNumber = Hent.KoujiNumber    '工種・種別・細別・細目番号
-                    Testcnt += 1
-                    wkData.MeisaGyoNumber = Testcnt    '明細行番号
+                    gyoNumber += 1
+                    wkData.MeisaGyoNumber = gyoNumber    '明細行番号
                     wkData.UchiwakeNumber = _uchiwakeNumber    '施工内訳№
                     Bikou = String.Empty
 
