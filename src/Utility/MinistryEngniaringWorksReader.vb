@@ -2031,8 +2031,8 @@ EXIT_HANDLER:
         End Sub
 
 
-        Private Sub GetUnitPriceList(detailSheetStart As Integer, EndSheet As Integer)
-            ' Reads registered unit prices from detailSheetStart onward, locating each sheet's
+        Private Sub GetUnitPriceList(unitSheetStart As Integer, EndSheet As Integer)
+            ' Reads registered unit prices from unitSheetStart onward, locating each sheet's
             ' header on reaching row 2. GetPriceListData always returns False, so wkPtr stays 0
             ' and each pass advances one row. A sheet without a recognised header raises an
             ' exception, and that ends the read.
@@ -2044,7 +2044,7 @@ EXIT_HANDLER:
             Dim colIdx As PriceListColumnIndex
 
             Try
-                wkSheet = detailSheetStart
+                wkSheet = unitSheetStart
                 wkRow = cells(IdxMin)
                 wkPtr = 0
 
