@@ -44,7 +44,7 @@ Namespace Utility
         Private _suryo1 As String
         Private _suryo2 As String
         Private _koshu As String
-        Private _Value As String
+        Private _koshuIndented As String
         Private _SekoSuryo As String
         Private _SekoTani As String
 
@@ -1115,7 +1115,7 @@ Namespace Utility
 
             Try
                 _koshu = String.Empty
-                _Value = String.Empty
+                _koshuIndented = String.Empty
                 _meisyo = String.Empty
                 _kikaku = String.Empty
                 _tekiyo = String.Empty
@@ -1167,8 +1167,8 @@ Namespace Utility
 
                     _directDetail.Add(wkData)
 
-                    For iLoop As Integer = 1 To _Value.Length Step 1
-                        Dim wkstr As String = Mid(_Value, iLoop, 1)
+                    For iLoop As Integer = 1 To _koshuIndented.Length Step 1
+                        Dim wkstr As String = Mid(_koshuIndented, iLoop, 1)
                         If (wkstr = " ") OrElse (wkstr = "　") Then
                             sekou = sekou + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(wkstr)
                         Else
@@ -1318,7 +1318,7 @@ EXIT_HANDLER:
 
             Try
                 _koshu = String.Empty
-                _Value = String.Empty
+                _koshuIndented = String.Empty
                 _meisyo = String.Empty
                 _kikaku = String.Empty
                 _tani1 = String.Empty
@@ -1379,8 +1379,8 @@ EXIT_HANDLER:
 
                     _commonTemporary.Add(wkData)
 
-                    For iLoop As Integer = 1 To _Value.Length Step 1
-                        Dim wkstr As String = Mid(_Value, iLoop, 1)
+                    For iLoop As Integer = 1 To _koshuIndented.Length Step 1
+                        Dim wkstr As String = Mid(_koshuIndented, iLoop, 1)
                         If (wkstr = " ") OrElse (wkstr = "　") Then
                             sekou = sekou + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(wkstr)
                         Else
@@ -1548,11 +1548,11 @@ EXIT_HANDLER:
 
                     ' One logical line may span several rows. The construction text, the raw
                     ' indented text and the standard are concatenated until a row carries a unit
-                    ' in the Unit1 column, which ends the line. _Value keeps the leading spaces
+                    ' in the Unit1 column, which ends the line. _koshuIndented keeps the leading spaces
                     ' for the indent measurement, while _koshu has them removed.
                     wkText = _npo.GetCellString(sheet, row, columnIndex.Construction, True, False)
                     _koshu &= pic.DeleteUnnecessaryCharacter(wkText, PdfImportCommon.DeleteCharacterPattern.Three)
-                    _Value &= _npo.GetCellString(sheet, row, columnIndex.Construction, False, False)
+                    _koshuIndented &= _npo.GetCellString(sheet, row, columnIndex.Construction, False, False)
                     _kikaku &= _npo.GetCellString(sheet, row, columnIndex.standard, True, False)
                     _tekiyo = _kikaku
                     ' Units are converted to full-width, so "m" becomes "ｍ". CheckConstructinData
