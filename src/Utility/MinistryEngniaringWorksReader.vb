@@ -15,8 +15,7 @@ Namespace Utility
         Implements IDisposable
 
         ''' <summary>
-        ''' Indexes into two-element {first, last} range arrays; also used as 0 and 1 in the block
-        ''' arrays.
+        ''' Indexes into two-element {first, last} range arrays.
         ''' </summary>
         Private Const IdxMin = 0
         Private Const IdxMax = 1
@@ -45,7 +44,7 @@ Namespace Utility
         Private _suryo1 As String
         Private _suryo2 As String
         Private _koshu As String
-        Private _Value As String
+        Private _koshuIndented As String
         Private _SekoSuryo As String
         Private _SekoTani As String
 
@@ -292,7 +291,7 @@ Namespace Utility
                 ' GetDetailDirect moves _StartSheet to the sheet after each block's closing row.
                 _StartSheet = 2
 
-                Dim blockStartSheet As Integer = 0
+                Dim jyokenSheetStart As Integer = 0
                 While _NewFlg
 
                     _NewFlg = False
@@ -333,21 +332,21 @@ Namespace Utility
                     If ConstCnt = 1 Then
                         ' The conditions sheet is located once, and GetBasicInformation derives
                         ' the sheet for each later construction from this index.
-                        blockStartSheet = FindJyokenSheetStartIndex()
+                        jyokenSheetStart = FindJyokenSheetStartIndex()
                     End If
 
                     ' Order matters here. FindDetailSheetStartIndex sets _TitleRow and _TitleCol,
                     ' GetDetailDirect uses them to test later sheets, and FindUnitSheetStartIndex
                     ' overwrites them afterwards. A result of 0 ends the loop.
-                    Dim iRet As Integer = FindDetailSheetStartIndex()
-                    If iRet = 0 Then
+                    Dim detailSheetStart As Integer = FindDetailSheetStartIndex()
+                    If detailSheetStart = 0 Then
                         Exit While
                     End If
 
-                    GetBasicInformation(ConstCnt, blockStartSheet, iRet)
+                    GetBasicInformation(ConstCnt, jyokenSheetStart, detailSheetStart)
 
                     '明細書入力用直接工事データ・共通仮設データの取得
-                    GetDetailDirect(iRet)
+                    GetDetailDirect(detailSheetStart)
 
                     '登録単価一覧表開始シートの検索
                     FindUnitSheetStartIndex()
@@ -381,12 +380,10 @@ Namespace Utility
             '----------------------------------------------------------------------------------------------------------------------------
             Dim intReturn As Integer = 1
             Try
-                Dim iLoop As Integer = intReturn
-                Dim iRow() As Integer = {2, 6}
-                Dim iCol() As Integer = {1, 4}
+                Dim sheetIndex As Integer = intReturn
 
                 ' 工事名取得
-                _npo.SetWorksheet(iLoop)
+                _npo.SetWorksheet(sheetIndex)
                 Dim constructsName As String = _npo.GetCellString(3, 2, False, True)
 
                 ' A cell that starts with 工事名 and is longer than 4 characters keeps everything
@@ -542,18 +539,13 @@ Namespace Utility
             Dim step1 As Integer
             '工事ヘッダーデータの取得
             Dim wkData As String = String.Empty
-            Dim CellPos() As Integer = {3, 32}
-            Dim ShowPos() As Integer = {1, 36}
-
-            Dim tentry As New Common.Entities.CodeDataEntity
-            Dim pic As New PdfImportCommon
-
-            Dim CellStr As String = String.Empty
+            Dim iRow() As Integer = {3, 32}
+            Dim iCol() As Integer = {1, 36}
 
             Dim ShowStr As String = String.Empty
             Dim sheetIndex As Integer = jyokenSheetStart
 
-            Dim setttei As Integer = 0
+            Dim detailSheetOffset As Integer = 0
 
             Try
                 '年号を取得するための文化圏設定
@@ -597,15 +589,15 @@ Namespace Utility
 
                     'シートの再セット
                     sheetIndex = jyokenSheetStart
-                    ' setttei is local and computed only for the first construction, so later
+                    ' detailSheetOffset is local and computed only for the first construction, so later
                     ' constructions always read jyokenSheetStart + ConstCnt. With conditions on
                     ' sheet 3 and details on sheet 4, construction 1 reads sheet 3 and
                     ' construction 2 reads sheet 5. If details start two or more sheets after the
                     ' conditions sheet, construction 1 reads sheet 4.
                     If ConstCnt = 1 Then
-                        setttei = detailSheetStart - jyokenSheetStart
+                        detailSheetOffset = detailSheetStart - jyokenSheetStart
                     End If
-                    If setttei = 1 Then
+                    If detailSheetOffset = 1 Then
                         sheetIndex = jyokenSheetStart
                     Else
                         sheetIndex = jyokenSheetStart + ConstCnt
@@ -614,8 +606,8 @@ Namespace Utility
                     _npo.SetWorksheet(sheetIndex)
 
                     '見積示資料（条件）シートから取得する情報
-                    For iYLoop As Integer = CellPos(IdxMin) To CellPos(IdxMax)
-                        For iXLoop As Integer = ShowPos(IdxMin) To ShowPos(IdxMax)
+                    For iYLoop As Integer = iRow(IdxMin) To iRow(IdxMax)
+                        For iXLoop As Integer = iCol(IdxMin) To iCol(IdxMax)
                             ShowStr = _npo.GetCellString(iYLoop, iXLoop, False, True)
                             Select Case ShowStr
                                 Case "工事名"
@@ -820,7 +812,7 @@ Namespace Utility
                                     End If
                                     ' その他 is the last block read; jumping to the last row ends
                                     ' both loops after it.
-                                    iYLoop = CellPos(IdxMax)
+                                    iYLoop = iRow(IdxMax)
                                     Exit For  'ＩＣＴ施工補正行がなくても補正が取得できるように
                             End Select
                         Next
@@ -896,7 +888,7 @@ Namespace Utility
                         If Not _temporaryFlg AndAlso GetDetailDirectData(wkPtr, wkSheet, wkRow, colIdx, wkBlock, intSheetMaxRows) Then
                             '共通仮設データへ
                             _temporaryFlg = True
-                            wkBlock(IdxMin) = -1
+                            wkBlock(0) = -1
                             wkBlock(1) = -1
                             wkBlock(2) = -1
                             wkBlock(3) = -1
@@ -906,7 +898,7 @@ Namespace Utility
                         If _temporaryFlg AndAlso GetDetailTemporaryData(wkPtr, wkSheet, wkRow, colIdx, wkBlock, intSheetMaxRows) Then
 
                             _NewFlg = True
-                            wkBlock(IdxMin) = -1
+                            wkBlock(0) = -1
                             wkBlock(1) = -1
                             wkBlock(2) = -1
                             wkBlock(3) = -1
@@ -1034,7 +1026,6 @@ Namespace Utility
             ' the last header needed; columns to its right on that row are not read. Returns False
             ' if row 13 is passed without finding it. row is ByRef and ends on the 数量 row.
             Dim iRet As Boolean = True
-            Dim iRow() As Integer = {row, 8}
             Dim iCol() As Integer = {1, 60}
 
             Try
@@ -1124,7 +1115,7 @@ Namespace Utility
 
             Try
                 _koshu = String.Empty
-                _Value = String.Empty
+                _koshuIndented = String.Empty
                 _meisyo = String.Empty
                 _kikaku = String.Empty
                 _tekiyo = String.Empty
@@ -1176,8 +1167,8 @@ Namespace Utility
 
                     _directDetail.Add(wkData)
 
-                    For iLoop As Integer = 1 To _Value.Length Step 1
-                        Dim wkstr As String = Mid(_Value, iLoop, 1)
+                    For iLoop As Integer = 1 To _koshuIndented.Length Step 1
+                        Dim wkstr As String = Mid(_koshuIndented, iLoop, 1)
                         If (wkstr = " ") OrElse (wkstr = "　") Then
                             sekou = sekou + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(wkstr)
                         Else
@@ -1190,15 +1181,15 @@ Namespace Utility
                     ' forced to width 6 at level 4 and counted as a consecutive detail through
                     ' sekouNumber. A deeper line without one, while level 3 is unset, becomes
                     ' level 3 with width 4.
-                    If wkBlock(IdxMin) < 0 Then
-                        wkBlock(IdxMin) = sekou
-                        wkBlockNumber(IdxMin) = 0
+                    If wkBlock(0) < 0 Then
+                        wkBlock(0) = sekou
+                        wkBlockNumber(0) = 0
                         sekouNumber = 0
-                    ElseIf (sekou > wkBlock(IdxMin)) AndAlso
-                        (wkBlock(IdxMax) < 0) Then
-                        wkBlock(IdxMax) = sekou
+                    ElseIf (sekou > wkBlock(0)) AndAlso
+                        (wkBlock(1) < 0) Then
+                        wkBlock(1) = sekou
                         sekouNumber = 0
-                    ElseIf (sekou > wkBlock(IdxMax)) AndAlso (wkBlock(2) < 0) Then
+                    ElseIf (sekou > wkBlock(1)) AndAlso (wkBlock(2) < 0) Then
 
 
                         If (Not String.IsNullOrEmpty(_meisyo)) Then
@@ -1228,14 +1219,14 @@ Namespace Utility
                     ' an unmatched width counts at level 5. With widths {0, 2, 4, 6} and counters
                     ' {1, 3, 2, 0, 0}, a line indented 2 gives {1, 4, 0, 0, 0}.
                     Select Case sekou
-                        Case wkBlock(IdxMin)
-                            wkBlockNumber(IdxMin) += 1
-                            wkBlockNumber(IdxMax) = 0
+                        Case wkBlock(0)
+                            wkBlockNumber(0) += 1
+                            wkBlockNumber(1) = 0
                             wkBlockNumber(2) = 0
                             wkBlockNumber(3) = 0
                             wkBlockNumber(4) = 0
-                        Case wkBlock(IdxMax)
-                            wkBlockNumber(IdxMax) += 1
+                        Case wkBlock(1)
+                            wkBlockNumber(1) += 1
                             wkBlockNumber(2) = 0
                             wkBlockNumber(3) = 0
                             wkBlockNumber(4) = 0
@@ -1250,8 +1241,8 @@ Namespace Utility
                             wkBlockNumber(4) += 1
                     End Select
 
-                    wkData.BlockNumber1 = wkBlockNumber(IdxMin)
-                    wkData.BlockNumber2 = wkBlockNumber(IdxMax)
+                    wkData.BlockNumber1 = wkBlockNumber(0)
+                    wkData.BlockNumber2 = wkBlockNumber(1)
                     wkData.BlockNumber3 = wkBlockNumber(2)
                     wkData.BlockNumber4 = wkBlockNumber(3)
                     wkData.BlockNumber5 = wkBlockNumber(4)
@@ -1327,7 +1318,7 @@ EXIT_HANDLER:
 
             Try
                 _koshu = String.Empty
-                _Value = String.Empty
+                _koshuIndented = String.Empty
                 _meisyo = String.Empty
                 _kikaku = String.Empty
                 _tani1 = String.Empty
@@ -1388,8 +1379,8 @@ EXIT_HANDLER:
 
                     _commonTemporary.Add(wkData)
 
-                    For iLoop As Integer = 1 To _Value.Length Step 1
-                        Dim wkstr As String = Mid(_Value, iLoop, 1)
+                    For iLoop As Integer = 1 To _koshuIndented.Length Step 1
+                        Dim wkstr As String = Mid(_koshuIndented, iLoop, 1)
                         If (wkstr = " ") OrElse (wkstr = "　") Then
                             sekou = sekou + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(wkstr)
                         Else
@@ -1400,21 +1391,21 @@ EXIT_HANDLER:
                     ' This differs from the direct path. While level 2 is still unset, a line with
                     ' a 名称 entry is forced to width 6 and stored as level 3, and only a line
                     ' without one fixes the level 2 width.
-                    If wkBlock(IdxMin) < 0 Then
-                        wkBlock(IdxMin) = sekou
-                        wkBlockNumber(IdxMin) = 0
+                    If wkBlock(0) < 0 Then
+                        wkBlock(0) = sekou
+                        wkBlockNumber(0) = 0
                         sekouNumber = 0
-                    ElseIf (sekou > wkBlock(IdxMin)) AndAlso
-                                (wkBlock(IdxMax) < 0) Then
+                    ElseIf (sekou > wkBlock(0)) AndAlso
+                                (wkBlock(1) < 0) Then
                         If (Not String.IsNullOrEmpty(_meisyo)) Then
                             sekou = 6
                             wkBlock(2) = sekou
                             sekouNumber += 1
                         Else
-                            wkBlock(IdxMax) = sekou
+                            wkBlock(1) = sekou
                             sekouNumber = 0
                         End If
-                    ElseIf (sekou > wkBlock(IdxMax)) AndAlso
+                    ElseIf (sekou > wkBlock(1)) AndAlso
                                 (wkBlock(2) < 0) Then
                         If (Not String.IsNullOrEmpty(_meisyo)) Then
                             sekou = 6
@@ -1436,14 +1427,14 @@ EXIT_HANDLER:
                     End If
 
                     Select Case sekou
-                        Case wkBlock(IdxMin)
-                            wkBlockNumber(IdxMin) += 1
-                            wkBlockNumber(IdxMax) = 0
+                        Case wkBlock(0)
+                            wkBlockNumber(0) += 1
+                            wkBlockNumber(1) = 0
                             wkBlockNumber(2) = 0
                             wkBlockNumber(3) = 0
                             wkBlockNumber(4) = 0
-                        Case wkBlock(IdxMax)
-                            wkBlockNumber(IdxMax) += 1
+                        Case wkBlock(1)
+                            wkBlockNumber(1) += 1
                             wkBlockNumber(2) = 0
                             wkBlockNumber(3) = 0
                             wkBlockNumber(4) = 0
@@ -1458,8 +1449,8 @@ EXIT_HANDLER:
                             wkBlockNumber(4) += 1
                     End Select
 
-                    wkData.BlockNumber1 = wkBlockNumber(IdxMin)
-                    wkData.BlockNumber2 = wkBlockNumber(IdxMax)
+                    wkData.BlockNumber1 = wkBlockNumber(0)
+                    wkData.BlockNumber2 = wkBlockNumber(1)
                     wkData.BlockNumber3 = wkBlockNumber(2)
                     wkData.BlockNumber4 = wkBlockNumber(3)
                     wkData.BlockNumber5 = wkBlockNumber(4)
@@ -1547,21 +1538,21 @@ EXIT_HANDLER:
                         row = row + 1
                     End If
 
-                    Dim wkkoshunumber As String = String.Empty
+                    Dim wkText As String = String.Empty
                     Dim pic As New PdfImportCommon
                     Dim wkkikaku As String = String.Empty
                     Dim wktanni As String = String.Empty
                     Dim wksuryo1 As String = String.Empty
                     Dim wksuryo2 As String = String.Empty
-                    Dim wkkikakuValue As String = String.Empty
+                    Dim wksuryoValue As String = String.Empty
 
                     ' One logical line may span several rows. The construction text, the raw
                     ' indented text and the standard are concatenated until a row carries a unit
-                    ' in the Unit1 column, which ends the line. _Value keeps the leading spaces
+                    ' in the Unit1 column, which ends the line. _koshuIndented keeps the leading spaces
                     ' for the indent measurement, while _koshu has them removed.
-                    wkkoshunumber = _npo.GetCellString(sheet, row, columnIndex.Construction, True, False)
-                    _koshu &= pic.DeleteUnnecessaryCharacter(wkkoshunumber, PdfImportCommon.DeleteCharacterPattern.Three)
-                    _Value &= _npo.GetCellString(sheet, row, columnIndex.Construction, False, False)
+                    wkText = _npo.GetCellString(sheet, row, columnIndex.Construction, True, False)
+                    _koshu &= pic.DeleteUnnecessaryCharacter(wkText, PdfImportCommon.DeleteCharacterPattern.Three)
+                    _koshuIndented &= _npo.GetCellString(sheet, row, columnIndex.Construction, False, False)
                     _kikaku &= _npo.GetCellString(sheet, row, columnIndex.standard, True, False)
                     _tekiyo = _kikaku
                     ' Units are converted to full-width, so "m" becomes "ｍ". CheckConstructinData
@@ -1592,10 +1583,10 @@ EXIT_HANDLER:
                         End If
                     End If
 
-                    wkkoshunumber = _npo.GetCellString(sheet, row, columnIndex.Name, False, False)
-                    wkkikakuValue = _npo.GetCellString(sheet, row, columnIndex.Quantity2, True, False)
+                    wkText = _npo.GetCellString(sheet, row, columnIndex.Name, False, False)
+                    wksuryoValue = _npo.GetCellString(sheet, row, columnIndex.Quantity2, True, False)
 
-                    If Not wkkoshunumber.Equals(String.Empty) Then
+                    If Not wkText.Equals(String.Empty) Then
                         Dim sekoSet(1) As String
                         sekoSet = {String.Empty, String.Empty}
 
@@ -1603,18 +1594,18 @@ EXIT_HANDLER:
                         ' and 当り are removed and the rest is split at the first half-width space,
                         ' so "＜100 ｍ3当り＞" becomes quantity "100" and unit "ｍ3". Further half-width
                         ' spaces are dropped, not used as separators.
-                        If Substring(wkkoshunumber, 0, 1) = "＜" Then
+                        If Substring(wkText, 0, 1) = "＜" Then
 
-                            wkkoshunumber = wkkoshunumber.Replace("＜", String.Empty)
-                            wkkoshunumber = wkkoshunumber.Replace("＞", String.Empty)
-                            wkkoshunumber = wkkoshunumber.Replace("当り", String.Empty)
-                            wkkoshunumber = Trim(wkkoshunumber)
+                            wkText = wkText.Replace("＜", String.Empty)
+                            wkText = wkText.Replace("＞", String.Empty)
+                            wkText = wkText.Replace("当り", String.Empty)
+                            wkText = Trim(wkText)
 
                             Dim iNextPtr As Integer = 0
 
-                            For iLoop As Integer = 0 To wkkoshunumber.Length - 1 Step 1
+                            For iLoop As Integer = 0 To wkText.Length - 1 Step 1
 
-                                Dim wkstr As String = Substring(wkkoshunumber, iLoop, 1)
+                                Dim wkstr As String = Substring(wkText, iLoop, 1)
                                 If wkstr = " " And iNextPtr = 0 Then
                                     iNextPtr += 1
                                 ElseIf wkstr <> " " Then
@@ -1626,12 +1617,12 @@ EXIT_HANDLER:
                             _SekoTani = sekoSet(1)
 
 
-                        ElseIf Substring(wkkoshunumber, 0, 1) <> " " AndAlso Substring(wkkoshunumber, 0, 1) <> "　" Then
+                        ElseIf Substring(wkText, 0, 1) <> " " AndAlso Substring(wkText, 0, 1) <> "　" Then
                             ' An unindented 名称 starts a work name. With an empty 数量 cell it
                             ' replaces the pending name; otherwise it is appended, and later text
                             ' may continue the pending row.
                             wkSubCheck = True
-                            If wkkikakuValue.Equals(String.Empty) Then
+                            If wksuryoValue.Equals(String.Empty) Then
 
                                 tmpWorkName = _npo.GetCellString(sheet, row, columnIndex.Name, True, False)
                                 deline = False
@@ -1644,7 +1635,7 @@ EXIT_HANDLER:
                         Else
                             ' An indented 名称 with an empty 数量 cell is specification text for the
                             ' next numeric row. With a 数量 entry it is appended to the name.
-                            If wkkikakuValue.Equals(String.Empty) Then
+                            If wksuryoValue.Equals(String.Empty) Then
                                 wkSubCheck = False
                                 wkkikaku = _npo.GetCellString(sheet, row, columnIndex.Name, True, False)
                             Else
@@ -1656,7 +1647,7 @@ EXIT_HANDLER:
                         ' A numeric 数量 commits the previous pending row and opens a new one; each
                         ' becomes a breakdown row. Non-numeric text extends the pending row only
                         ' after an unindented name with a 数量 entry.
-                        If IsNumeric(wkkikakuValue) Then
+                        If IsNumeric(wksuryoValue) Then
 
                             If wkFirstCheck Then
                                 dt.Rows.Add(row1)
@@ -1910,7 +1901,7 @@ EXIT_HANDLER:
             Dim rtn As Boolean = True
 
             Dim wkData As Entities.KoujiSekouUchiwakeDEntity
-            Dim Testcnt As Integer = 0
+            Dim gyoNumber As Integer = 0
             Dim Bikou As String
             Try
                 '施工番号をセットする
@@ -1919,8 +1910,8 @@ EXIT_HANDLER:
                     wkData.WorkKubun = Hent.WorkKubun      '工事区分（固定値?）
                     wkData.TypeNumber = Hent.TypeNumber     '工事番号
                     wkData.KoujiNumber = Hent.KoujiNumber    '工種・種別・細別・細目番号
-                    Testcnt += 1
-                    wkData.MeisaGyoNumber = Testcnt    '明細行番号
+                    gyoNumber += 1
+                    wkData.MeisaGyoNumber = gyoNumber    '明細行番号
                     wkData.UchiwakeNumber = _uchiwakeNumber    '施工内訳№
                     Bikou = String.Empty
 
@@ -2040,8 +2031,8 @@ EXIT_HANDLER:
         End Sub
 
 
-        Private Sub GetUnitPriceList(detailSheetStart As Integer, EndSheet As Integer)
-            ' Reads registered unit prices from detailSheetStart onward, locating each sheet's
+        Private Sub GetUnitPriceList(unitSheetStart As Integer, EndSheet As Integer)
+            ' Reads registered unit prices from unitSheetStart onward, locating each sheet's
             ' header on reaching row 2. GetPriceListData always returns False, so wkPtr stays 0
             ' and each pass advances one row. A sheet without a recognised header raises an
             ' exception, and that ends the read.
@@ -2053,7 +2044,7 @@ EXIT_HANDLER:
             Dim colIdx As PriceListColumnIndex
 
             Try
-                wkSheet = detailSheetStart
+                wkSheet = unitSheetStart
                 wkRow = cells(IdxMin)
                 wkPtr = 0
 
@@ -2358,7 +2349,7 @@ EXIT_HANDLER:
                     Next
 
                 Else
-                    rtn = 6 + 0
+                    rtn = 6
                 End If
             Catch ex As Exception
                 Logger.WriteError(ex)
