@@ -336,11 +336,11 @@ Public Class PrefectureLandImprovementReader
             Hent.ShohiZei = common.GetTaxRate()
 
             '工事名と施工場所のセル行、工事費内訳書開始シート、施工単価表開始シートを取得する
-            Dim nameStart As Integer = 0
+            Dim startSheet As Integer = 0
             Dim RowStart As Integer = 0
-            Dim limitPrintStart As Integer = 0
+            Dim startCol As Integer = 0
 
-            GetConstrunctionNameAndPlace(nameStart, RowStart, limitPrintStart)
+            GetConstrunctionNameAndPlace(startSheet, RowStart, startCol)
 
             ' These three searches look only at the row where the cover heading was found.
             ' FindConstSheetStartIndex also sets _ConstRow, which the breakdown and unit price
@@ -351,10 +351,10 @@ Public Class PrefectureLandImprovementReader
 
 
             '工事情報の取得
-            GetBasicInformation(nameStart, RowStart, limitPrintStart)
+            GetBasicInformation(startSheet, RowStart, startCol)
 
             '工事費内訳（本工事及び共通仮設）データの取得
-            GetDetailDirect(detailSheetStartIndex, constSheetStartIndex, UnitPriceSheetStartIndex, limitPrintStart)
+            GetDetailDirect(detailSheetStartIndex, constSheetStartIndex, UnitPriceSheetStartIndex, startCol)
 
             '工事内訳データの取得(ブロック表)
             If constSheetStartIndex > 0 Then
@@ -386,7 +386,7 @@ Public Class PrefectureLandImprovementReader
         ' Always returns 1. Results come back through ByRef: startSheet, stratRow (the heading
         ' row) and startCol (the key column).
         Dim startSheetIndex As Integer = 1
-        Dim StartRowIndex As Integer = 1
+        Dim sheetIndex As Integer = 1
         Dim limits = New Integer() {2, 6}
         Dim colLimits = New Integer() {1, 4}
 
@@ -396,10 +396,10 @@ Public Class PrefectureLandImprovementReader
             Do While True
                 For rIdx As Integer = limits(IdxMin) To limits(IdxMax)
                     For cIdx As Integer = colLimits(IdxMin) To colLimits(IdxMax) Step +1
-                        Me._npo.SetWorksheet(StartRowIndex)
+                        Me._npo.SetWorksheet(sheetIndex)
                         Dim cellValue As String = Me._npo.GetCellString(rIdx, cIdx, False, True)
                         If CommonFunctions.Substring(cellValue, 0, 4).Equals("積算書鏡") OrElse CommonFunctions.Substring(cellValue, 0, 3).Equals("項目名") Then
-                            startSheet = StartRowIndex
+                            startSheet = sheetIndex
                             ' Values are read two columns to the right of the keys. A heading
                             ' found in column 3 or 4 gives key column 1 or 2.
                             If (cIdx > 2) Then
@@ -412,7 +412,7 @@ Public Class PrefectureLandImprovementReader
                         End If
                     Next
                 Next
-                StartRowIndex += 1
+                sheetIndex += 1
             Loop
         Catch ex As Exception
             Logger.WriteError(ex)
