@@ -1548,8 +1548,8 @@ Public Class PrefectureLandImprovementReader
     ''' <summary> 
     ''' 工事内訳データの取得します。
     ''' </summary>
-    ''' <param name="detailSheetStart">工事費内訳書のシートの開始インデックス</param>
-    Private Sub GetConstructionBreakdown(detailSheetStart As Integer)
+    ''' <param name="constSheetStart">施工単価表のシートの開始インデックス</param>
+    Private Sub GetConstructionBreakdown(constSheetStart As Integer)
         Dim limits = New Integer() {6, Nothing}
         Dim typeFlag As Boolean = False
         Dim idx As Integer
@@ -1559,7 +1559,7 @@ Public Class PrefectureLandImprovementReader
         Try
 
             '工事費内訳書印刷行と工事費内訳書印刷設定されている場合は印刷開始行分減ずる
-            idx = detailSheetStart
+            idx = constSheetStart
             num = limits(IdxMin)
 
             Dim uchiwaketiti As String = String.Empty
@@ -2314,8 +2314,8 @@ Public Class PrefectureLandImprovementReader
     ''' <summary> 
     ''' 単価一覧表ヘッダ情報の取得します。
     ''' </summary>
-    ''' <param name="detailSheetStart">工事費内訳書のシートの開始インデックス</param>
-    Private Sub GetUnitPriceList(detailSheetStart As Integer)
+    ''' <param name="unitPriceSheetStart">単価一覧表のシートの開始インデックス</param>
+    Private Sub GetUnitPriceList(unitPriceSheetStart As Integer)
         Dim limits = New Integer() {6, Nothing}
         Dim idx As Integer
         Dim num As Integer
@@ -2325,7 +2325,7 @@ Public Class PrefectureLandImprovementReader
         Try
 
             '単価一覧表の開始行と終了行を取得する
-            idx = detailSheetStart
+            idx = unitPriceSheetStart
             num = limits(IdxMin)
 
             '工事費内訳書印刷行と工事費内訳書印刷設定されている場合は印刷開始行分減ずる
