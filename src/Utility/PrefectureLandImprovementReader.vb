@@ -1575,14 +1575,14 @@ Public Class PrefectureLandImprovementReader
             '工事内訳書のタイトル種類の切り替え
             Do While True
                 'A列に書かれている情報取得(ブロック型説明取得)
-                Dim tsubo As String = String.Empty
+                Dim title As String = String.Empty
                 For colIdx As Integer = 1 To 8 Step +1
-                    tsubo &= Me._npo.GetCellString(_ConstRow, colIdx, True, True)
+                    title &= Me._npo.GetCellString(_ConstRow, colIdx, True, True)
                 Next
 
                 ' The layout is decided per sheet from the title text in columns 1 to 8 of
                 ' _ConstRow. Sheets with any other title are skipped.
-                If (CommonFunctions.Substring(tsubo, 0, 10).Equals("単価型明細ブロック表")) OrElse (CommonFunctions.Substring(tsubo, 0, 5).Equals("特別単価表")) OrElse (CommonFunctions.Substring(tsubo, 0, 5).Equals("コード名称")) Then
+                If (CommonFunctions.Substring(title, 0, 10).Equals("単価型明細ブロック表")) OrElse (CommonFunctions.Substring(title, 0, 5).Equals("特別単価表")) OrElse (CommonFunctions.Substring(title, 0, 5).Equals("コード名称")) Then
 
                     'ブロック表パターン
                     typeFlag = False
@@ -1675,7 +1675,7 @@ Public Class PrefectureLandImprovementReader
 
                     End If
 
-                ElseIf (CommonFunctions.Substring(tsubo, 0, 5).Equals("施工単価表")) Then
+                ElseIf (CommonFunctions.Substring(title, 0, 5).Equals("施工単価表")) Then
 
                     If (num = 6) Then
 
@@ -2338,14 +2338,14 @@ Public Class PrefectureLandImprovementReader
             Do While True
 
                 'A列に書かれている情報取得(ブロック型説明取得)
-                Dim tsubo As String = String.Empty
+                Dim title As String = String.Empty
                 For colIdx As Integer = 1 To 8 Step +1
-                    tsubo &= Me._npo.GetCellString(_ConstRow, colIdx, True, True)
+                    title &= Me._npo.GetCellString(_ConstRow, colIdx, True, True)
                 Next
 
                 ' The title comes from _ConstRow, which only FindConstSheetStartIndex sets. Only
                 ' sheets titled 見積単価等 are read.
-                If (CommonFunctions.Substring(tsubo, 0, 5).Equals("見積単価等")) Then
+                If (CommonFunctions.Substring(title, 0, 5).Equals("見積単価等")) Then
                     If (num = 6) Then
 
                         '単価一覧表行数表
