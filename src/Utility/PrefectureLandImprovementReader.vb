@@ -965,7 +965,7 @@ Public Class PrefectureLandImprovementReader
             Dim bikou1 As String = String.Empty
             Dim bikou2 As String = String.Empty
             Dim space As Integer = 0
-            Dim KeishoName As String = String.Empty
+            Dim nameChar As String = String.Empty
 
             Dim common As New PdfImportCommon
 
@@ -1096,23 +1096,23 @@ Public Class PrefectureLandImprovementReader
 
                     'カナ入り項目名の設定
                     For i As Integer = 1 To name.Length
-                        KeishoName = Mid(name, i, 1)
-                        If KeishoName <> " " AndAlso KeishoName <> "　" Then
+                        nameChar = Mid(name, i, 1)
+                        If nameChar <> " " AndAlso nameChar <> "　" Then
                             Exit For
                         End If
                         ' Indentation is measured in Shift_JIS bytes: a full-width space counts 2
                         ' and a half-width space counts 1. Two full-width spaces give 4, which
                         ' turns a row with no leading ・ or - into a level 5 line.
-                        space = space + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(KeishoName)
+                        space = space + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(nameChar)
                     Next
 
                     '項目名の接続子を取得
                     For i As Integer = 1 To name.Length
-                        KeishoName = Mid(name, i, 1)
-                        If KeishoName <> "・" AndAlso KeishoName <> "-" Then
+                        nameChar = Mid(name, i, 1)
+                        If nameChar <> "・" AndAlso nameChar <> "-" Then
                             Exit For
                         End If
-                        meisaiNum = meisaiNum + KeishoName.Length
+                        meisaiNum = meisaiNum + nameChar.Length
                     Next
 
 
@@ -1289,7 +1289,7 @@ Public Class PrefectureLandImprovementReader
             Dim bikou1 As String = String.Empty
             Dim bikou2 As String = String.Empty
             Dim space As Integer = 0
-            Dim KeishoName As String = String.Empty
+            Dim nameChar As String = String.Empty
 
             Dim common As New PdfImportCommon
 
@@ -1348,20 +1348,20 @@ Public Class PrefectureLandImprovementReader
             If key <> "" Or (sekouryo1 <> "" And key <> "") Then
 
                 For i As Integer = 1 To name.Length
-                    KeishoName = Mid(name, i, 1)
-                    If KeishoName <> " " AndAlso KeishoName <> "　" Then
+                    nameChar = Mid(name, i, 1)
+                    If nameChar <> " " AndAlso nameChar <> "　" Then
                         Exit For
                     End If
-                    space = space + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(KeishoName)
+                    space = space + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(nameChar)
                 Next
 
                 '項目名の接続子を取得
                 For i As Integer = 1 To name.Length
-                    KeishoName = Mid(name, i, 1)
-                    If KeishoName <> "・" AndAlso KeishoName <> "-" Then
+                    nameChar = Mid(name, i, 1)
+                    If nameChar <> "・" AndAlso nameChar <> "-" Then
                         Exit For
                     End If
-                    meisaiNum = meisaiNum + KeishoName.Length
+                    meisaiNum = meisaiNum + nameChar.Length
                 Next
 
 
