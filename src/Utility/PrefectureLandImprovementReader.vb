@@ -632,9 +632,9 @@ Public Class PrefectureLandImprovementReader
                             dantaitiku = common.DeleteUnnecessaryCharacter(dantaitiku, PdfImportCommon.DeleteCharacterPattern.Two)
                             ' InStr is 1-based: "Ａ地区【01】" gives 4, so the first three characters
                             ' remain. A 【 in the first position leaves the text unchanged.
-                            Dim SpacePosition As Integer = InStr(dantaitiku, "【")
-                            If SpacePosition > 1 Then
-                                dantaitiku = dantaitiku.Substring(0, (SpacePosition - 1))
+                            Dim bracketPosition As Integer = InStr(dantaitiku, "【")
+                            If bracketPosition > 1 Then
+                                dantaitiku = dantaitiku.Substring(0, (bracketPosition - 1))
                             End If
                             Hent.TikuCode = String.Empty
                             Hent.TikuName = dantaitiku
@@ -698,11 +698,11 @@ Public Class PrefectureLandImprovementReader
 
                         '工種区分
                         Case "工種区分"
-                            Dim value4 As String
-                            value4 = common.DeleteUnnecessaryCharacter(Me._npo.GetCellString(rIdx, startCol + 2, False, True), PdfImportCommon.DeleteCharacterPattern.One)
+                            Dim kousyuName As String
+                            kousyuName = common.DeleteUnnecessaryCharacter(Me._npo.GetCellString(rIdx, startCol + 2, False, True), PdfImportCommon.DeleteCharacterPattern.One)
                             ' A failure in the master lookup reaches the Catch below, which ends
                             ' the scan.
-                            Hent.Kousyu = GetKindOfConstructionCode(value4)
+                            Hent.Kousyu = GetKindOfConstructionCode(kousyuName)
 
                         '契約保証費
                         Case "契約保証費"
@@ -799,9 +799,9 @@ Public Class PrefectureLandImprovementReader
 
                         '現場環境改善費の計上
                         Case "現場環境改善費の計上"
-                            Dim HosyouValue As String
-                            HosyouValue = Me._npo.GetCellString(rIdx, startCol + 2, True, True)
-                            If HosyouValue = "する" Then
+                            Dim imageUpValue As String
+                            imageUpValue = Me._npo.GetCellString(rIdx, startCol + 2, True, True)
+                            If imageUpValue = "する" Then
                                 Hent.ImageUp = "1"
                             Else
                                 Hent.ImageUp = "0"
@@ -1049,8 +1049,8 @@ Public Class PrefectureLandImprovementReader
             ' dropped.
             If (CommonFunctions.Substring(key, 0, 1) <> "直") And (CommonFunctions.Substring(key, 0, 1) <> "・") And (StrConv(CommonFunctions.Substring(Trim(key), 0, 2), VbStrConv.Wide) <> "＜＜") Then
                 If (sekouryo1 = "") And (tani = "") And (bikou2 = "") Then
-                    Dim keyitem3 As String = CommonFunctions.Substring(Trim(key), 0, 2)
-                    Select Case keyitem3
+                    Dim keyPrefix As String = CommonFunctions.Substring(Trim(key), 0, 2)
+                    Select Case keyPrefix
                         Case "運搬", "準備", "安全", "役務", "営繕", "技術", "事業", "一括"
                             key = key
                         Case Else
@@ -1335,8 +1335,8 @@ Public Class PrefectureLandImprovementReader
 
             If (CommonFunctions.Substring(key, 0, 1) <> "直") And (CommonFunctions.Substring(key, 0, 1) <> "・") And (StrConv(CommonFunctions.Substring(Trim(key), 0, 2), VbStrConv.Wide) <> "＜＜") Then
                 If (sekouryo1 = "") And (tani = "") And (bikou2 = "") Then
-                    Dim keyitem3 As String = CommonFunctions.Substring(Trim(key), 0, 2)
-                    Select Case keyitem3
+                    Dim keyPrefix As String = CommonFunctions.Substring(Trim(key), 0, 2)
+                    Select Case keyPrefix
                         Case "運搬", "準備", "安全", "役務", "営繕", "技術", "事業", "一括"
                             key = key
                         Case Else
