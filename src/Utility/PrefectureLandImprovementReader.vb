@@ -552,7 +552,7 @@ Public Class PrefectureLandImprovementReader
     Private Sub GetBasicInformation(sheetStart As Integer, strarRow As Integer, startCol As Integer)
         Dim common As New PdfImportCommon
         Dim effectiveDate As String = String.Empty
-        Dim createEffectiveDateFlg As Boolean = False
+        Dim koujiNameRead As Boolean = False
 
         Try
 
@@ -603,7 +603,7 @@ Public Class PrefectureLandImprovementReader
                 Hent.CostsYears = _yyyy
                 Hent.MachineYears = _yyyy
 
-                createEffectiveDateFlg = True
+                koujiNameRead = True
                 Exit Sub
             End If
 
@@ -620,7 +620,7 @@ Public Class PrefectureLandImprovementReader
                             Hent.KoujiName = Me._npo.GetCellString(rIdx, (startCol + 2), True, False)
                             ' This flag does two things: it moves the second scan two sheets on,
                             ' and it keeps this name over the one on the second cover.
-                            createEffectiveDateFlg = True
+                            koujiNameRead = True
 
                         '施工場所
                         Case "施工場所"
@@ -673,7 +673,7 @@ Public Class PrefectureLandImprovementReader
             ''鏡以降の情報の抽出
 
             '鏡処理がある場合は、次のページ(内訳書)へ
-            If createEffectiveDateFlg Then
+            If koujiNameRead Then
                 ' The second cover is expected two sheets after the first. When no name was found,
                 ' the same sheet is scanned again.
                 Me._npo.SetWorksheet(sheetStart + 2)
@@ -686,7 +686,7 @@ Public Class PrefectureLandImprovementReader
                     Select Case key
                         '工事名称
                         Case "工事名"
-                            If createEffectiveDateFlg Then
+                            If koujiNameRead Then
                                 Exit Select
                             End If
 
