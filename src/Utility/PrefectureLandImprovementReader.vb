@@ -56,8 +56,8 @@ Public Class PrefectureLandImprovementReader
     ''' </summary>
     Private _ConstRow As Integer = 0
     Private _ConstCol As Integer = 0
-    '''' <summary>備考</summary>
-    Private _Bikou As Integer = 0
+    '''' <summary>自動割振番号</summary>
+    Private _autoNumber As Integer = 0
     '''' <summary>鏡議無し</summary>
     Private _nonKagami As Boolean = False
 
@@ -2230,12 +2230,12 @@ Public Class PrefectureLandImprovementReader
                     End If
                 Next
                 If tmpBikou1.Equals(String.Empty) Then
-                    ' _Bikou is never reset in this class. Automatic numbers therefore run on
+                    ' _autoNumber is never reset in this class. Automatic numbers therefore run on
                     ' across blocks and across Read calls on the instance: "Ｓ単(1)号", "Ｓ単(2)号", and
                     ' so on.
-                    _Bikou += 1
+                    _autoNumber += 1
                     Entity.Bikou1 = tekiyo
-                    Entity.Bikou2 = "Ｓ単(" & _Bikou.ToString & ")号"
+                    Entity.Bikou2 = "Ｓ単(" & _autoNumber.ToString & ")号"
                     Entity.Bikou3 = "※自動割振"
                 Else
                     Entity.Bikou1 = tmpuchiwakeNumber
