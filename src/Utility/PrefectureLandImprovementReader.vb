@@ -967,8 +967,6 @@ Public Class PrefectureLandImprovementReader
             Dim space As Integer = 0
             Dim nameChar As String = String.Empty
 
-            Dim common As New PdfImportCommon
-
             name = Me._npo.GetCellString(sheet, row, columnIndex.Name, False, False)
 
             If IsNumeric(Mid(name, 1, 6)) Then
@@ -1290,8 +1288,6 @@ Public Class PrefectureLandImprovementReader
             Dim bikou2 As String = String.Empty
             Dim space As Integer = 0
             Dim nameChar As String = String.Empty
-
-            Dim common As New PdfImportCommon
 
             name = Me._npo.GetCellString(sheet, row, columnIndex.Name, False, False)
 
