@@ -327,7 +327,7 @@ Public Class PrefectureLandImprovementReader
             Hent = New KoujiHEntity
             _header.Add(Hent)
             ' Every child row copies this number, together with WorkKubun and TypeNumber.
-            Hent.KoujiNumber = "00001"
+            Hent.KoujiNumber = Definition.PDFImportDefinition.ConstrunctionNumber
             ' In a custom format, "/" is replaced by the current culture's date separator.
             Hent.Sakusei = System.DateTime.Now.ToString("yyyy/MM/dd")
             Hent.WorkKubun = Me._estimateDivision
