@@ -56,8 +56,8 @@ Public Class PrefectureLandImprovementReader
     ''' </summary>
     Private _ConstRow As Integer = 0
     Private _ConstCol As Integer = 0
-    '''' <summary>備考</summary>
-    Private _Bikou As Integer = 0
+    '''' <summary>自動割振番号</summary>
+    Private _autoNumber As Integer = 0
     '''' <summary>鏡議無し</summary>
     Private _nonKagami As Boolean = False
 
@@ -327,7 +327,7 @@ Public Class PrefectureLandImprovementReader
             Hent = New KoujiHEntity
             _header.Add(Hent)
             ' Every child row copies this number, together with WorkKubun and TypeNumber.
-            Hent.KoujiNumber = "00001"
+            Hent.KoujiNumber = Definition.PDFImportDefinition.ConstrunctionNumber
             ' In a custom format, "/" is replaced by the current culture's date separator.
             Hent.Sakusei = System.DateTime.Now.ToString("yyyy/MM/dd")
             Hent.WorkKubun = Me._estimateDivision
@@ -336,11 +336,11 @@ Public Class PrefectureLandImprovementReader
             Hent.ShohiZei = common.GetTaxRate()
 
             '工事名と施工場所のセル行、工事費内訳書開始シート、施工単価表開始シートを取得する
-            Dim nameStart As Integer = 0
+            Dim startSheet As Integer = 0
             Dim RowStart As Integer = 0
-            Dim limitPrintStart As Integer = 0
+            Dim startCol As Integer = 0
 
-            GetConstrunctionNameAndPlace(nameStart, RowStart, limitPrintStart)
+            GetConstrunctionNameAndPlace(startSheet, RowStart, startCol)
 
             ' These three searches look only at the row where the cover heading was found.
             ' FindConstSheetStartIndex also sets _ConstRow, which the breakdown and unit price
@@ -351,10 +351,10 @@ Public Class PrefectureLandImprovementReader
 
 
             '工事情報の取得
-            GetBasicInformation(nameStart, RowStart, limitPrintStart)
+            GetBasicInformation(startSheet, RowStart, startCol)
 
             '工事費内訳（本工事及び共通仮設）データの取得
-            GetDetailDirect(detailSheetStartIndex, constSheetStartIndex, UnitPriceSheetStartIndex, limitPrintStart)
+            GetDetailDirect(detailSheetStartIndex, constSheetStartIndex, UnitPriceSheetStartIndex, startCol)
 
             '工事内訳データの取得(ブロック表)
             If constSheetStartIndex > 0 Then
@@ -386,7 +386,7 @@ Public Class PrefectureLandImprovementReader
         ' Always returns 1. Results come back through ByRef: startSheet, stratRow (the heading
         ' row) and startCol (the key column).
         Dim startSheetIndex As Integer = 1
-        Dim StartRowIndex As Integer = 1
+        Dim sheetIndex As Integer = 1
         Dim limits = New Integer() {2, 6}
         Dim colLimits = New Integer() {1, 4}
 
@@ -396,10 +396,10 @@ Public Class PrefectureLandImprovementReader
             Do While True
                 For rIdx As Integer = limits(IdxMin) To limits(IdxMax)
                     For cIdx As Integer = colLimits(IdxMin) To colLimits(IdxMax) Step +1
-                        Me._npo.SetWorksheet(StartRowIndex)
+                        Me._npo.SetWorksheet(sheetIndex)
                         Dim cellValue As String = Me._npo.GetCellString(rIdx, cIdx, False, True)
                         If CommonFunctions.Substring(cellValue, 0, 4).Equals("積算書鏡") OrElse CommonFunctions.Substring(cellValue, 0, 3).Equals("項目名") Then
-                            startSheet = StartRowIndex
+                            startSheet = sheetIndex
                             ' Values are read two columns to the right of the keys. A heading
                             ' found in column 3 or 4 gives key column 1 or 2.
                             If (cIdx > 2) Then
@@ -412,7 +412,7 @@ Public Class PrefectureLandImprovementReader
                         End If
                     Next
                 Next
-                StartRowIndex += 1
+                sheetIndex += 1
             Loop
         Catch ex As Exception
             Logger.WriteError(ex)
@@ -552,7 +552,7 @@ Public Class PrefectureLandImprovementReader
     Private Sub GetBasicInformation(sheetStart As Integer, strarRow As Integer, startCol As Integer)
         Dim common As New PdfImportCommon
         Dim effectiveDate As String = String.Empty
-        Dim createEffectiveDateFlg As Boolean = False
+        Dim koujiNameRead As Boolean = False
 
         Try
 
@@ -603,7 +603,7 @@ Public Class PrefectureLandImprovementReader
                 Hent.CostsYears = _yyyy
                 Hent.MachineYears = _yyyy
 
-                createEffectiveDateFlg = True
+                koujiNameRead = True
                 Exit Sub
             End If
 
@@ -620,7 +620,7 @@ Public Class PrefectureLandImprovementReader
                             Hent.KoujiName = Me._npo.GetCellString(rIdx, (startCol + 2), True, False)
                             ' This flag does two things: it moves the second scan two sheets on,
                             ' and it keeps this name over the one on the second cover.
-                            createEffectiveDateFlg = True
+                            koujiNameRead = True
 
                         '施工場所
                         Case "施工場所"
@@ -632,9 +632,9 @@ Public Class PrefectureLandImprovementReader
                             dantaitiku = common.DeleteUnnecessaryCharacter(dantaitiku, PdfImportCommon.DeleteCharacterPattern.Two)
                             ' InStr is 1-based: "Ａ地区【01】" gives 4, so the first three characters
                             ' remain. A 【 in the first position leaves the text unchanged.
-                            Dim SpacePosition As Integer = InStr(dantaitiku, "【")
-                            If SpacePosition > 1 Then
-                                dantaitiku = dantaitiku.Substring(0, (SpacePosition - 1))
+                            Dim bracketPosition As Integer = InStr(dantaitiku, "【")
+                            If bracketPosition > 1 Then
+                                dantaitiku = dantaitiku.Substring(0, (bracketPosition - 1))
                             End If
                             Hent.TikuCode = String.Empty
                             Hent.TikuName = dantaitiku
@@ -673,7 +673,7 @@ Public Class PrefectureLandImprovementReader
             ''鏡以降の情報の抽出
 
             '鏡処理がある場合は、次のページ(内訳書)へ
-            If createEffectiveDateFlg Then
+            If koujiNameRead Then
                 ' The second cover is expected two sheets after the first. When no name was found,
                 ' the same sheet is scanned again.
                 Me._npo.SetWorksheet(sheetStart + 2)
@@ -686,7 +686,7 @@ Public Class PrefectureLandImprovementReader
                     Select Case key
                         '工事名称
                         Case "工事名"
-                            If createEffectiveDateFlg Then
+                            If koujiNameRead Then
                                 Exit Select
                             End If
 
@@ -698,11 +698,11 @@ Public Class PrefectureLandImprovementReader
 
                         '工種区分
                         Case "工種区分"
-                            Dim value4 As String
-                            value4 = common.DeleteUnnecessaryCharacter(Me._npo.GetCellString(rIdx, startCol + 2, False, True), PdfImportCommon.DeleteCharacterPattern.One)
+                            Dim kousyuName As String
+                            kousyuName = common.DeleteUnnecessaryCharacter(Me._npo.GetCellString(rIdx, startCol + 2, False, True), PdfImportCommon.DeleteCharacterPattern.One)
                             ' A failure in the master lookup reaches the Catch below, which ends
                             ' the scan.
-                            Hent.Kousyu = GetKindOfConstructionCode(value4)
+                            Hent.Kousyu = GetKindOfConstructionCode(kousyuName)
 
                         '契約保証費
                         Case "契約保証費"
@@ -799,9 +799,9 @@ Public Class PrefectureLandImprovementReader
 
                         '現場環境改善費の計上
                         Case "現場環境改善費の計上"
-                            Dim HosyouValue As String
-                            HosyouValue = Me._npo.GetCellString(rIdx, startCol + 2, True, True)
-                            If HosyouValue = "する" Then
+                            Dim imageUpValue As String
+                            imageUpValue = Me._npo.GetCellString(rIdx, startCol + 2, True, True)
+                            If imageUpValue = "する" Then
                                 Hent.ImageUp = "1"
                             Else
                                 Hent.ImageUp = "0"
@@ -965,9 +965,7 @@ Public Class PrefectureLandImprovementReader
             Dim bikou1 As String = String.Empty
             Dim bikou2 As String = String.Empty
             Dim space As Integer = 0
-            Dim KeishoName As String = String.Empty
-
-            Dim common As New PdfImportCommon
+            Dim nameChar As String = String.Empty
 
             name = Me._npo.GetCellString(sheet, row, columnIndex.Name, False, False)
 
@@ -1049,8 +1047,8 @@ Public Class PrefectureLandImprovementReader
             ' dropped.
             If (CommonFunctions.Substring(key, 0, 1) <> "直") And (CommonFunctions.Substring(key, 0, 1) <> "・") And (StrConv(CommonFunctions.Substring(Trim(key), 0, 2), VbStrConv.Wide) <> "＜＜") Then
                 If (sekouryo1 = "") And (tani = "") And (bikou2 = "") Then
-                    Dim keyitem3 As String = CommonFunctions.Substring(Trim(key), 0, 2)
-                    Select Case keyitem3
+                    Dim keyPrefix As String = CommonFunctions.Substring(Trim(key), 0, 2)
+                    Select Case keyPrefix
                         Case "運搬", "準備", "安全", "役務", "営繕", "技術", "事業", "一括"
                             key = key
                         Case Else
@@ -1096,23 +1094,23 @@ Public Class PrefectureLandImprovementReader
 
                     'カナ入り項目名の設定
                     For i As Integer = 1 To name.Length
-                        KeishoName = Mid(name, i, 1)
-                        If KeishoName <> " " AndAlso KeishoName <> "　" Then
+                        nameChar = Mid(name, i, 1)
+                        If nameChar <> " " AndAlso nameChar <> "　" Then
                             Exit For
                         End If
                         ' Indentation is measured in Shift_JIS bytes: a full-width space counts 2
                         ' and a half-width space counts 1. Two full-width spaces give 4, which
                         ' turns a row with no leading ・ or - into a level 5 line.
-                        space = space + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(KeishoName)
+                        space = space + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(nameChar)
                     Next
 
                     '項目名の接続子を取得
                     For i As Integer = 1 To name.Length
-                        KeishoName = Mid(name, i, 1)
-                        If KeishoName <> "・" AndAlso KeishoName <> "-" Then
+                        nameChar = Mid(name, i, 1)
+                        If nameChar <> "・" AndAlso nameChar <> "-" Then
                             Exit For
                         End If
-                        meisaiNum = meisaiNum + KeishoName.Length
+                        meisaiNum = meisaiNum + nameChar.Length
                     Next
 
 
@@ -1289,9 +1287,7 @@ Public Class PrefectureLandImprovementReader
             Dim bikou1 As String = String.Empty
             Dim bikou2 As String = String.Empty
             Dim space As Integer = 0
-            Dim KeishoName As String = String.Empty
-
-            Dim common As New PdfImportCommon
+            Dim nameChar As String = String.Empty
 
             name = Me._npo.GetCellString(sheet, row, columnIndex.Name, False, False)
 
@@ -1335,8 +1331,8 @@ Public Class PrefectureLandImprovementReader
 
             If (CommonFunctions.Substring(key, 0, 1) <> "直") And (CommonFunctions.Substring(key, 0, 1) <> "・") And (StrConv(CommonFunctions.Substring(Trim(key), 0, 2), VbStrConv.Wide) <> "＜＜") Then
                 If (sekouryo1 = "") And (tani = "") And (bikou2 = "") Then
-                    Dim keyitem3 As String = CommonFunctions.Substring(Trim(key), 0, 2)
-                    Select Case keyitem3
+                    Dim keyPrefix As String = CommonFunctions.Substring(Trim(key), 0, 2)
+                    Select Case keyPrefix
                         Case "運搬", "準備", "安全", "役務", "営繕", "技術", "事業", "一括"
                             key = key
                         Case Else
@@ -1348,20 +1344,20 @@ Public Class PrefectureLandImprovementReader
             If key <> "" Or (sekouryo1 <> "" And key <> "") Then
 
                 For i As Integer = 1 To name.Length
-                    KeishoName = Mid(name, i, 1)
-                    If KeishoName <> " " AndAlso KeishoName <> "　" Then
+                    nameChar = Mid(name, i, 1)
+                    If nameChar <> " " AndAlso nameChar <> "　" Then
                         Exit For
                     End If
-                    space = space + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(KeishoName)
+                    space = space + System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(nameChar)
                 Next
 
                 '項目名の接続子を取得
                 For i As Integer = 1 To name.Length
-                    KeishoName = Mid(name, i, 1)
-                    If KeishoName <> "・" AndAlso KeishoName <> "-" Then
+                    nameChar = Mid(name, i, 1)
+                    If nameChar <> "・" AndAlso nameChar <> "-" Then
                         Exit For
                     End If
-                    meisaiNum = meisaiNum + KeishoName.Length
+                    meisaiNum = meisaiNum + nameChar.Length
                 Next
 
 
@@ -1548,8 +1544,8 @@ Public Class PrefectureLandImprovementReader
     ''' <summary> 
     ''' 工事内訳データの取得します。
     ''' </summary>
-    ''' <param name="detailSheetStart">工事費内訳書のシートの開始インデックス</param>
-    Private Sub GetConstructionBreakdown(detailSheetStart As Integer)
+    ''' <param name="constSheetStart">施工単価表のシートの開始インデックス</param>
+    Private Sub GetConstructionBreakdown(constSheetStart As Integer)
         Dim limits = New Integer() {6, Nothing}
         Dim typeFlag As Boolean = False
         Dim idx As Integer
@@ -1559,7 +1555,7 @@ Public Class PrefectureLandImprovementReader
         Try
 
             '工事費内訳書印刷行と工事費内訳書印刷設定されている場合は印刷開始行分減ずる
-            idx = detailSheetStart
+            idx = constSheetStart
             num = limits(IdxMin)
 
             Dim uchiwaketiti As String = String.Empty
@@ -1575,14 +1571,14 @@ Public Class PrefectureLandImprovementReader
             '工事内訳書のタイトル種類の切り替え
             Do While True
                 'A列に書かれている情報取得(ブロック型説明取得)
-                Dim tsubo As String = String.Empty
+                Dim title As String = String.Empty
                 For colIdx As Integer = 1 To 8 Step +1
-                    tsubo &= Me._npo.GetCellString(_ConstRow, colIdx, True, True)
+                    title &= Me._npo.GetCellString(_ConstRow, colIdx, True, True)
                 Next
 
                 ' The layout is decided per sheet from the title text in columns 1 to 8 of
                 ' _ConstRow. Sheets with any other title are skipped.
-                If (CommonFunctions.Substring(tsubo, 0, 10).Equals("単価型明細ブロック表")) OrElse (CommonFunctions.Substring(tsubo, 0, 5).Equals("特別単価表")) OrElse (CommonFunctions.Substring(tsubo, 0, 5).Equals("コード名称")) Then
+                If (CommonFunctions.Substring(title, 0, 10).Equals("単価型明細ブロック表")) OrElse (CommonFunctions.Substring(title, 0, 5).Equals("特別単価表")) OrElse (CommonFunctions.Substring(title, 0, 5).Equals("コード名称")) Then
 
                     'ブロック表パターン
                     typeFlag = False
@@ -1675,7 +1671,7 @@ Public Class PrefectureLandImprovementReader
 
                     End If
 
-                ElseIf (CommonFunctions.Substring(tsubo, 0, 5).Equals("施工単価表")) Then
+                ElseIf (CommonFunctions.Substring(title, 0, 5).Equals("施工単価表")) Then
 
                     If (num = 6) Then
 
@@ -2230,12 +2226,12 @@ Public Class PrefectureLandImprovementReader
                     End If
                 Next
                 If tmpBikou1.Equals(String.Empty) Then
-                    ' _Bikou is never reset in this class. Automatic numbers therefore run on
+                    ' _autoNumber is never reset in this class. Automatic numbers therefore run on
                     ' across blocks and across Read calls on the instance: "Ｓ単(1)号", "Ｓ単(2)号", and
                     ' so on.
-                    _Bikou += 1
+                    _autoNumber += 1
                     Entity.Bikou1 = tekiyo
-                    Entity.Bikou2 = "Ｓ単(" & _Bikou.ToString & ")号"
+                    Entity.Bikou2 = "Ｓ単(" & _autoNumber.ToString & ")号"
                     Entity.Bikou3 = "※自動割振"
                 Else
                     Entity.Bikou1 = tmpuchiwakeNumber
@@ -2314,8 +2310,8 @@ Public Class PrefectureLandImprovementReader
     ''' <summary> 
     ''' 単価一覧表ヘッダ情報の取得します。
     ''' </summary>
-    ''' <param name="detailSheetStart">工事費内訳書のシートの開始インデックス</param>
-    Private Sub GetUnitPriceList(detailSheetStart As Integer)
+    ''' <param name="unitPriceSheetStart">単価一覧表のシートの開始インデックス</param>
+    Private Sub GetUnitPriceList(unitPriceSheetStart As Integer)
         Dim limits = New Integer() {6, Nothing}
         Dim idx As Integer
         Dim num As Integer
@@ -2325,7 +2321,7 @@ Public Class PrefectureLandImprovementReader
         Try
 
             '単価一覧表の開始行と終了行を取得する
-            idx = detailSheetStart
+            idx = unitPriceSheetStart
             num = limits(IdxMin)
 
             '工事費内訳書印刷行と工事費内訳書印刷設定されている場合は印刷開始行分減ずる
@@ -2338,14 +2334,14 @@ Public Class PrefectureLandImprovementReader
             Do While True
 
                 'A列に書かれている情報取得(ブロック型説明取得)
-                Dim tsubo As String = String.Empty
+                Dim title As String = String.Empty
                 For colIdx As Integer = 1 To 8 Step +1
-                    tsubo &= Me._npo.GetCellString(_ConstRow, colIdx, True, True)
+                    title &= Me._npo.GetCellString(_ConstRow, colIdx, True, True)
                 Next
 
                 ' The title comes from _ConstRow, which only FindConstSheetStartIndex sets. Only
                 ' sheets titled 見積単価等 are read.
-                If (CommonFunctions.Substring(tsubo, 0, 5).Equals("見積単価等")) Then
+                If (CommonFunctions.Substring(title, 0, 5).Equals("見積単価等")) Then
                     If (num = 6) Then
 
                         '単価一覧表行数表
