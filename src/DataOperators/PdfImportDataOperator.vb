@@ -661,7 +661,7 @@ Namespace DataOperators
             command.Parameters.Add(New DatabaseParameter("@Kouji_Nbr", DbDataType.Int) With {.Value = ent.KoujiNumber})
             command.Parameters.Add(New DatabaseParameter("@Kouji_Meisai_Nbr", DbDataType.Real) With {.Value = ent.KoujiMeisaiNumber})
             command.Parameters.Add(New DatabaseParameter("@Kouji_Meisai_Nbr_SubID", DbDataType.Real) With {.Value = ent.KoujiMeisaiNumberSubID})
-            command.Parameters.Add(New DatabaseParameter("@Meisai_Gyo_Nbr", DbDataType.Real) With {.Value = ent.MeisaGyoNumber})
+            command.Parameters.Add(New DatabaseParameter("@Meisai_Gyo_Nbr", DbDataType.Real) With {.Value = ent.MeisaiGyoNumber})
             command.Parameters.Add(New DatabaseParameter("@Uchiwake_Nbr", DbDataType.Int) With {.Value = ent.UchiwakeNumber})
             command.Parameters.Add(New DatabaseParameter("@Common_Code", DbDataType.Int) With {.Value = ent.CommonCode})
             command.Parameters.Add(New DatabaseParameter("@Meisyo", DbDataType.Int) With {.Value = ent.Meisyo})

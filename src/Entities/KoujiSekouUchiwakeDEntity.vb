@@ -49,7 +49,7 @@ Public Class KoujiSekouUchiwakeDEntity
     ''' <summary>
     ''' 行番号
     ''' </summary>
-    Friend Property MeisaGyoNumber As Integer
+    Friend Property MeisaiGyoNumber As Integer
 
     ''' <summary>
     ''' 内訳No.

@@ -345,7 +345,7 @@ Namespace Utility
 					KoujiDetail.TypeNumber = Hent.TypeNumber
 					KoujiDetail.KoujiNumber = Hent.KoujiNumber
 					KoujiDetail.UchiwakeNumber = _uchiwakeNumber
-					KoujiDetail.MeisaGyoNumber = number
+					KoujiDetail.MeisaiGyoNumber = number
 					' The detail is listed before its remaining fields are set, so a later
 					' exception leaves it partly filled in the list.
 					_constDetail.Add(KoujiDetail)

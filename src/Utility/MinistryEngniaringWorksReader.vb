@@ -1895,7 +1895,7 @@ EXIT_HANDLER:
         ''/*  備考      :                                                       */
         ''/*--------------------------------------------------------------------*/
         Private Function GetConstructionDetail(ByRef dt As DataTable) As Boolean
-            ' Creates one detail per dt row, with MeisaGyoNumber counted from 1 within the line.
+            ' Creates one detail per dt row, with MeisaiGyoNumber counted from 1 within the line.
             ' Each row reuses the Bikou2 of an earlier detail with the same non-empty KIKAKU,
             ' KOSHU and TEKIYO; otherwise it takes the next 施工 number.
             Dim rtn As Boolean = True
@@ -1911,7 +1911,7 @@ EXIT_HANDLER:
                     wkData.TypeNumber = Hent.TypeNumber     '工事番号
                     wkData.KoujiNumber = Hent.KoujiNumber    '工種・種別・細別・細目番号
                     gyoNumber += 1
-                    wkData.MeisaGyoNumber = gyoNumber    '明細行番号
+                    wkData.MeisaiGyoNumber = gyoNumber    '明細行番号
                     wkData.UchiwakeNumber = _uchiwakeNumber    '施工内訳№
                     Bikou = String.Empty
 

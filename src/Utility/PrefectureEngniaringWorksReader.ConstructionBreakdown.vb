@@ -60,7 +60,7 @@ Namespace Utility
                         ' Drops the last character, so "1230" becomes "123". An empty KoshuMeisai
                         ' makes Substring throw; the error is logged and the row is skipped.
                         ee.UchiwakeNumber = KoshuMeisai.Substring(0, KoshuMeisai.Length - 1) ' 末尾の0を切り落とす
-                        ee.MeisaGyoNumber = _BreakDownNumber
+                        ee.MeisaiGyoNumber = _BreakDownNumber
                         _constDetail.Add(ee)
                         ' _BreakDownNumber is a field, so line numbers keep counting across calls
                         ' and sheets.

@@ -561,7 +561,7 @@ Partial Public Class PrefectureEngniaringWorksReader
             detEntity.TypeNumber = Hent.TypeNumber
             detEntity.KoujiNumber = Hent.KoujiNumber
             detEntity.UchiwakeNumber = _uchiwakeNumber
-            detEntity.MeisaGyoNumber = number
+            detEntity.MeisaiGyoNumber = number
             ' The detail is added before its fields are filled, so an exception leaves a partial
             ' row in the list and returns False.
             _constDetail.Add(detEntity)

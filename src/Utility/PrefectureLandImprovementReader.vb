@@ -2151,7 +2151,7 @@ Public Class PrefectureLandImprovementReader
             Entity.KoujiNumber = Hent.KoujiNumber
             Entity.UchiwakeNumber = UchiwakeNumber
             '工事内訳行数取得
-            Entity.MeisaGyoNumber = number
+            Entity.MeisaiGyoNumber = number
 
 
             ' The summary text sits one column left of the name. It is used only as Bikou1 for
@@ -2263,7 +2263,7 @@ Public Class PrefectureLandImprovementReader
             Entity.KoujiNumber = Hent.KoujiNumber
             Entity.UchiwakeNumber = UchiwakeNumber
             '工事内訳行数取得
-            Entity.MeisaGyoNumber = number
+            Entity.MeisaiGyoNumber = number
 
 
             '名称取得
