@@ -45,7 +45,7 @@ Namespace Utility
                 Dim unit As String = String.Empty
                 Dim unitPrice As String = String.Empty
                 Dim suuryou As String = String.Empty
-                Dim lvAdd As Integer = 0
+                Dim extraRows As Integer = 0
                 Dim colLv As Integer = 0
                 Dim lv As Integer = Level
                 Dim wkMeisyou As String = String.Empty
@@ -69,37 +69,37 @@ Namespace Utility
                     Return True
                 End If
                 ' An item spans up to four rows: the name row, then the first of the next three
-                ' rows that has a unit. lvAdd ends as the number of extra rows used, e.g. 2 when
+                ' rows that has a unit. extraRows ends as the number of extra rows used, e.g. 2 when
                 ' the unit sits two rows below the name. It stays 3 when no unit is found.
-                lvAdd = 1
-                kikaku = _npo.GetCellString(row + lvAdd, columnIndex.Construction, True, False)
-                unit = _npo.GetCellString(row + lvAdd, columnIndex.Unit, True, False)
-                unitPrice = _npo.GetCellString(row + lvAdd, columnIndex.ItemPrice, True, False)
-                suuryou = _npo.GetCellString(row + lvAdd, columnIndex.Quantity, True, False)
+                extraRows = 1
+                kikaku = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
+                unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
+                unitPrice = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
+                suuryou = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
 
                 If unit.Equals(String.Empty) Then
-                    lvAdd = 2
+                    extraRows = 2
                     If wk単価.Equals(String.Empty) Then
                         ' The price reference is then taken from the row just above the unit row.
-                        wk単価 = _npo.GetCellString(row + lvAdd - 1, columnIndex.ItemPrice, True, False)
+                        wk単価 = _npo.GetCellString(row + extraRows - 1, columnIndex.ItemPrice, True, False)
                     End If
 
-                    unit = _npo.GetCellString(row + lvAdd, columnIndex.Unit, True, False)
-                    tekiyo1 = _npo.GetCellString(row + lvAdd, columnIndex.Construction, True, False)
-                    unitPrice = _npo.GetCellString(row + lvAdd, columnIndex.ItemPrice, True, False)
-                    suuryou = _npo.GetCellString(row + lvAdd, columnIndex.Quantity, True, False)
+                    unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
+                    tekiyo1 = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
+                    unitPrice = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
+                    suuryou = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
                 End If
 
                 If unit.Equals(String.Empty) Then
-                    lvAdd = 3
+                    extraRows = 3
                     If wk単価.Equals(String.Empty) Then
-                        wk単価 = _npo.GetCellString(row + lvAdd - 1, columnIndex.ItemPrice, True, False)
+                        wk単価 = _npo.GetCellString(row + extraRows - 1, columnIndex.ItemPrice, True, False)
                     End If
 
-                    unit = _npo.GetCellString(row + lvAdd, columnIndex.Unit, True, False)
-                    tekiyo1 = _npo.GetCellString(row + lvAdd, columnIndex.Construction, True, False)
-                    unitPrice = _npo.GetCellString(row + lvAdd, columnIndex.ItemPrice, True, False)
-                    suuryou = _npo.GetCellString(row + lvAdd, columnIndex.Quantity, True, False)
+                    unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
+                    tekiyo1 = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
+                    unitPrice = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
+                    suuryou = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
                 End If
 
                 If Not wkMeisyou.Equals(String.Empty) AndAlso
@@ -114,7 +114,7 @@ Namespace Utility
                 ' When one column separates Quantity and Unit, the quantity continues in that
                 ' column and its text is appended before it is read below.
                 If columnIndex.Unit - columnIndex.Quantity = 2 Then
-                    suuryou = suuryou & _npo.GetCellString(row + lvAdd, columnIndex.Quantity + 1, True, False)
+                    suuryou = suuryou & _npo.GetCellString(row + extraRows, columnIndex.Quantity + 1, True, False)
                 End If
 
                 Dim wk数量 As Decimal = 0
@@ -353,7 +353,7 @@ Namespace Utility
                 End If
                 ' row moves to the last row the item used. The lone ※ row is the only other place
                 ' row advances.
-                row = row + lvAdd
+                row = row + extraRows
 
             Catch ex As Exception
                 ' Any error is logged and the function returns False with row unchanged.
