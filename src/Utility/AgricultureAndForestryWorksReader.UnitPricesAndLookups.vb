@@ -35,7 +35,7 @@ Namespace Utility
                     wkTarget = _npo.GetCellString(row, 2, False, False) & _npo.GetCellString(row, 3, False, False)
                     If Not wkTarget.Equals(String.Empty) Then
                         Dim wkChangeLst() As String = Nothing
-                        Dim wUnit As Integer = 0
+                        Dim itemIndex As Integer = 0
                         Dim CheckFlg As Boolean = False
                         Dim AddFlg As Boolean = False
                         ' Tokenizes the text. A leading "[" starts item 0, and the "]" that closes
@@ -45,25 +45,25 @@ Namespace Utility
                         For i As Integer = 0 To wkTarget.Length - 1 Step 1
                             Select Case wkTarget.Substring(i, 1)
                                 Case "["
-                                    If Not AddFlg And wUnit = 0 Then
-                                        ReDim wkChangeLst(wUnit)
+                                    If Not AddFlg And itemIndex = 0 Then
+                                        ReDim wkChangeLst(itemIndex)
                                     ElseIf AddFlg And CheckFlg Then
-                                        wkChangeLst(wUnit) &= wkTarget.Substring(i, 1)
+                                        wkChangeLst(itemIndex) &= wkTarget.Substring(i, 1)
                                     End If
                                 Case "]"
                                     If AddFlg And CheckFlg Then
-                                        wkChangeLst(wUnit) &= wkTarget.Substring(i, 1)
+                                        wkChangeLst(itemIndex) &= wkTarget.Substring(i, 1)
                                     ElseIf CheckFlg = True Then
                                         Continue For
                                     Else
-                                        wUnit += 1
-                                        ReDim Preserve wkChangeLst(wUnit)
+                                        itemIndex += 1
+                                        ReDim Preserve wkChangeLst(itemIndex)
                                         AddFlg = False
                                     End If
                                 Case " ", "　"
                                     If AddFlg = True Then
-                                        wUnit += 1
-                                        ReDim Preserve wkChangeLst(wUnit)
+                                        itemIndex += 1
+                                        ReDim Preserve wkChangeLst(itemIndex)
                                         AddFlg = False
                                     Else
                                         Continue For
@@ -72,10 +72,10 @@ Namespace Utility
                                     If AddFlg = False Then
                                         CheckFlg = True
                                     Else
-                                        wkChangeLst(wUnit) &= wkTarget.Substring(i, 1)
+                                        wkChangeLst(itemIndex) &= wkTarget.Substring(i, 1)
                                     End If
                                 Case Else
-                                    wkChangeLst(wUnit) &= wkTarget.Substring(i, 1)
+                                    wkChangeLst(itemIndex) &= wkTarget.Substring(i, 1)
                                     AddFlg = True
                             End Select
                         Next
@@ -108,31 +108,31 @@ Namespace Utility
                     wkTarget = _npo.GetCellString(row, 4, False, False) & _npo.GetCellString(row, 5, False, False) & _npo.GetCellString(row, 6, False, False) & _npo.GetCellString(row, 7, False, False)
                     If Not wkTarget.Equals(String.Empty) Then
                         Dim wkChangeLst() As String = Nothing
-                        Dim wUnit As Integer = 0
+                        Dim itemIndex As Integer = 0
                         Dim CheckFlg As Boolean = False
                         Dim AddFlg As Boolean = False
                         For i As Integer = 0 To wkTarget.Length - 1 Step 1
                             Select Case wkTarget.Substring(i, 1)
                                 Case "["
-                                    If Not AddFlg And wUnit = 0 Then
-                                        ReDim wkChangeLst(wUnit)
+                                    If Not AddFlg And itemIndex = 0 Then
+                                        ReDim wkChangeLst(itemIndex)
                                     ElseIf AddFlg And CheckFlg Then
-                                        wkChangeLst(wUnit) &= wkTarget.Substring(i, 1)
+                                        wkChangeLst(itemIndex) &= wkTarget.Substring(i, 1)
                                     End If
                                 Case "]"
                                     If AddFlg And CheckFlg Then
-                                        wkChangeLst(wUnit) &= wkTarget.Substring(i, 1)
+                                        wkChangeLst(itemIndex) &= wkTarget.Substring(i, 1)
                                     ElseIf CheckFlg = True Then
                                         Continue For
                                     Else
-                                        wUnit += 1
-                                        ReDim Preserve wkChangeLst(wUnit)
+                                        itemIndex += 1
+                                        ReDim Preserve wkChangeLst(itemIndex)
                                         AddFlg = False
                                     End If
                                 Case " ", "　"
                                     If AddFlg = True Then
-                                        wUnit += 1
-                                        ReDim Preserve wkChangeLst(wUnit)
+                                        itemIndex += 1
+                                        ReDim Preserve wkChangeLst(itemIndex)
                                         AddFlg = False
                                     Else
                                         Continue For
@@ -141,10 +141,10 @@ Namespace Utility
                                     If AddFlg = False Then
                                         CheckFlg = True
                                     Else
-                                        wkChangeLst(wUnit) &= wkTarget.Substring(i, 1)
+                                        wkChangeLst(itemIndex) &= wkTarget.Substring(i, 1)
                                     End If
                                 Case Else
-                                    wkChangeLst(wUnit) &= wkTarget.Substring(i, 1)
+                                    wkChangeLst(itemIndex) &= wkTarget.Substring(i, 1)
                                     AddFlg = True
                             End Select
                         Next
