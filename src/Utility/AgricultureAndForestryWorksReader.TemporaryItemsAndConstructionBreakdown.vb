@@ -37,7 +37,7 @@ Namespace Utility
             ' before it.
             Static kubunBfr As KoujiUchiwakeKEntity = Nothing
             Static levelSpace(6) As Integer
-            Static colLvScnd As Integer = 0
+            Static headingIndent As Integer = 0
             Try
                 Dim constructionText As String = String.Empty
                 Dim kikaku As String = String.Empty
@@ -46,7 +46,7 @@ Namespace Utility
                 Dim unitPrice As String = String.Empty
                 Dim suuryou As String = String.Empty
                 Dim extraRows As Integer = 0
-                Dim colLv As Integer = 0
+                Dim indent As Integer = 0
                 Dim lv As Integer = Level
                 Dim wkMeisyou As String = String.Empty
 
@@ -156,9 +156,9 @@ Namespace Utility
                         Exit For
                     End If
                     If val = " " Then
-                        colLv = colLv + 1
+                        indent = indent + 1
                     Else
-                        colLv = colLv + 2
+                        indent = indent + 2
                     End If
                 Next
 
@@ -214,11 +214,11 @@ Namespace Utility
                         ' the latest heading goes one level below Level. Otherwise it takes the
                         ' first level whose recorded indentation is at least its own, and keeps
                         ' Level if there is none.
-                        If colLv > colLvScnd Then
+                        If indent > headingIndent Then
                             lv = lv + 1
-                        ElseIf colLv <= colLvScnd Then
+                        ElseIf indent <= headingIndent Then
                             For i As Integer = 1 To 6
-                                If colLv <= levelSpace(i) Then
+                                If indent <= levelSpace(i) Then
                                     lv = i
                                     Exit For
                                 End If
@@ -228,7 +228,7 @@ Namespace Utility
                         ' Any other first character marks a detail row at level 6.
                         lv = 6
                 End Select
-                levelSpace(lv) = colLv
+                levelSpace(lv) = indent
                 ' Entering level n adds one block at n and zeroes the deeper block counters and
                 ' the detail number. For example, {2,3,1,0,0} and a level-2 row give {2,4,0,0,0}.
                 ' Level 6 only adds to the detail number. Headings also set the indentation that
@@ -241,29 +241,29 @@ Namespace Utility
                         blockInfo(3) = 0
                         blockInfo(4) = 0
                         lastDetailNumber = 0
-                        colLvScnd = colLv
+                        headingIndent = indent
                     Case 2
                         blockInfo(1) += 1
                         blockInfo(2) = 0
                         blockInfo(3) = 0
                         blockInfo(4) = 0
                         lastDetailNumber = 0
-                        colLvScnd = colLv
+                        headingIndent = indent
                     Case 3
                         blockInfo(2) += 1
                         blockInfo(3) = 0
                         blockInfo(4) = 0
                         lastDetailNumber = 0
-                        colLvScnd = colLv
+                        headingIndent = indent
                     Case 4
                         blockInfo(3) += 1
                         blockInfo(4) = 0
                         lastDetailNumber = 0
-                        colLvScnd = colLv
+                        headingIndent = indent
                     Case 5
                         blockInfo(4) += 1
                         lastDetailNumber = 0
-                        colLvScnd = colLv
+                        headingIndent = indent
                     Case 6
                         lastDetailNumber = lastDetailNumber + 1
                 End Select
