@@ -34,7 +34,7 @@ Namespace Utility
                 Dim Kt As String = String.Empty
                 Dim Sr As Decimal = 0
                 Dim Tn As String = String.Empty
-                Dim NextStep1 As Integer = 0
+                Dim extraRows As Integer = 0
                 Dim Sn As Integer = 0
                 Dim importCls As New PdfImportCommon
 
@@ -104,14 +104,14 @@ Namespace Utility
                             unit = _npo.GetCellString(row, columnIndex.Unit, True, False)
                             If Not unit.Equals(String.Empty) Then
 
-                                NextStep1 = 0
+                                extraRows = 0
 
                                 ' When the unit is on the name row, the code is taken from the row
                                 ' above, replacing the value read from this row.
                                 Ty = _npo.GetCellString(row - 1, columnIndex.ItemPrice, True, False)
-                                unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
-                                Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
-                                Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
+                                unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
+                                Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
+                                Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
 
                                 Kk = ""
                                 Ts = ""
@@ -129,44 +129,44 @@ Namespace Utility
 
                             Else
 
-                                ' The item's data can sit on any of the next four rows. NextStep1
+                                ' The item's data can sit on any of the next four rows. extraRows
                                 ' ends as the offset of the first row with a unit (or 4 if none
                                 ' has one), and row is advanced by it once the level is set.
-                                NextStep1 = 1
+                                extraRows = 1
 
                                 ' With no code on the name row, the code spans two cells of the
                                 ' next row. Otherwise that cell is the remark Kt.
                                 If Ty.Equals(String.Empty) Then
-                                    Ty = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False) & _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice + 1, True, False)
+                                    Ty = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False) & _npo.GetCellString(row + extraRows, columnIndex.ItemPrice + 1, True, False)
                                 Else
-                                    Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
+                                    Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
                                 End If
 
-                                Kk = _npo.GetCellString(row + NextStep1, columnIndex.Construction, True, False)
-                                unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
-                                Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
+                                Kk = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
+                                unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
+                                Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
 
                                 If unit.Equals(String.Empty) Then
 
-                                    NextStep1 = 2
+                                    extraRows = 2
 
-                                    unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
+                                    unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
                                     If Kk.Equals(String.Empty) Then
-                                        Kk = _npo.GetCellString(row + NextStep1, columnIndex.Construction, True, False)
+                                        Kk = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
                                     End If
                                     If Ty.Equals(String.Empty) Then
-                                        Ty = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False) & _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice + 1, True, False)
+                                        Ty = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False) & _npo.GetCellString(row + extraRows, columnIndex.ItemPrice + 1, True, False)
                                     Else
-                                        Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
+                                        Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
                                     End If
 
-                                    Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
+                                    Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
 
                                     If Not unit.Equals(String.Empty) Then
                                         If Tn.Equals(String.Empty) Then
                                             If IsNumeric(Ts) Then
                                                 '直上が備考行の場合
-                                                Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity - 1, True, False)
+                                                Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity - 1, True, False)
                                                 Ts = ""
                                             Else
                                                 Dim siyou_length As Integer = Len(Ts)
@@ -205,19 +205,19 @@ Namespace Utility
                                 ' From the third row on, Ts and Kt are replaced by that row's
                                 ' values, not merged with them.
                                 If unit.Equals(String.Empty) Then
-                                    NextStep1 = 3
-                                    unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
-                                    Ts = _npo.GetCellString(row + NextStep1, columnIndex.Construction, True, False)
-                                    Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
-                                    Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
+                                    extraRows = 3
+                                    unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
+                                    Ts = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
+                                    Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
+                                    Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
                                 End If
 
                                 If unit.Equals(String.Empty) Then
-                                    NextStep1 = 4
-                                    unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
-                                    Ts = _npo.GetCellString(row + NextStep1, columnIndex.Construction, True, False)
-                                    Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
-                                    Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
+                                    extraRows = 4
+                                    unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
+                                    Ts = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
+                                    Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
+                                    Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
                                 End If
 
                                 ' When the unit column is two columns after quantity, the quantity
@@ -226,7 +226,7 @@ Namespace Utility
                                 ' text that is not numeric is read as below (empty gives 0).
                                 If columnIndex.Unit - columnIndex.Quantity = 2 Then
                                     'マニラの場合は数量
-                                    Tn = Tn + _npo.GetCellString(row + NextStep1, columnIndex.Quantity + 1, True, False)
+                                    Tn = Tn + _npo.GetCellString(row + extraRows, columnIndex.Quantity + 1, True, False)
                                 End If
 
                                 '単位をTnに設定されて場合
@@ -273,7 +273,7 @@ Namespace Utility
 
                             ' In this layout the name row ends with a five-character code. A
                             ' trailing half-width or full-width comma is removed first.
-                            NextStep1 = 1
+                            extraRows = 1
                             Sn = wStr.Length
 
                             '最後が","の場合は削除
@@ -298,29 +298,29 @@ Namespace Utility
 
                             ' Up to three following rows are probed for the unit. Kt keeps the
                             ' first non-empty remark.
-                            unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
-                            Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
+                            unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
+                            Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
 
                             If unit.Equals(String.Empty) Then
-                                NextStep1 = 2
-                                unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
-                                Ts = _npo.GetCellString(row + NextStep1, columnIndex.Construction, True, False)
+                                extraRows = 2
+                                unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
+                                Ts = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
 
                                 If Kt.Equals(String.Empty) Then
-                                    Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
+                                    Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
                                 End If
 
                                 If unit.Equals(String.Empty) Then
-                                    NextStep1 = 3
-                                    unit = _npo.GetCellString(row + NextStep1, columnIndex.Unit, True, False)
+                                    extraRows = 3
+                                    unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
                                     If Kt.Equals(String.Empty) Then
-                                        Kt = _npo.GetCellString(row + NextStep1, columnIndex.ItemPrice, True, False)
+                                        Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
                                     End If
                                 End If
 
                             End If
                             ' The quantity is read from the row where the probing stopped.
-                            Tn = _npo.GetCellString(row + NextStep1, columnIndex.Quantity, True, False)
+                            Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
 
                             '単位をKnに設定されて場合
                             If InStr(Tn, " ") > 0 Then
@@ -349,7 +349,7 @@ Namespace Utility
 
                             If columnIndex.Unit - columnIndex.Quantity = 2 Then
                                 'マニラの場合は数量
-                                Tn = Tn + _npo.GetCellString(row + NextStep1, columnIndex.Quantity + 1, True, False)
+                                Tn = Tn + _npo.GetCellString(row + extraRows, columnIndex.Quantity + 1, True, False)
                             End If
 
                             If IsNumeric(Tn) Then
@@ -413,7 +413,7 @@ Namespace Utility
 
                         End If
                     Next
-                    row = row + NextStep1
+                    row = row + extraRows
 
                 ElseIf (_DirectFlg = 1 AndAlso CommonFunctions.MatchingValues( _
                                     wStr _
@@ -463,7 +463,7 @@ Namespace Utility
 
                     _SkipFlg = False
 
-                    row = row + NextStep1
+                    row = row + extraRows
 
 
                 ElseIf Ty.Equals(String.Empty) Then
@@ -503,14 +503,14 @@ Namespace Utility
 
                     _SkipFlg = False
 
-                    row = row + NextStep1
+                    row = row + extraRows
 
 
                 ElseIf Ty.Substring(0, 1).Equals("K") Then
 
                     _Level = 1
                     _SkipFlg = False
-                    row = row + NextStep1
+                    row = row + extraRows
 
                 ElseIf Not _SkipFlg Then
                     Dim tyariTy1 As String = String.Empty
@@ -640,7 +640,7 @@ Namespace Utility
                         End If
 
                     End If
-                    row = row + NextStep1
+                    row = row + extraRows
                 End If
 
                 ' A row one level below a detail line (6) is a detail line too.
