@@ -17,12 +17,12 @@ Namespace Utility
             Try
 
                 ' These Static locals are kept per reader instance across calls, so one sheet's
-                ' rows share state. Unp(0..4) counts blocks at levels 1 to 5, Kn counts detail
-                ' rows at level 6, _Space(n) holds the last indent seen at level n, _Level is the
-                ' current level, and _BeforeSpace is the indent of the last heading row.
+                ' rows share state. blockNumbers(0..4) counts blocks at levels 1 to 5, meisai counts
+                ' detail rows at level 6, _Space(n) holds the last indent seen at level n, _Level is
+                ' the current level, and _BeforeSpace is the indent of the last heading row.
                 Static Hs As KoujiUchiwakeDEntity = Nothing
-                Static Unp(4) As Integer
-                Static Kn As Integer = 0
+                Static blockNumbers(4) As Integer
+                Static meisai As Integer = 0
                 Static _Space(6) As Integer
                 Static _Level As Integer = 0
                 Static _BeforeSpace As Integer = 0
@@ -650,48 +650,48 @@ Namespace Utility
                 ' map a later indent back to this level.
                 _Space(_Level) = Sn
 
-                ' A heading at level n increments Unp(n-1), zeroes every deeper counter and Kn,
-                ' and becomes the new reference indent. Level 6 only increments Kn, so detail rows
-                ' never move _BeforeSpace. For example, levels 1, 2, 6, 6, 2 leave Unp(1) = 2 and Kn
-                ' = 0.
+                ' A heading at level n increments blockNumbers(n-1), zeroes every deeper counter and
+                ' meisai, and becomes the new reference indent. Level 6 only increments meisai, so
+                ' detail rows never move _BeforeSpace. For example, levels 1, 2, 6, 6, 2 leave
+                ' blockNumbers(1) = 2 and meisai = 0.
                 Select Case _Level
                     Case 1
-                        Unp(0) = Unp(0) + 1
-                        Unp(1) = 0
-                        Unp(2) = 0
-                        Unp(3) = 0
-                        Unp(4) = 0
-                        Kn = 0
+                        blockNumbers(0) = blockNumbers(0) + 1
+                        blockNumbers(1) = 0
+                        blockNumbers(2) = 0
+                        blockNumbers(3) = 0
+                        blockNumbers(4) = 0
+                        meisai = 0
                         _BeforeSpace = Sn
 
                     Case 2
-                        Unp(1) = Unp(1) + 1
-                        Unp(2) = 0
-                        Unp(3) = 0
-                        Unp(4) = 0
-                        Kn = 0
+                        blockNumbers(1) = blockNumbers(1) + 1
+                        blockNumbers(2) = 0
+                        blockNumbers(3) = 0
+                        blockNumbers(4) = 0
+                        meisai = 0
                         _BeforeSpace = Sn
 
                     Case 3
-                        Unp(2) = Unp(2) + 1
-                        Unp(3) = 0
-                        Unp(4) = 0
-                        Kn = 0
+                        blockNumbers(2) = blockNumbers(2) + 1
+                        blockNumbers(3) = 0
+                        blockNumbers(4) = 0
+                        meisai = 0
                         _BeforeSpace = Sn
 
                     Case 4
-                        Unp(3) = Unp(3) + 1
-                        Unp(4) = 0
-                        Kn = 0
+                        blockNumbers(3) = blockNumbers(3) + 1
+                        blockNumbers(4) = 0
+                        meisai = 0
                         _BeforeSpace = Sn
 
                     Case 5
-                        Unp(4) = Unp(4) + 1
-                        Kn = 0
+                        blockNumbers(4) = blockNumbers(4) + 1
+                        meisai = 0
                         _BeforeSpace = Sn
 
                     Case 6
-                        Kn = Kn + 1
+                        meisai = meisai + 1
 
                 End Select
 
@@ -713,13 +713,13 @@ Namespace Utility
                     ' is read.
                     number = number + 1
                     Hs.Number = number
-                    Hs.MeisaiNumber = Kn
-                    Hs.BlockNumber1 = Unp(0)
-                    Hs.BlockNumber2 = Unp(1)
-                    Hs.BlockNumber3 = Unp(2)
-                    Hs.BlockNumber4 = Unp(3)
-                    Hs.BlockNumber5 = Unp(4)
-                    Hs.KousyuNumber = GetKindOfConstructionNumber(Unp, Kn)
+                    Hs.MeisaiNumber = meisai
+                    Hs.BlockNumber1 = blockNumbers(0)
+                    Hs.BlockNumber2 = blockNumbers(1)
+                    Hs.BlockNumber3 = blockNumbers(2)
+                    Hs.BlockNumber4 = blockNumbers(3)
+                    Hs.BlockNumber5 = blockNumbers(4)
+                    Hs.KousyuNumber = GetKindOfConstructionNumber(blockNumbers, meisai)
                     ' The name is cut to 100 characters.
                     Hs.Meisyo = Tortalix.Standard.CommonFunctions.Substring(meisyoStr, 0, 100)
 
@@ -814,7 +814,7 @@ Namespace Utility
 
                                 If _Level < 6 Then
                                     '下層の明細処理を実施
-                                    If GetWorkClassItem(itemPriceSheetStart, work_bikou, Unp, number, _Level, Kn) Then
+                                    If GetWorkClassItem(itemPriceSheetStart, work_bikou, blockNumbers, number, _Level, meisai) Then
                                         ' GetWorkClassItem reads other sheets through _npo. This
                                         ' sheet must be selected again before the caller reads the
                                         ' next row, and it is reselected only when that call
