@@ -33,7 +33,7 @@ Namespace Utility
                 Dim Ty As String = String.Empty
                 Dim Kt As String = String.Empty
                 Dim Sr As Decimal = 0
-                Dim Tn As String = String.Empty
+                Dim suryoString As String = String.Empty
                 Dim extraRows As Integer = 0
                 Dim Sn As Integer = 0
                 Dim importCls As New PdfImportCommon
@@ -111,17 +111,17 @@ Namespace Utility
                                 Ty = _npo.GetCellString(row - 1, columnIndex.ItemPrice, True, False)
                                 unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
                                 Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
-                                Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
+                                suryoString = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
 
                                 Kk = ""
                                 Ts = ""
 
-                                If IsNumeric(Tn) Then
-                                    Sr = CDec(Tn)
+                                If IsNumeric(suryoString) Then
+                                    Sr = CDec(suryoString)
                                 Else
-                                    For i = 1 To Tn.Length
-                                        If IsNumeric(Tn.Substring(i, Tn.Length - i)) Then
-                                            Sr = CDec(Tn.Substring(i, Tn.Length - i))
+                                    For i = 1 To suryoString.Length
+                                        If IsNumeric(suryoString.Substring(i, suryoString.Length - i)) Then
+                                            Sr = CDec(suryoString.Substring(i, suryoString.Length - i))
                                             Exit For
                                         End If
                                     Next
@@ -144,7 +144,7 @@ Namespace Utility
 
                                 Kk = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
                                 unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
-                                Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
+                                suryoString = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
 
                                 If unit.Equals(String.Empty) Then
 
@@ -160,13 +160,13 @@ Namespace Utility
                                         Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
                                     End If
 
-                                    Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
+                                    suryoString = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
 
                                     If Not unit.Equals(String.Empty) Then
-                                        If Tn.Equals(String.Empty) Then
+                                        If suryoString.Equals(String.Empty) Then
                                             If IsNumeric(Ts) Then
                                                 '直上が備考行の場合
-                                                Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity - 1, True, False)
+                                                suryoString = _npo.GetCellString(row + extraRows, columnIndex.Quantity - 1, True, False)
                                                 Ts = ""
                                             Else
                                                 Dim siyou_length As Integer = Len(Ts)
@@ -192,7 +192,7 @@ Namespace Utility
                                                     Next
                                                     '文字数を算出
                                                     su_length = Len(yobi)
-                                                    Tn = yobi
+                                                    suryoString = yobi
                                                     '仕様の次のレイアウト読込開始
                                                     Ts = Mid(Ts, 1, siyou_length - su_length)
                                                 End If
@@ -209,7 +209,7 @@ Namespace Utility
                                     unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
                                     Ts = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
                                     Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
-                                    Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
+                                    suryoString = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
                                 End If
 
                                 If unit.Equals(String.Empty) Then
@@ -217,7 +217,7 @@ Namespace Utility
                                     unit = _npo.GetCellString(row + extraRows, columnIndex.Unit, True, False)
                                     Ts = _npo.GetCellString(row + extraRows, columnIndex.Construction, True, False)
                                     Kt = _npo.GetCellString(row + extraRows, columnIndex.ItemPrice, True, False)
-                                    Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
+                                    suryoString = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
                                 End If
 
                                 ' When the unit column is two columns after quantity, the quantity
@@ -226,43 +226,43 @@ Namespace Utility
                                 ' text that is not numeric is read as below (empty gives 0).
                                 If columnIndex.Unit - columnIndex.Quantity = 2 Then
                                     'マニラの場合は数量
-                                    Tn = Tn + _npo.GetCellString(row + extraRows, columnIndex.Quantity + 1, True, False)
+                                    suryoString = suryoString + _npo.GetCellString(row + extraRows, columnIndex.Quantity + 1, True, False)
                                 End If
 
-                                '単位をTnに設定されて場合
-                                If InStr(Tn, " ") > 0 Then
+                                '単位をsuryoStringに設定されて場合
+                                If InStr(suryoString, " ") > 0 Then
                                     Dim BLANK_FLG As Boolean = False
                                     Dim WK_TEIGI As String = String.Empty
                                     Dim WK_SURYO As String = String.Empty
 
-                                    For i = 0 To Tn.Length - 1
+                                    For i = 0 To suryoString.Length - 1
 
-                                        If Tn.Substring(i, 1) = " " Then
+                                        If suryoString.Substring(i, 1) = " " Then
                                             BLANK_FLG = True
                                         Else
 
                                             If BLANK_FLG Then
-                                                WK_SURYO = WK_SURYO & Tn.Substring(i, 1)
+                                                WK_SURYO = WK_SURYO & suryoString.Substring(i, 1)
                                             Else
-                                                WK_TEIGI = WK_TEIGI & Tn.Substring(i, 1)
+                                                WK_TEIGI = WK_TEIGI & suryoString.Substring(i, 1)
                                             End If
 
                                         End If
 
                                     Next
 
-                                    Tn = WK_SURYO
+                                    suryoString = WK_SURYO
                                     Ts = Ts & WK_TEIGI
 
                                 End If
 
                                 '数量が数値になるまで繰り返し
-                                If IsNumeric(Tn) Then
-                                    Sr = CDec(Tn)
+                                If IsNumeric(suryoString) Then
+                                    Sr = CDec(suryoString)
                                 Else
-                                    For i = 1 To Tn.Length
-                                        If IsNumeric(Tn.Substring(i, Tn.Length - i)) Then
-                                            Sr = CDec(Tn.Substring(i, Tn.Length - i))
+                                    For i = 1 To suryoString.Length
+                                        If IsNumeric(suryoString.Substring(i, suryoString.Length - i)) Then
+                                            Sr = CDec(suryoString.Substring(i, suryoString.Length - i))
                                             Exit For
                                         End If
                                     Next
@@ -320,44 +320,44 @@ Namespace Utility
 
                             End If
                             ' The quantity is read from the row where the probing stopped.
-                            Tn = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
+                            suryoString = _npo.GetCellString(row + extraRows, columnIndex.Quantity, True, False)
 
-                            '単位をKnに設定されて場合
-                            If InStr(Tn, " ") > 0 Then
+                            '単位をsuryoStringに設定されて場合
+                            If InStr(suryoString, " ") > 0 Then
                                 Dim BLANK_FLG As Boolean = False
                                 Dim WK_TEIGI As String = String.Empty
                                 Dim WK_SURYO As String = String.Empty
 
-                                For i = 0 To Tn.Length - 1
-                                    If Tn.Substring(i, 1) = " " Then
+                                For i = 0 To suryoString.Length - 1
+                                    If suryoString.Substring(i, 1) = " " Then
                                         BLANK_FLG = True
                                     Else
 
                                         If BLANK_FLG Then
-                                            WK_SURYO = WK_SURYO & Tn.Substring(i, 1)
+                                            WK_SURYO = WK_SURYO & suryoString.Substring(i, 1)
                                         Else
-                                            WK_TEIGI = WK_TEIGI & Tn.Substring(i, 1)
+                                            WK_TEIGI = WK_TEIGI & suryoString.Substring(i, 1)
                                         End If
 
                                     End If
                                 Next
 
-                                Tn = WK_SURYO
+                                suryoString = WK_SURYO
                                 Ts = Ts & WK_TEIGI
 
                             End If
 
                             If columnIndex.Unit - columnIndex.Quantity = 2 Then
                                 'マニラの場合は数量
-                                Tn = Tn + _npo.GetCellString(row + extraRows, columnIndex.Quantity + 1, True, False)
+                                suryoString = suryoString + _npo.GetCellString(row + extraRows, columnIndex.Quantity + 1, True, False)
                             End If
 
-                            If IsNumeric(Tn) Then
-                                Sr = CDec(Tn)
+                            If IsNumeric(suryoString) Then
+                                Sr = CDec(suryoString)
                             Else
-                                For i = 1 To Tn.Length
-                                    If IsNumeric(Tn.Substring(i, Tn.Length - i)) Then
-                                        Sr = CDec(Tn.Substring(i, Tn.Length - i))
+                                For i = 1 To suryoString.Length
+                                    If IsNumeric(suryoString.Substring(i, suryoString.Length - i)) Then
+                                        Sr = CDec(suryoString.Substring(i, suryoString.Length - i))
                                         Exit For
                                     End If
                                 Next
