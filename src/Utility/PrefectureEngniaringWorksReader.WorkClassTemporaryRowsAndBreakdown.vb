@@ -32,23 +32,23 @@ Namespace Utility
 
                 Dim data As String = String.Empty
                 Dim pc As New PdfImportCommon
-                Dim note As String = String.Empty
+                Dim name As String = String.Empty
 
                 '項目内容のAからCまで
                 For i As Integer = 1 To columnIndex.KindOfConstructionMax
                     ' Joins this row's name columns into one string. The same text, cut to 100
                     ' characters, becomes the row name.
-                    note &= _npo.GetCellString(row, i, True, True)
+                    name &= _npo.GetCellString(row, i, True, True)
                 Next
 
                 ' The per-unit total line is the only row that makes this function return True.
                 ' Every other path returns False.
-                If note.Equals("＊＊＊単位当り計＊＊＊") Then
+                If name.Equals("＊＊＊単位当り計＊＊＊") Then
                     Return True
                 End If
 
-                Dim specialKind As String = _npo.GetCellString(row, columnIndex.Note)
-                Dim matchVal As String = CommonFunctions.Substring(specialKind, 0, 1)
+                Dim note As String = _npo.GetCellString(row, columnIndex.Note)
+                Dim matchVal As String = CommonFunctions.Substring(note, 0, 1)
 
                 Select Case matchVal
                     Case "#"
@@ -102,7 +102,7 @@ Namespace Utility
                         st_prev.BlockNumber4 = st_blockIndexs(3)
                         st_prev.BlockNumber5 = st_blockIndexs(4)
                         st_prev.KousyuNumber = GetKindOfConstructionNumber(st_blockIndexs, st_meisaiNumber)
-                        st_prev.Meisyo = CommonFunctions.Substring(note, 0, 100)
+                        st_prev.Meisyo = CommonFunctions.Substring(name, 0, 100)
                         st_prev.KeijyoRitsu = 1
                         st_prev.Roumu = 1
                         st_prev.KeihiKubun = st_prevKeihiKubun
@@ -110,9 +110,9 @@ Namespace Utility
                         If CommonFunctions.MatchingValues(matchVal, "S", "V") Then
                             ' For S and V only the first 6 characters, trimmed, go to Bikou1.
                             ' Other kinds keep 9.
-                            Dim tekiyou1 As String = CommonFunctions.Substring(specialKind, 0, 6).Trim
-                            Dim tekiyou3 As String = String.Empty
-                            Dim addCommemt As String = String.Empty
+                            Dim tekiyou1 As String = CommonFunctions.Substring(note, 0, 6).Trim
+                            Dim tableNumber As String = String.Empty
+                            Dim bikou3 As String = String.Empty
                             Dim isAddCommnet As Boolean = False
                             Dim index As Integer = row
                             ' Scans down the Note column starting at this row. Text from the first
@@ -123,19 +123,19 @@ Namespace Utility
                             Do
                                 data = _npo.GetCellString(index, columnIndex.Note, False, True)
                                 If data.Contains("=") Then
-                                    addCommemt &= data
+                                    bikou3 &= data
                                     isAddCommnet = True
                                 Else
                                     If CommonFunctions.Substring(data, data.Length - 2).Equals("号表") Then
                                         ' Takes the last 8 characters, keeps the first 6 and drops
                                         ' the hyphens. For example, "A-12-34号表" gives "-12-34",
                                         ' then "1234", which is stored as "施工1234号".
-                                        tekiyou3 = CommonFunctions.Substring(data, data.Length - 8)
-                                        tekiyou3 = CommonFunctions.Substring(tekiyou3, 0, 6).Replace("-", String.Empty)
+                                        tableNumber = CommonFunctions.Substring(data, data.Length - 8)
+                                        tableNumber = CommonFunctions.Substring(tableNumber, 0, 6).Replace("-", String.Empty)
                                         Exit Do
                                     Else
                                         If isAddCommnet Then
-                                            addCommemt &= data
+                                            bikou3 &= data
                                         End If
                                     End If
                                 End If
@@ -145,12 +145,12 @@ Namespace Utility
                                 index += 1
                             Loop While index <= _npo.LastRowNum
                             st_prev.Bikou1 = tekiyou1
-                            If Not tekiyou3.Equals(String.Empty) Then
-                                st_prev.Bikou2 = String.Format("施工{0}号", tekiyou3)
+                            If Not tableNumber.Equals(String.Empty) Then
+                                st_prev.Bikou2 = String.Format("施工{0}号", tableNumber)
                             End If
-                            st_prev.Bikou3 = addCommemt
+                            st_prev.Bikou3 = bikou3
                         Else
-                            st_prev.Bikou1 = CommonFunctions.Substring(specialKind, 0, 9)
+                            st_prev.Bikou1 = CommonFunctions.Substring(note, 0, 9)
                         End If
 
                         st_prevKindOfConstructionKind = matchVal
@@ -173,7 +173,7 @@ Namespace Utility
                         ' The level picks which block counter advances. Deeper counters go back to
                         ' zero and shallower ones keep their value, e.g. {0,2,1,3,0} at level 3
                         ' becomes {0,2,2,0,0}. Level 1 and any other value change nothing.
-                        Dim level As Integer = GetKindOfConstructionLevel(1, specialKind)
+                        Dim level As Integer = GetKindOfConstructionLevel(1, note)
                         Select Case level
                             Case 2
                                 st_blockIndexs(1) += 1
@@ -197,7 +197,7 @@ Namespace Utility
                         st_prev.BlockNumber4 = st_blockIndexs(3)
                         st_prev.BlockNumber5 = st_blockIndexs(4)
                         st_prev.KousyuNumber = GetKindOfConstructionNumber(st_blockIndexs, st_meisaiNumber)
-                        st_prev.Meisyo = CommonFunctions.Substring(note, 0, 100)
+                        st_prev.Meisyo = CommonFunctions.Substring(name, 0, 100)
                         For index As Integer = 1 To columnIndex.KindOfConstructionMax
                             ' The specification comes from the row below the heading, across the
                             ' same name columns.
@@ -240,7 +240,7 @@ Namespace Utility
 
                         st_prev.Suryo1 = Convert.ToDouble(quantity)
                         st_prev.Suryo2 = "0.000"
-                        st_prev.Bikou1 = CommonFunctions.Substring(specialKind, 0, 9)
+                        st_prev.Bikou1 = CommonFunctions.Substring(note, 0, 9)
                         st_prev.TikuCode = Hent.TikuCode
                         st_prevKindOfConstructionKind = matchVal
                         ' Items under this heading start with this category until a "#" row
@@ -250,16 +250,16 @@ Namespace Utility
                     Case Else
                         ' "M" is not in this list, so rows after an M item are not merged into it.
                         If CommonFunctions.MatchingValues(st_prevKindOfConstructionKind, "F", "R", "S", "T", "V", "W") Then
-                            If Not note.Equals(String.Empty) Then
-                                ' The first note line becomes the specification. Later lines are
+                            If Not name.Equals(String.Empty) Then
+                                ' The first name line becomes the specification. Later lines are
                                 ' appended to Tekiyo1, separated by a single space.
                                 If st_prev.Kikaku.Equals(String.Empty) Then
-                                    st_prev.Kikaku = note
+                                    st_prev.Kikaku = name
                                 Else
                                     If Not st_prev.Tekiyo1.Equals(String.Empty) Then
                                         st_prev.Tekiyo1 &= Space(1)
                                     End If
-                                    st_prev.Tekiyo1 &= note
+                                    st_prev.Tekiyo1 &= name
                                 End If
                             End If
                             data = pc.DeleteUnnecessaryCharacter(_npo.GetCellString(row, columnIndex.Quantity, False, True), PdfImportCommon.DeleteCharacterPattern.Six)
