@@ -30,15 +30,15 @@ Partial Public Class PrefectureEngniaringWorksReader
         Static item As String = String.Empty
         Static keihiKubun As String = "10110000"
         Static KousyuNumber As Integer = 0
-        '項目ブロックであることを確認
-        Static blankBlock As Integer = 0
+        '明細番号
+        Static meisaiNumber As Integer = 0
         Static pendingQuantity As Double = 0
         Static renshoFlag As Boolean = False
         ' A row that fails gives back the block counters, expense code and detail counter it
         ' changed, so the rows after it do not follow a record that was dropped.
         Dim lastIdx() As Integer = CType(idx.Clone(), Integer())
         Dim lastKeihiKubun As String = keihiKubun
-        Dim lastBlankBlock As Integer = blankBlock
+        Dim lastMeisaiNumber As Integer = meisaiNumber
 
         Try
 
@@ -101,12 +101,12 @@ Partial Public Class PrefectureEngniaringWorksReader
                     number += 1
                     item = String.Empty
                     keihiKubun = String.Empty
-                    blankBlock = 0
+                    meisaiNumber = 0
                     kousyuname = s
 
 
                     KoujiUchiwakeK0.Number = number '番号
-                    KoujiUchiwakeK0.MeisaiNumber = blankBlock '明細番号
+                    KoujiUchiwakeK0.MeisaiNumber = meisaiNumber '明細番号
                     ' A new top-level block advances the first counter and clears the four below
                     ' it.
                     idx(0) += 1
@@ -120,7 +120,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                     KoujiUchiwakeK0.BlockNumber3 = idx(2)
                     KoujiUchiwakeK0.BlockNumber4 = idx(3)
                     KoujiUchiwakeK0.BlockNumber5 = idx(4)
-                    KoujiUchiwakeK0.KousyuNumber = GetKindOfConstructionNumber(idx, blankBlock) '工種No.
+                    KoujiUchiwakeK0.KousyuNumber = GetKindOfConstructionNumber(idx, meisaiNumber) '工種No.
                     KoujiUchiwakeK0.Meisyo = CommonFunctions.Substring(s, 0, 100)
                     KoujiUchiwakeK0.Suryo1 = "1.000"    '数量１
                     KoujiUchiwakeK0.Suryo2 = "0.000"    ' 数量２
@@ -150,10 +150,10 @@ Partial Public Class PrefectureEngniaringWorksReader
                     number += 1
                     item = String.Empty
                     keihiKubun = String.Empty
-                    blankBlock = 0
+                    meisaiNumber = 0
 
                     KoujiUchiwakeK0.Number = number '番号
-                    KoujiUchiwakeK0.MeisaiNumber = blankBlock '明細番号
+                    KoujiUchiwakeK0.MeisaiNumber = meisaiNumber '明細番号
 
                     Dim indexLevel As Integer = GetKindOfConstructionLevel(2, note)      '工種階層No.
                     ' Levels 2 to 5 advance that block counter and clear the deeper ones. Any
@@ -181,7 +181,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                     KoujiUchiwakeK0.BlockNumber3 = idx(2)
                     KoujiUchiwakeK0.BlockNumber4 = idx(3)
                     KoujiUchiwakeK0.BlockNumber5 = idx(4)
-                    KoujiUchiwakeK0.KousyuNumber = GetKindOfConstructionNumber(idx, blankBlock) '工種No.
+                    KoujiUchiwakeK0.KousyuNumber = GetKindOfConstructionNumber(idx, meisaiNumber) '工種No.
                     KoujiUchiwakeK0.Meisyo = CommonFunctions.Substring(s, 0, 100)
 
                     ' The spec comes from the row below the Y row and is cut to 100 characters.
@@ -255,17 +255,17 @@ Partial Public Class PrefectureEngniaringWorksReader
                     item = String.Empty
                     ' Detail rows number themselves 1, 2, 3 and so on within the current block
                     ' through MeisaiNumber, and the block counters stay unchanged. Every X, Y or
-                    ' cost-name block row resets blankBlock to 0.
-                    blankBlock += 1
+                    ' cost-name block row resets meisaiNumber to 0.
+                    meisaiNumber += 1
 
                     KoujiUchiwakeK0.Number = number '番号
-                    KoujiUchiwakeK0.MeisaiNumber = blankBlock '明細番号
+                    KoujiUchiwakeK0.MeisaiNumber = meisaiNumber '明細番号
                     KoujiUchiwakeK0.BlockNumber1 = idx(0)
                     KoujiUchiwakeK0.BlockNumber2 = idx(1)
                     KoujiUchiwakeK0.BlockNumber3 = idx(2)
                     KoujiUchiwakeK0.BlockNumber4 = idx(3)
                     KoujiUchiwakeK0.BlockNumber5 = idx(4)
-                    KoujiUchiwakeK0.KousyuNumber = GetKindOfConstructionNumber(idx, blankBlock) '工種No.
+                    KoujiUchiwakeK0.KousyuNumber = GetKindOfConstructionNumber(idx, meisaiNumber) '工種No.
                     KoujiUchiwakeK0.Meisyo = CommonFunctions.Substring(s, 0, 100)
                     KoujiUchiwakeK0.KeijyoRitsu = 1
                     KoujiUchiwakeK0.Roumu = 1
@@ -467,11 +467,11 @@ Partial Public Class PrefectureEngniaringWorksReader
                             number += 1
                             item = String.Empty
                             keihiKubun = String.Empty
-                            blankBlock = 0
+                            meisaiNumber = 0
                             kousyuname = s
 
                             KoujiUchiwakeK0.Number = number '番号
-                            KoujiUchiwakeK0.MeisaiNumber = blankBlock '明細番号
+                            KoujiUchiwakeK0.MeisaiNumber = meisaiNumber '明細番号
                             idx(0) += 1
                             idx(1) = 0
                             idx(2) = 0
@@ -483,7 +483,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                             KoujiUchiwakeK0.BlockNumber3 = idx(2)
                             KoujiUchiwakeK0.BlockNumber4 = idx(3)
                             KoujiUchiwakeK0.BlockNumber5 = idx(4)
-                            KoujiUchiwakeK0.KousyuNumber = GetKindOfConstructionNumber(idx, blankBlock) '工種No.
+                            KoujiUchiwakeK0.KousyuNumber = GetKindOfConstructionNumber(idx, meisaiNumber) '工種No.
                             KoujiUchiwakeK0.Meisyo = CommonFunctions.Substring(s, 0, 100)
                             KoujiUchiwakeK0.Suryo1 = "1.000"    '数量１
                             KoujiUchiwakeK0.Suryo2 = "0.000"    ' 数量２
@@ -505,7 +505,7 @@ Partial Public Class PrefectureEngniaringWorksReader
             DropUnfinishedRecord(_commonTemporary, listCount, number)
             lastIdx.CopyTo(idx, 0)
             keihiKubun = lastKeihiKubun
-            blankBlock = lastBlankBlock
+            meisaiNumber = lastMeisaiNumber
         End Try
 
         Return result
