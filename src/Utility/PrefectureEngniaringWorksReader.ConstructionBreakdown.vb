@@ -19,7 +19,7 @@ Namespace Utility
             GetWorkClassBreakdownData = False
             Try
                 ' 処理中の明細
-                Static ee As KoujiSekouUchiwakeDEntity
+                Static detail As KoujiSekouUchiwakeDEntity
                 ' 最後に処理したレコード種別
                 Static Oldrectype As String = String.Empty
                 ' 単位の行数
@@ -27,53 +27,53 @@ Namespace Utility
                 Static tsubamax As Integer = 0
                 Static tsubanflgindex As Integer = 0
 
-                Dim deti As String = String.Empty
+                Dim data As String = String.Empty
                 Dim com As New PdfImportCommon
-                Dim mname As String = String.Empty
+                Dim name As String = String.Empty
                 Dim i As Integer
-                Dim Nextstrr As String
+                Dim note As String
                 Dim recType As String
-                Dim hurikafull As String
+                Dim bikou1 As String
 
                 ' 名称取得用ループ
                 For i = 1 To columnIndex.KindOfConstructionMax
-                    mname = mname + _npo.GetCellString(row, i, True, True)
+                    name = name + _npo.GetCellString(row, i, True, True)
                 Next
 
                 ' "＊＊＊単位当り計＊＊＊"が来たらそれ以降明細には取込まない
-                If mname.Equals("＊＊＊単位当り計＊＊＊") Then
+                If name.Equals("＊＊＊単位当り計＊＊＊") Then
                     Return True
                 End If
 
-                Nextstrr = _npo.GetCellString(row, columnIndex.Note, True, False)
-                recType = Substring(Nextstrr, 0, 1)
+                note = _npo.GetCellString(row, columnIndex.Note, True, False)
+                recType = Substring(note, 0, 1)
 
                 Select Case recType
                     ' A note starting with one of these letters opens a new detail line. Any other
                     ' row adds name, quantity and unit to the current one.
                     Case "F", "M", "R", "S", "T", "V", "W"
 
-                        ee = New KoujiSekouUchiwakeDEntity
-                        ee.WorkKubun = Hent.WorkKubun
-                        ee.TypeNumber = Hent.TypeNumber
-                        ee.KoujiNumber = Hent.KoujiNumber
+                        detail = New KoujiSekouUchiwakeDEntity
+                        detail.WorkKubun = Hent.WorkKubun
+                        detail.TypeNumber = Hent.TypeNumber
+                        detail.KoujiNumber = Hent.KoujiNumber
                         ' Drops the last character, so "1230" becomes "123". An empty KoshuMeisai
                         ' makes Substring throw; the error is logged and the row is skipped.
-                        ee.UchiwakeNumber = KoshuMeisai.Substring(0, KoshuMeisai.Length - 1) ' 末尾の0を切り落とす
-                        ee.MeisaiGyoNumber = _BreakDownNumber
-                        _constDetail.Add(ee)
+                        detail.UchiwakeNumber = KoshuMeisai.Substring(0, KoshuMeisai.Length - 1) ' 末尾の0を切り落とす
+                        detail.MeisaiGyoNumber = _BreakDownNumber
+                        _constDetail.Add(detail)
                         ' _BreakDownNumber is a field, so line numbers keep counting across calls
                         ' and sheets.
                         _BreakDownNumber += 1
                         Oldrectype = String.Empty
                         tsubanflgindex = tsubanflgindex + 1
 
-                        ee.Meisyo = Substring(mname, 0, 100)
+                        detail.Meisyo = Substring(name, 0, 100)
                         If MatchingValues(recType, "S", "V") Then
 
-                            hurikafull = Substring(Nextstrr, 0, 6).Trim
-                            Dim hurikas As String = String.Empty
-                            Dim bikous As String = String.Empty
+                            bikou1 = Substring(note, 0, 6).Trim
+                            Dim tableNumber As String = String.Empty
+                            Dim bikou3 As String = String.Empty
                             Dim bikou3firstfg As Boolean = False
                             i = row
                             ' Scans down the note column from this row. The first line containing
@@ -82,23 +82,23 @@ Namespace Utility
                             ' whose unit cell is not empty (its note is still read), or at
                             ' LastRowNum.
                             Do
-                                deti = _npo.GetCellString(i, columnIndex.Note, False, True)
-                                If deti.Contains("=") Then
-                                    bikous = bikous + deti
+                                data = _npo.GetCellString(i, columnIndex.Note, False, True)
+                                If data.Contains("=") Then
+                                    bikou3 = bikou3 + data
                                     bikou3firstfg = True
                                 Else
-                                    If Substring(deti, deti.Length - 2).Equals("号表") Then
+                                    If Substring(data, data.Length - 2).Equals("号表") Then
                                         ' Takes the last 8 characters, keeps the first 6 and drops
                                         ' hyphens. For "01-234号表" this gives "01-234", then
                                         ' "01234", and Bikou2 becomes "施工01234号".
-                                        hurikas = Substring(deti, deti.Length - 8)
-                                        hurikas = Substring(hurikas, 0, 6).Replace("-", String.Empty)
+                                        tableNumber = Substring(data, data.Length - 8)
+                                        tableNumber = Substring(tableNumber, 0, 6).Replace("-", String.Empty)
                                         Exit Do
                                     Else
                                         If bikou3firstfg = False Then
 
                                         Else
-                                            bikous = bikous + deti
+                                            bikou3 = bikou3 + data
                                         End If
 
                                     End If
@@ -117,46 +117,46 @@ Namespace Utility
                             Loop While i <= _npo.LastRowNum
                             ' S and V records keep the first 6 characters of the note, trimmed;
                             ' other records keep the first 9.
-                            ee.Bikou1 = hurikafull
-                            If hurikas.Equals(String.Empty) Then
+                            detail.Bikou1 = bikou1
+                            If tableNumber.Equals(String.Empty) Then
 
                             Else
-                                ee.Bikou2 = String.Format("施工{0}号", hurikas)
+                                detail.Bikou2 = String.Format("施工{0}号", tableNumber)
                             End If
-                            ee.Bikou3 = bikous
+                            detail.Bikou3 = bikou3
                         Else
-                            ee.Bikou1 = Substring(Nextstrr, 0, 9)
+                            detail.Bikou1 = Substring(note, 0, 9)
                         End If
 
                         Oldrectype = recType
 
                         tsubamax = 1
                         Exit Select
-                    ' If a row with a name comes before any F to W row, ee is still Nothing. The
+                    ' If a row with a name comes before any F to W row, detail is still Nothing. The
                     ' exception is logged and False is returned.
                     Case Else
                         ' 規格が名称に係る場合
-                        If mname.Equals(String.Empty) Then
+                        If name.Equals(String.Empty) Then
                         Else
 
                             ' The first named continuation row becomes the spec. Later ones are
                             ' added to Tekiyo, separated by one space.
-                            If ee.Kikaku.Equals(String.Empty) Then
-                                ee.Kikaku = mname
+                            If detail.Kikaku.Equals(String.Empty) Then
+                                detail.Kikaku = name
                             Else
-                                If ee.Tekiyo.Equals(String.Empty) Then
+                                If detail.Tekiyo.Equals(String.Empty) Then
 
                                 Else
-                                    ee.Tekiyo += Space(1)
+                                    detail.Tekiyo += Space(1)
                                 End If
-                                ee.Tekiyo += mname
+                                detail.Tekiyo += name
                             End If
 
                         End If
 
-                        deti = _npo.GetCellString(row, columnIndex.Quantity, False, True)
-                        deti = com.DeleteUnnecessaryCharacter(deti, PdfImportCommon.DeleteCharacterPattern.Six)
-                        Dim qua As Double = com.NullValueToDouble(deti)
+                        data = _npo.GetCellString(row, columnIndex.Quantity, False, True)
+                        data = com.DeleteUnnecessaryCharacter(data, PdfImportCommon.DeleteCharacterPattern.Six)
+                        Dim qua As Double = com.NullValueToDouble(data)
                         Dim tanis As String = _npo.GetCellString(row, columnIndex.Unit, True, False)
                         ' Quantity and unit are stored only when the quantity is above zero and a
                         ' unit is present. A later row overwrites them. The unit is converted to
@@ -165,8 +165,8 @@ Namespace Utility
                             If tanis.Equals(String.Empty) Then
 
                             Else
-                                ee.Suryo = qua
-                                ee.TaniName = StrConv(tanis, VbStrConv.Wide)
+                                detail.Suryo = qua
+                                detail.TaniName = StrConv(tanis, VbStrConv.Wide)
                             End If
 
                         End If
