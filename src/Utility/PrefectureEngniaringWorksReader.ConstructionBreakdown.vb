@@ -249,10 +249,10 @@ Namespace Utility
                 Dim _BreakDate As Boolean = False
 
                 ' True while the header of the current sheet has not yet been read.
-                Dim _nowTIfg As Boolean = True
+                Dim headerPending As Boolean = True
                 Dim _Meisaigyou As Integer = 3
-                Dim GyosakigenMeii As String = ""
-                Dim Gensakimido As String = ""
+                Dim prevUchiwakeNumber As String = ""
+                Dim uchiwakeNumber As String = ""
                 Dim _bettuGeneHyo As Boolean = False
                 Dim titleRow As Integer = 2
 
@@ -297,13 +297,13 @@ p10:
                             Throw New Exception("施工内訳表の書式が不明です！")
                         End If
 
-                        If _nowTIfg Then
+                        If headerPending Then
                             ' 工種名称を記録
-                            GyosakigenMeii = Gensakimido
+                            prevUchiwakeNumber = uchiwakeNumber
 
                             ' When this returns True with _bettuGeneHyo set, the current sheet
                             ' counts as header only, and the scan restarts on the next sheet.
-                            If GetConstHeadersabunn(DetailSheet, DetailStartRow, _ConstIndex, GyosakigenMeii, _bettuGeneHyo) Then
+                            If GetConstHeadersabunn(DetailSheet, DetailStartRow, _ConstIndex, prevUchiwakeNumber, _bettuGeneHyo) Then
                                 ' ヘッダーを取得
                                 If _bettuGeneHyo Then
                                     DetailSheet = DetailSheet + 1
@@ -313,7 +313,7 @@ p10:
                                     _npo.SetWorksheet(DetailSheet)
                                     _rows(1) = _npo.LastRowNum
                                     DetailStartRow = _rows(0)
-                                    _nowTIfg = True
+                                    headerPending = True
                                     GoTo p10
                                 End If
                             End If
@@ -321,12 +321,12 @@ p10:
                             If GetConstructionHeader(DetailSheet,
                                                       DetailStartRow, _ConstIndex, _bettuGeneHyo) Then
                                 ' ヘッダーを取得
-                                _nowTIfg = False
+                                headerPending = False
                                 If DetailStartRow < _ConstIndex.ConstStartRow Then
                                     DetailStartRow = _ConstIndex.ConstStartRow
                                 End If
-                                Gensakimido = _uchiwakeNumber
-                                GyosakigenMeii = Gensakimido
+                                uchiwakeNumber = _uchiwakeNumber
+                                prevUchiwakeNumber = uchiwakeNumber
                                 If _bettuGeneHyo Then
                                     DetailSheet = DetailSheet + 1
                                     If DetailSheet > _npo.NumberOfSheets Then
@@ -335,7 +335,7 @@ p10:
                                     _npo.SetWorksheet(DetailSheet)
                                     _rows(1) = _npo.LastRowNum
                                     DetailStartRow = _rows(0)
-                                    _nowTIfg = True
+                                    headerPending = True
                                     GoTo p10
                                 End If
 
@@ -367,28 +367,28 @@ p10:
                             Exit Sub
                         Else
                             _npo.SetWorksheet(DetailSheet)
-                            If Not GetConstHeadersabunn(DetailSheet, DetailStartRow, _ConstIndex, GyosakigenMeii, _bettuGeneHyo) Then
+                            If Not GetConstHeadersabunn(DetailSheet, DetailStartRow, _ConstIndex, prevUchiwakeNumber, _bettuGeneHyo) Then
                                 titleRow = 2
                                 _rows(1) = _npo.LastRowNum
                                 DetailStartRow = _rows(0)
-                                _nowTIfg = True
+                                headerPending = True
                                 GoTo p10
                             End If
 
                             If _bettuGeneHyo Then
                                 _rows(1) = _npo.LastRowNum
                                 DetailStartRow = _rows(0)
-                                _nowTIfg = True
+                                headerPending = True
                                 GoTo p10
                             Else
-                                _nowTIfg = False
-                                Gensakimido = _uchiwakeNumber
+                                headerPending = False
+                                uchiwakeNumber = _uchiwakeNumber
                             End If
 
                             _rows(1) = _npo.LastRowNum
                             DetailStartRow = _rows(0)
 
-                            If _nowTIfg Then
+                            If headerPending Then
                             Else
                                 DetailStartRow = _ConstIndex.ConstStartRow
                             End If
@@ -415,7 +415,7 @@ p10:
                             Exit Sub
                         Else
                             _npo.SetWorksheet(DetailSheet)
-                            If GetConstHeadersabunn(DetailSheet, DetailStartRow, _ConstIndex, GyosakigenMeii, _bettuGeneHyo) Then
+                            If GetConstHeadersabunn(DetailSheet, DetailStartRow, _ConstIndex, prevUchiwakeNumber, _bettuGeneHyo) Then
                                 DetailSheet = DetailSheet + 1
                                 If DetailSheet > _npo.NumberOfSheets Then
                                     ' 無事に抜けられた
@@ -424,7 +424,7 @@ p10:
                                 _npo.SetWorksheet(DetailSheet)
                                 _rows(1) = _npo.LastRowNum
                                 DetailStartRow = _rows(0)
-                                _nowTIfg = True
+                                headerPending = True
                                 GoTo p10
                             Else
 
@@ -433,7 +433,7 @@ p10:
                                 End If
                                 _rows(1) = _npo.LastRowNum
                                 DetailStartRow = _rows(0)
-                                _nowTIfg = True
+                                headerPending = True
                                 GoTo p10
                             End If
                         End If
