@@ -233,14 +233,14 @@ Namespace Utility
                 Dim cdata As New CodeDataEntity
                 Dim pic As New PdfImportCommon
 
-                Dim jJ As Integer = 1
+                Dim valueOffset As Integer = 1
 
-                ' Labels are in column 2 and values at column 2 + jJ. jJ starts at 1 and only the
+                ' Labels are in column 2 and values at column 2 + valueOffset. It starts at 1 and only the
                 ' 単価適用地区 row changes it, so every later row reads its value from the column where
                 ' the area was found. The Try wraps the whole loop, so an exception on any row is
                 ' logged and all later rows are skipped.
-                For lJ As Integer = rowIndex(0) To rowIndex(1)
-                    strTemp = _npo.GetCellString(lJ, 2, False, True)
+                For row As Integer = rowIndex(0) To rowIndex(1)
+                    strTemp = _npo.GetCellString(row, 2, False, True)
 
 
                     Select Case strTemp
@@ -248,15 +248,15 @@ Namespace Utility
                             ' Only the first 事業名 is kept, and a name already on Hent is not
                             ' overwritten.
                             If Hent.KoujiName.Equals(String.Empty) = True Then
-                                strTemp = _npo.GetCellString(lJ, 2 + jJ, True, False)
+                                strTemp = _npo.GetCellString(row, 2 + valueOffset, True, False)
                                 Hent.KoujiName = strTemp
                             End If
                         Case "単価適用地区"
                             ''施工地域 
-                            jJ = 1
+                            valueOffset = 1
                             ' The area is taken from the first non-empty cell among columns 3 to
-                            ' 6. jJ keeps that offset, and stays 4 if all are empty.
-                            strTemp = _npo.GetCellString(lJ, 2 + jJ, False, True)
+                            ' 6. valueOffset keeps that offset, and stays 4 if all are empty.
+                            strTemp = _npo.GetCellString(row, 2 + valueOffset, False, True)
                             If Not strTemp.Equals(String.Empty) Then
                                 If IsNumeric(Tortalix.Standard.CommonFunctions.Substring(strTemp, 0, 2)) Then
                                     ' Two leading digits become a five-character code, for example
@@ -270,8 +270,8 @@ Namespace Utility
                                     Hent.TikuName = strTemp
                                 End If
                             Else
-                                jJ = 2
-                                strTemp = _npo.GetCellString(lJ, 2 + jJ, False, True)
+                                valueOffset = 2
+                                strTemp = _npo.GetCellString(row, 2 + valueOffset, False, True)
                                 If Not strTemp.Equals(String.Empty) Then
                                     If IsNumeric(Tortalix.Standard.CommonFunctions.Substring(strTemp, 0, 2)) Then
                                         Hent.TikuCode = "000" & Tortalix.Standard.CommonFunctions.Substring(strTemp, 0, 2)
@@ -281,8 +281,8 @@ Namespace Utility
                                         Hent.TikuName = strTemp
                                     End If
                                 Else
-                                    jJ = 3
-                                    strTemp = _npo.GetCellString(lJ, 2 + jJ, False, True)
+                                    valueOffset = 3
+                                    strTemp = _npo.GetCellString(row, 2 + valueOffset, False, True)
                                     If Not strTemp.Equals(String.Empty) Then
                                         If IsNumeric(Tortalix.Standard.CommonFunctions.Substring(strTemp, 0, 2)) Then
                                             Hent.TikuCode = "000" & Tortalix.Standard.CommonFunctions.Substring(strTemp, 0, 2)
@@ -292,8 +292,8 @@ Namespace Utility
                                             Hent.TikuName = strTemp
                                         End If
                                     Else
-                                        jJ = 4
-                                        strTemp = _npo.GetCellString(lJ, 2 + jJ, False, True)
+                                        valueOffset = 4
+                                        strTemp = _npo.GetCellString(row, 2 + valueOffset, False, True)
                                         If Not strTemp.Equals(String.Empty) Then
                                             If IsNumeric(Tortalix.Standard.CommonFunctions.Substring(strTemp, 0, 2)) Then
                                                 Hent.TikuCode = "000" & Tortalix.Standard.CommonFunctions.Substring(strTemp, 0, 2)
@@ -310,7 +310,7 @@ Namespace Utility
 
 
                         Case "単価適用日"
-                            strTemp = _npo.GetCellString(lJ, 2 + jJ, False, True)
+                            strTemp = _npo.GetCellString(row, 2 + valueOffset, False, True)
                             If _ChangeFlg = 1 Then
                                 ' When _ChangeFlg is 1, the value is cut after the first 日. If
                                 ' there is no 日, InStr returns 0, the value becomes empty, and the
@@ -340,7 +340,7 @@ Namespace Utility
                             GetEffectiveDate(strTemp, Me.Hent.TanTekYmd, Me.Hent.TanTekYmd2, Me.Hent.ProductivityYears, Me.Hent.CostsYears, Me.Hent.MachineYears)
 
                         Case "前払率（％）"
-                            strTemp = _npo.GetCellString(lJ, 2 + jJ, False, True)
+                            strTemp = _npo.GetCellString(row, 2 + valueOffset, False, True)
                             ' This wording sets Maebarai to 40 and skips the percent parsing.
                             If InStr(strTemp, "前払金保証対象外") > 0 Then
                                 Hent.Maebarai = 40
@@ -367,43 +367,43 @@ Namespace Utility
                         Case "工種"
                             ' The first two characters of the value are dropped before cleanup and
                             ' code lookup.
-                            strTemp = pic.DeleteUnnecessaryCharacter(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 2 + jJ, False, True), 2), PdfImportCommon.DeleteCharacterPattern.One)
+                            strTemp = pic.DeleteUnnecessaryCharacter(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(row, 2 + valueOffset, False, True), 2), PdfImportCommon.DeleteCharacterPattern.One)
                             Hent.Kousyu = GetKindOfConstructionCode(strTemp)
                         Case "一般交通等影響"
                             ' Element 0 is the narrowed character at index 1. Element 1 is the
                             ' text starting at index 2 and bounded by the first half-width space,
                             ' after full-width spaces are removed so they do not count. The region
                             ' rows below use the same shape.
-                            chikuHosei1(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 2 + jJ, True, False), 1, 1), VbStrConv.Narrow, 0)
-                            strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
+                            chikuHosei1(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(row, 2 + valueOffset, True, False), 1, 1), VbStrConv.Narrow, 0)
+                            strTemp = Replace(_npo.GetCellString(row, 2 + valueOffset, False, False), "　", String.Empty)
                             position = InStr(strTemp, " ")
                             chikuHosei1(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2), VbStrConv.Narrow, 0)
                         Case "地域補正区分"
-                            ' This row reads column 3 directly, not column 2 + jJ. It and the
+                            ' This row reads column 3 directly, not column 2 + valueOffset. It and the
                             ' 290714以前施工地域 row both fill chikuHosei3, so whichever comes later
                             ' wins.
-                            chikuHosei3(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 3, True, False), 1, 1), VbStrConv.Narrow, 0)
-                            strTemp = Replace(_npo.GetCellString(lJ, 3, False, False), "　", String.Empty)
+                            chikuHosei3(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(row, 3, True, False), 1, 1), VbStrConv.Narrow, 0)
+                            strTemp = Replace(_npo.GetCellString(row, 3, False, False), "　", String.Empty)
                             position = InStr(strTemp, " ")
                             chikuHosei3(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2), VbStrConv.Narrow, 0)
                         Case "施工地域"
                             ' 施工地域 and 施工地域区分 both fill chikuHosei2, so the later row wins.
-                            chikuHosei2(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 2 + jJ, True, False), 1, 1), VbStrConv.Narrow, 0)
-                            strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
+                            chikuHosei2(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(row, 2 + valueOffset, True, False), 1, 1), VbStrConv.Narrow, 0)
+                            strTemp = Replace(_npo.GetCellString(row, 2 + valueOffset, False, False), "　", String.Empty)
                             position = InStr(strTemp, " ")
                             chikuHosei2(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2), VbStrConv.Narrow, 0)
                         Case "施工地域区分"
-                            chikuHosei2(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 2 + jJ, True, False), 1, 1), VbStrConv.Narrow, 0)
-                            strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
+                            chikuHosei2(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(row, 2 + valueOffset, True, False), 1, 1), VbStrConv.Narrow, 0)
+                            strTemp = Replace(_npo.GetCellString(row, 2 + valueOffset, False, False), "　", String.Empty)
                             position = InStr(strTemp, " ")
                             chikuHosei2(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2), VbStrConv.Narrow, 0)
                         Case "290714以前施工地域"
-                            chikuHosei3(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(lJ, 2 + jJ, True, False), 1, 1), VbStrConv.Narrow, 0)
-                            strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
+                            chikuHosei3(0) = StrConv(Tortalix.Standard.CommonFunctions.Substring(_npo.GetCellString(row, 2 + valueOffset, True, False), 1, 1), VbStrConv.Narrow, 0)
+                            strTemp = Replace(_npo.GetCellString(row, 2 + valueOffset, False, False), "　", String.Empty)
                             position = InStr(strTemp, " ")
                             chikuHosei3(1) = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 2, position - 2), VbStrConv.Narrow, 0)
                         Case "現場環境改善費", "現場環境改善・ｲﾒｰｼﾞｱｯﾌﾟ", "イメージアップ", "現場環境改善ｲﾒｰｼﾞｱｯﾌﾟ" '機能拡張対応、ブロックメニュー追加 2020/06/12
-                            strTemp = Replace(_npo.GetCellString(lJ, 2 + jJ, False, False), "　", String.Empty)
+                            strTemp = Replace(_npo.GetCellString(row, 2 + valueOffset, False, False), "　", String.Empty)
                             position = InStr(strTemp & " ", " ")
                             ' This tests the text from index 2 up to the first half-width space, or
                             ' to the end when there is none. For example, "X1計上あり 注" and
@@ -436,7 +436,7 @@ Namespace Utility
                         Case "消費税税率"
 
                         Case "契約保証"
-                            strTemp = _npo.GetCellString(lJ, 2 + jJ, True, False)
+                            strTemp = _npo.GetCellString(row, 2 + valueOffset, True, False)
                             ' The first two characters, narrowed, must parse as an integer, or
                             ' Hosyou is left unchanged. 3 is stored as 9, any other positive value
                             ' as itself, and zero or a negative value as 1.
@@ -453,7 +453,7 @@ Namespace Utility
                                 End If
                             End If
                         Case "港漁海上輸送補正"
-                            strTemp = _npo.GetCellString(lJ, 2 + jJ, True, False)
+                            strTemp = _npo.GetCellString(row, 2 + valueOffset, True, False)
                             ' A digit of 2 or more at index 1 sets KaijyoHosei to 1, 0 or 1 sets
                             ' it to 0, and a non-digit leaves it unchanged.
                             strTemp = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 1, 1), vbNarrow)
@@ -466,7 +466,7 @@ Namespace Utility
                                 End If
                             End If
                         Case "週休２日補正"
-                            strTemp = _npo.GetCellString(lJ, 2 + jJ, True, False)
+                            strTemp = _npo.GetCellString(row, 2 + valueOffset, True, False)
                             ' Maps the character at index 1 as 1→0, 2→3, 3→2, 4→1, 5→6, 6→5, 7→4.
                             ' Any other character keeps the earlier ShukyuFlag, but ShukyuFlag2 is
                             ' still copied from it.
@@ -489,7 +489,7 @@ Namespace Utility
                             End Select
                             Me.Hent.ShukyuFlag2 = Me.Hent.ShukyuFlag
                         Case "ＩＣＴ３次元管理"
-                            strTemp = _npo.GetCellString(lJ, 2 + jJ, True, False)
+                            strTemp = _npo.GetCellString(row, 2 + valueOffset, True, False)
                             ' Maps 1→0 and 2→1. Other characters keep the earlier IctFlagFirst,
                             ' which IctFlagChange then copies.
                             strTemp = StrConv(Tortalix.Standard.CommonFunctions.Substring(strTemp, 1, 1), vbNarrow)
