@@ -24,7 +24,7 @@ Partial Public Class PrefectureEngniaringWorksReader
         Dim suryo As String = String.Empty
         ' Ten fields taken from the specification text, split on runs of two or more spaces. Its
         ' fixed size means the text can hold at most ten such fields.
-        Dim bafffer() As String = {String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty}
+        Dim buffers() As String = {String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty, String.Empty}
         Dim bufferscount As Integer = 0
         Dim spflag As Boolean = False
         Dim skikakuspc As Integer = 0
@@ -94,24 +94,24 @@ Partial Public Class PrefectureEngniaringWorksReader
                             End If
                             spflag = True
                         Else
-                            bafffer(bufferscount) += skikaku.Substring(j, 1)
+                            buffers(bufferscount) += skikaku.Substring(j, 1)
                             spflag = False
                             skikakuspc = 0
                         End If
                     Next
 
                     If tekiyo.Equals(String.Empty) Then
-                        sechEntity.Kikaku = bafffer(0)
+                        sechEntity.Kikaku = buffers(0)
                         If suryo.Equals(String.Empty) Then
                             ' The last three fields are held back for quantity and unit (see
                             ' below). With fields "規格","摘要","10","m","当り", bufferscount is 4, so
                             ' Tekiyo gets only field 1.
                             For i As Integer = 1 To bufferscount - 3
-                                sechEntity.Tekiyo = sechEntity.Tekiyo + bafffer(i)
+                                sechEntity.Tekiyo = sechEntity.Tekiyo + buffers(i)
                             Next
                         Else
                             For i As Integer = 1 To bufferscount
-                                sechEntity.Tekiyo = sechEntity.Tekiyo + bafffer(i)
+                                sechEntity.Tekiyo = sechEntity.Tekiyo + buffers(i)
                             Next
                         End If
                     Else
@@ -126,8 +126,8 @@ Partial Public Class PrefectureEngniaringWorksReader
                         ' quantity is "10" and the unit is "m" plus "当り" with "当り" removed, giving
                         ' "m".
                         If bufferscount > 2 Then
-                            suryo = bafffer(bufferscount - 2)
-                            tani = Replace(bafffer(bufferscount - 1) + bafffer(bufferscount), "当り", "")
+                            suryo = buffers(bufferscount - 2)
+                            tani = Replace(buffers(bufferscount - 1) + buffers(bufferscount), "当り", "")
                         Else
                             ' Every row is scanned with no early exit, so the last "単位当り計" row on
                             ' the sheet supplies the quantity.
@@ -209,7 +209,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                             End If
                             spflag = True
                         Else
-                            bafffer(bufferscount) += skikaku.Substring(j, 1)
+                            buffers(bufferscount) += skikaku.Substring(j, 1)
                             spflag = False
                             skikakuspc = 0
                         End If
@@ -222,16 +222,16 @@ Partial Public Class PrefectureEngniaringWorksReader
                     tani = Replace(_npo.GetCellString(4, 7, True, False), "当り", "")
 
                     If tekiyo.Equals(String.Empty) Then
-                        sechEntity.Kikaku = bafffer(0)
+                        sechEntity.Kikaku = buffers(0)
                         If suryo.Equals(String.Empty) Then
                             ' Only two trailing fields are held back here, one fewer than in types
                             ' 1 and 3.
                             For i As Integer = 1 To bufferscount - 2
-                                sechEntity.Tekiyo = sechEntity.Tekiyo + bafffer(i)
+                                sechEntity.Tekiyo = sechEntity.Tekiyo + buffers(i)
                             Next
                         Else
                             For i As Integer = 1 To bufferscount
-                                sechEntity.Tekiyo = sechEntity.Tekiyo + bafffer(i)
+                                sechEntity.Tekiyo = sechEntity.Tekiyo + buffers(i)
                             Next
                         End If
                     Else
@@ -280,21 +280,21 @@ Partial Public Class PrefectureEngniaringWorksReader
                             End If
                             spflag = True
                         Else
-                            bafffer(bufferscount) += skikaku.Substring(j, 1)
+                            buffers(bufferscount) += skikaku.Substring(j, 1)
                             spflag = False
                             skikakuspc = 0
                         End If
                     Next
 
                     If tekiyo.Equals(String.Empty) Then
-                        sechEntity.Kikaku = bafffer(0)
+                        sechEntity.Kikaku = buffers(0)
                         If suryo.Equals(String.Empty) Then
                             For i As Integer = 1 To bufferscount - 3
-                                sechEntity.Tekiyo = sechEntity.Tekiyo + bafffer(i)
+                                sechEntity.Tekiyo = sechEntity.Tekiyo + buffers(i)
                             Next
                         Else
                             For i As Integer = 1 To bufferscount
-                                sechEntity.Tekiyo = sechEntity.Tekiyo + bafffer(i)
+                                sechEntity.Tekiyo = sechEntity.Tekiyo + buffers(i)
                             Next
                         End If
                     Else
@@ -304,8 +304,8 @@ Partial Public Class PrefectureEngniaringWorksReader
 
                     If suryo.Equals(String.Empty) Then
                         If bufferscount > 2 Then
-                            suryo = bafffer(bufferscount - 2)
-                            tani = Replace(bafffer(bufferscount - 1) + bafffer(bufferscount), "当り", "")
+                            suryo = buffers(bufferscount - 2)
+                            tani = Replace(buffers(bufferscount - 1) + buffers(bufferscount), "当り", "")
                         Else
                             For i As Integer = 1 To _npo.LastRowNum
                                 If InStr(_npo.GetCellString(i, 2, True, False), "単位当り計") > 0 Then
@@ -373,7 +373,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                             End If
                             spflag = True
                         Else
-                            bafffer(bufferscount) += skikaku.Substring(j, 1)
+                            buffers(bufferscount) += skikaku.Substring(j, 1)
                             spflag = False
                             skikakuspc = 0
                         End If
@@ -384,14 +384,14 @@ Partial Public Class PrefectureEngniaringWorksReader
                     tani = Replace(_npo.GetCellString(5, 7, True, False), "当り", "")
 
                     If tekiyo.Equals(String.Empty) Then
-                        sechEntity.Kikaku = bafffer(0)
+                        sechEntity.Kikaku = buffers(0)
                         If suryo.Equals(String.Empty) Then
                             For i As Integer = 1 To bufferscount - 2
-                                sechEntity.Tekiyo = sechEntity.Tekiyo + bafffer(i)
+                                sechEntity.Tekiyo = sechEntity.Tekiyo + buffers(i)
                             Next
                         Else
                             For i As Integer = 1 To bufferscount
-                                sechEntity.Tekiyo = sechEntity.Tekiyo + bafffer(i)
+                                sechEntity.Tekiyo = sechEntity.Tekiyo + buffers(i)
                             Next
                         End If
                     Else
@@ -586,7 +586,7 @@ Partial Public Class PrefectureEngniaringWorksReader
                     bikou1 = _npo.GetCellString(row, columnindex.Note, True, False)
 
                     If Not bikou1.Equals(String.Empty) Then
-                        Dim bafffer() As String = {String.Empty, String.Empty, String.Empty, String.Empty}
+                        Dim buffers() As String = {String.Empty, String.Empty, String.Empty, String.Empty}
                         Dim spflag As Boolean = False
                         Dim kvalue2 As String = String.Empty
                         Dim spcindx As Integer = 0
@@ -600,29 +600,29 @@ Partial Public Class PrefectureEngniaringWorksReader
                                     spflag = True
                                 End If
                             Else
-                                bafffer(Math.Min(spcindx, 3)) += bikou1.Substring(i, 1)
+                                buffers(Math.Min(spcindx, 3)) += bikou1.Substring(i, 1)
                                 spflag = False
                             End If
                         Next
-                        detEntity.Bikou1 = bafffer(0)
+                        detEntity.Bikou1 = buffers(0)
                         ' A second field that points to another breakdown ("施工内訳") is reduced to
                         ' the same "施工…号" form as the header number. Any other second field is
                         ' stored as ZappiHosei.
-                        If InStr(bafffer(1), "施工内訳") > 0 Then
+                        If InStr(buffers(1), "施工内訳") > 0 Then
                             Dim vnumber As String = String.Empty
-                            vnumber = CommonFunctions.Substring(bafffer(1), bafffer(1).Length - 8)
+                            vnumber = CommonFunctions.Substring(buffers(1), buffers(1).Length - 8)
                             vnumber = CommonFunctions.Substring(vnumber, 0, 6).Replace("-", String.Empty)
                             detEntity.Bikou2 = String.Format("施工{0}号", vnumber)
                         Else
-                            detEntity.ZappiHosei = bafffer(1)
+                            detEntity.ZappiHosei = buffers(1)
 
                         End If
 
                         ' A reference in the third field overwrites any reference taken from the
                         ' second field.
-                        If InStr(bafffer(2), "施工内訳") > 0 Then
+                        If InStr(buffers(2), "施工内訳") > 0 Then
                             Dim vnumber As String = String.Empty
-                            vnumber = CommonFunctions.Substring(bafffer(2), bafffer(2).Length - 8)
+                            vnumber = CommonFunctions.Substring(buffers(2), buffers(2).Length - 8)
                             vnumber = CommonFunctions.Substring(vnumber, 0, 6).Replace("-", String.Empty)
                             detEntity.Bikou2 = String.Format("施工{0}号", vnumber)
                         End If
